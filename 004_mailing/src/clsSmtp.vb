@@ -661,7 +661,7 @@ Public Class MailMessage
             If m_TextBody <> "" Then
                 tmpStr = m_TextBody
             ElseIf m_HtmlBody <> "" Then
-                Dim objRe As New PraseUrl.PraseUrlLib.RemoveTag
+                Dim objRe As New RemoveTag
                 objRe.HtmlBody = m_HtmlBody
                 tmpStr = objRe.ReturnText
             End If

@@ -1,0 +1,25 @@
+Imports Xunit
+
+Public Class LibraryTests
+
+    ' 001: the HTML of a mail becomes its text part; a link becomes "text url".
+    <Fact>
+    Public Sub RemoveTagTurnsHtmlIntoText()
+        Dim rt As New HtmlToText.RemoveTag
+        rt.HtmlBody = "<html><head><title>t</title></head><body><p>Hello <b>World</b></p><a href=""http://example.com/x"">Site</a></body></html>"
+        Dim text As String = rt.ReturnText
+        Assert.Contains("Hello World", text)
+        Assert.Contains("Site http://example.com/x", text)
+        Assert.DoesNotContain("<", text)
+    End Sub
+
+    ' 002: the links of a newsletter, its base URL and the links made absolute against it.
+    <Fact>
+    Public Sub GetUrlListGivesLinksBaseAndAbsoluteUrls()
+        Dim g As New PraseUrl.GetUrlList
+        g.HtmlBody = "<base href=""http://example.com/news/""><a href=""a.html"">a</a> <a href='/b.html'>b</a> <a href=""javascript:x()"">j</a> <a href=""http://other.example/c"">c</a> <a href=""a.html"">again</a>"
+        Assert.Equal("http://example.com/news/", g.BaseUrl)
+        Assert.Equal(New String() {"a.html", "/b.html", "http://other.example/c"}, g.UrlList.ToArray(GetType(String)))
+        Assert.Equal(New String() {"http://example.com/news/a.html", "http://example.com/news/b.html", "http://other.example/c"}, g.FullPathUrl.ToArray(GetType(String)))
+    End Sub
+End Class
