@@ -11,7 +11,7 @@ for s in db mail web; do
 done
 RUNNER=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 XML=$(mktemp --suffix=.xml)
-mono "$RUNNER" tests/bin/Debug/net48/Tests.dll -xml "$XML" -parallel none -noshadow "$@"
+timeout 1800 xvfb-run -a mono "$RUNNER" tests/bin/Debug/net48/Tests.dll -xml "$XML" -parallel none -noshadow "$@"
 rc=$?
 for s in $started; do bash "scripts/$s.sh" stop; done
 read -r passed failed < <(grep -o '<assembly [^>]*>' "$XML" | awk '

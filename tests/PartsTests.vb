@@ -1,0 +1,27 @@
+Imports Xunit
+
+Public Class PartsTests
+
+    ' 003 writes the opt-out link's id with its Encryption; 004's Optout page reads it back with its own.
+    <Fact>
+    Public Sub OptOutIdWrittenBySenderIsReadBackByOptoutPage()
+        Dim code As String = renviDor.Encryption.Encrypt(1001)
+        Assert.Equal(16, code.Length)
+        Assert.Equal(1001, mailing.Encryption.Decrypt(code))
+        ' A changed check digit, a wrong length or no number at all give 0, which unsubscribes no one.
+        Dim bad As String = code.Substring(0, 15) & ((CInt(code.Substring(15)) + 1) Mod 10).ToString
+        Assert.Equal(0, mailing.Encryption.Decrypt(bad))
+        Assert.Equal(0, mailing.Encryption.Decrypt(code.Substring(1)))
+        Assert.Equal(0, mailing.Encryption.Decrypt("abcdefghijklmnop"))
+    End Sub
+
+    ' 007 opens with its picture; where Mono cannot list SQL servers the box stays for typing.
+    <Fact>
+    Public Sub InstallerFormOpens()
+        Using f As New InstallDatabase.Form1
+            Assert.NotNull(CType(f.Controls("PictureBox1"), System.Windows.Forms.PictureBox).Image)
+            Assert.Equal("click ""install"" to install database on your server", f.Controls("LbMsg").Text)
+            Assert.False(f.Controls("btDone").Enabled)
+        End Using
+    End Sub
+End Class

@@ -1,0 +1,35 @@
+Imports System.Data.SqlClient
+
+''' <summary>
+''' Installs the database once per test run through 007's own Form1 methods, in the order its
+''' install button runs them, against the SQL Server stand-in, and writes the registry value that
+''' 003 and 004 read. Tests that need the database call Install first.
+''' </summary>
+Public Module TestDatabase
+    Public Const Server As String = "Data Source=127.0.0.1; User ID=sa; Password=renviDor1"
+    Private m_Con As String
+
+    Public Function Install() As String
+        If m_Con IsNot Nothing Then Return m_Con
+        Dim f As New InstallDatabase.Form1
+        Dim db As String = Server & "; Database=renviDor"
+        Using cn As New SqlConnection(Server)
+            cn.Open()
+            Dim cmd As New SqlCommand("SELECT COUNT(*) FROM dbo.sysdatabases WHERE Name = 'renviDor'", cn)
+            If CInt(cmd.ExecuteScalar()) > 0 Then
+                cmd.CommandText = "DROP DATABASE renviDor"
+                cmd.ExecuteNonQuery()
+            End If
+        End Using
+        f.ExecuteOneByOne("CREATE DATABASE renviDor", Server)
+        f.ExecuteOneByOne(f.GetSql("Table"), db)
+        f.ExecuteOneByOne(f.GetSqlEncrypted("Udf"), db)
+        f.ExecuteOneByOne(f.GetSql("View"), db)
+        f.ExecuteOneByOne(f.GetSqlEncrypted("Sp"), db)
+        f.ExecuteOneByOne(f.GetSql("Data"), db)
+        f.ExecuteOneByOne("Exec Proc_Init", db)
+        f.WriteToRegistry(db)
+        m_Con = db
+        Return m_Con
+    End Function
+End Module
