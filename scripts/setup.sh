@@ -15,3 +15,6 @@ if [ -n "$missing" ]; then
   apt-get update -qq
   apt-get install -y -qq --no-install-recommends $missing >/dev/null
 fi
+# The key HKLM\Software\Microsoft\Windows\CurrentVersion, which every Windows has and 004's licence check
+# opens (Module1.GetWindowsKey), in Mono's registry; no ProductId is written in it.
+mkdir -p /etc/mono/registry/LocalMachine/software/microsoft/windows/currentversion

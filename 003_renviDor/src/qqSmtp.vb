@@ -526,7 +526,7 @@ Public Class qqSmtp
 
         '複数のCCメールアドレスは「;」で分割すべきです（すでにuiチェックがあります）
         ''RCPT TO:xxxx@match.com\r\nRCPT TO:xxx@seniorpeople.com\r\nのような文字列を作ります
-        If Not (m_Cc = "") And m_Cc.Length > 6 Then
+        If Not (m_Cc = "") AndAlso m_Cc.Length > 6 Then
             If m_Cc.IndexOf(";") <> -1 Then
                 Dim cc() As String = m_Cc.Split(";"c)
                 Dim ss As String
@@ -625,7 +625,7 @@ Public Class qqSmtp
         MailHeader &= "From: " & strFrom & vbNewLine
         MailHeader &= "To: " & m_To & vbNewLine
 
-        If Not (m_Cc = "") And m_Cc.Length > 6 Then
+        If Not (m_Cc = "") AndAlso m_Cc.Length > 6 Then
             MailHeader &= "Cc: " & m_Cc & vbNewLine
         End If
 

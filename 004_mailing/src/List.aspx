@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="List.aspx.vb" Inherits="mailing.List" %>

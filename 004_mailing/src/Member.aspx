@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="Member.aspx.vb" Inherits="mailing.Member" %>

@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="MemberGroupDel.aspx.vb" Inherits="mailing.MemberGroupDel" %>

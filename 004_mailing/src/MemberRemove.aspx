@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="MemberRemove.aspx.vb" Inherits="mailing.MemberRemove" %>

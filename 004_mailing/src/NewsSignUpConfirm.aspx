@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="NewsSignUpConfirm.aspx.vb" Inherits="mailing.NewsSignUpConfirm" %>

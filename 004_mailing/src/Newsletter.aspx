@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="Newsletter.aspx.vb" Inherits="mailing.Newsletter" %>

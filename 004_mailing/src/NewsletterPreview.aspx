@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="NewsletterPreview.aspx.vb" Inherits="mailing.NewsletterPreview" %>

@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="NewsletterScheduleDel.aspx.vb" Inherits="mailing.NewsletterScheduleDel" %>

@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="optout.aspx.vb" Inherits="mailing.Optout" %>

@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="Report.aspx.vb" Inherits="mailing.Report" %>

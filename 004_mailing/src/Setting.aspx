@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="Setting.aspx.vb" Inherits="mailing.Setting" %>

@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="SettingUserDel.aspx.vb" Inherits="mailing.SettingUserDel" %>

@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="index.aspx.vb" Inherits="mailing._default" %>

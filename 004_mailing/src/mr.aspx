@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="mr.aspx.vb" Inherits="mailing.mr" %>

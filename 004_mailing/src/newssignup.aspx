@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="NewsSignUp.aspx.vb" Inherits="mailing.newssignup" %>

@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="Start.aspx.vb" Inherits="mailing.start" %>

@@ -1,0 +1,312 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Reflection
+Imports Xunit
+
+''' <summary>
+''' The sending service (003) and the maintenance service's task (004 qqMaintenance.DoTask), run through
+''' their own classes against the database stand-in and this machine's mail servers (scripts/mail.sh):
+''' SMTP 127.0.0.1:25 with the mailboxes alice@mail.test and bob@mail.test (nobody@mail.test is unknown
+''' to it), the catch-all bounce@bounce.test, POP3 127.0.0.1:110, and the MX records of mail.test.
+''' </summary>
+Public Class ServiceTests
+
+    ' Installed on first use, before the services' modules read the registry.
+    Private ReadOnly Property Con As String
+        Get
+            Return TestDatabase.Install()
+        End Get
+    End Property
+    Private Shared ReadOnly Boxes As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(ServiceTests).Assembly.Location), "../../../../run/mail/mailboxes"))
+
+    ' 19 + 24: a due send goes out through the relay (after the login check) to each address of the
+    ' list with its fields merged, tracking links, the open image, a text part and the bounce address;
+    ' the address the server refuses is recorded as a return; the batch is closed.
+    <Fact>
+    Public Sub CheckTaskSendsDueCampaignAndRecordsRefusedAddressAsReturn()
+        Settings("127.0.0.1", "alice@mail.test", "alice", False, False)
+        Dim tag As String = NewTag()
+        Dim ids() As Integer = Nothing
+        Dim groupId As Integer = NewList(ids, "alice@mail.test", "bob@mail.test", "nobody@mail.test")
+        Dim camId As Integer = NewCampaign(groupId, tag)
+        Dim sentId As Integer = Queue(camId, groupId)
+
+        Dim svc As New renviDor.qqMailSend
+        Invoke(svc, "OnStop")
+        svc.CheckTask()
+
+        Dim mail As String = WaitForMail("mail.test/alice", tag)
+        Assert.Contains("Subject: " & tag & " for Alice", mail)
+        Assert.Contains("Hello Alice from Alicetown", mail)
+        Assert.Contains("Return-Path: <news-c" & camId & "-g" & groupId & "e-" & ids(0) & "@bounce.test>", mail)
+        Assert.Matches("http://127\.0\.0\.1:8080/mr\.aspx\?l=\d+&e=" & ids(0), mail)
+        Assert.Contains("http://127.0.0.1:8080/img.aspx?c=" & camId & "&e=" & ids(0), mail)
+        Assert.Contains("Content-type: text/plain; charset=us-ascii", mail)
+        Assert.Contains("Hello Bob from Bobville", WaitForMail("mail.test/bob", tag))
+        Assert.Equal(2, Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId))
+        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM tblReturn WHERE EmailId = @p0 AND CamId = @p1", ids(2), camId))
+        Assert.Equal(2, Scalar("SELECT Status FROM tblCamSent WHERE SentId = @p0", sentId))
+    End Sub
+
+    ' 20: an address whose sending failed is sent again by the retry pass and marked done.
+    <Fact>
+    Public Sub CheckRetryTaskResendsFailedAddress()
+        Settings("127.0.0.1", "", "", False, False)
+        Dim tag As String = NewTag()
+        Dim ids() As Integer = Nothing
+        Dim groupId As Integer = NewList(ids, "alice@mail.test")
+        Dim sentId As Integer = Queue(NewCampaign(groupId, tag), groupId)
+        Exec("UPDATE tblCamSent SET Status = 2 WHERE SentId = @p0", sentId)
+        ' What the sender records when a message cannot be handed over.
+        Exec("EXEC Proc_SentErrAdd @SentId = @p0, @EmailId = @p1", sentId, ids(0))
+
+        Dim svc As New renviDor.qqMailSend
+        Invoke(svc, "OnStop")
+        svc.CheckRetryTask()
+
+        Assert.Contains("Hello Alice", WaitForMail("mail.test/alice", tag))
+        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM tblSentErr WHERE SentId = @p0 AND EmailId = @p1 AND isDone = 1", sentId, ids(0)))
+        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId))
+    End Sub
+
+    ' 21: with direct sending the message goes to the MX host of the recipient's domain (the name
+    ' server of the DnsMxServer setting); the relay named in the settings does not answer.
+    <Fact>
+    Public Sub DirectSendDeliversByMxRecord()
+        Settings("127.0.0.2", "", "", True, False)
+        Dim tag As String = NewTag()
+        Dim ids() As Integer = Nothing
+        Dim groupId As Integer = NewList(ids, "alice@mail.test")
+        Dim sentId As Integer = Queue(NewCampaign(groupId, tag), groupId)
+
+        Send(sentId)
+
+        Assert.Contains("Hello Alice", WaitForMail("mail.test/alice", tag))
+        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId))
+    End Sub
+
+    ' 22: multi-threaded sending hands each address to qqSmtpMulti on the thread pool, which records
+    ' its status itself.
+    <Fact>
+    Public Sub MultiThreadSendingDeliversAndRecordsStatus()
+        Settings("127.0.0.1", "", "", False, True)
+        Dim tag As String = NewTag()
+        Dim ids() As Integer = Nothing
+        Dim groupId As Integer = NewList(ids, "alice@mail.test", "bob@mail.test")
+        Dim sentId As Integer = Queue(NewCampaign(groupId, tag), groupId)
+
+        Send(sentId)
+
+        Assert.Contains("Hello Alice", WaitForMail("mail.test/alice", tag))
+        Assert.Contains("Hello Bob", WaitForMail("mail.test/bob", tag))
+        For i As Integer = 1 To 40
+            If Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId) = 2 Then Exit For
+            Threading.Thread.Sleep(250)
+        Next
+        Assert.Equal(2, Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId))
+    End Sub
+
+    ' 23: a relay login that the server refuses stops the run before any mail: the send goes back to
+    ' the queue and the error log says why.
+    <Fact>
+    Public Sub FailedSmtpLoginRollsBackTheSend()
+        Settings("127.0.0.1", "alice@mail.test", "wrong", False, False)
+        Dim tag As String = NewTag()
+        Dim ids() As Integer = Nothing
+        Dim groupId As Integer = NewList(ids, "alice@mail.test")
+        Dim sentId As Integer = Queue(NewCampaign(groupId, tag), groupId)
+        ' As Proc_SendingTaskList leaves a send it hands out.
+        Exec("UPDATE tblCamSent SET Status = 1 WHERE SentId = @p0", sentId)
+        Dim errors As Integer = Scalar("SELECT COUNT(*) FROM tblErrLog WHERE ErrDes LIKE 'SMTP server validation failure%'")
+
+        Send(sentId)
+
+        Assert.Equal(0, Scalar("SELECT Status FROM tblCamSent WHERE SentId = @p0", sentId))
+        Assert.Equal(0, Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId))
+        Assert.Equal(errors + 1, Scalar("SELECT COUNT(*) FROM tblErrLog WHERE ErrDes LIKE 'SMTP server validation failure%'"))
+        Threading.Thread.Sleep(1000)
+        Assert.Null(FindMail("mail.test/alice", tag))
+    End Sub
+
+    ' 26: one maintenance pass turns a due schedule into a send, records the bounce waiting in the
+    ' bounce mailbox as a return of the address that its bounce address names, and unsubscribes the
+    ' sender of a mail to the list's unsubscribe mailbox, answering with the list's responder text.
+    <Fact>
+    Public Sub MaintenancePassSchedulesReadsBouncesAndUnsubscribes()
+        Settings("127.0.0.1", "", "", False, False)
+        Dim tag As String = NewTag()
+        Dim ids() As Integer = Nothing
+        Dim groupId As Integer = NewList(ids, "alice@mail.test", "bob@mail.test", "dave@mail.test")
+        Exec("UPDATE tblGroup SET UseEmailUnSubscription = 1, PopServer = '127.0.0.1', PopUser = 'unsub@mail.test', PopPass = 'unsub', EmailUnSubScriptionResponder = @p1 WHERE GroupId = @p0", groupId, "You are off the list " & tag)
+        Dim camId As Integer = NewCampaign(groupId, tag)
+        Exec("EXEC Proc_ScheduleAdd @CamId = @p0, @SendDate = @p1, @GroupId = @p2, @IsSubCategory = 0, @CategoryWhere = ''", camId, Now.AddMinutes(-1), groupId)
+        ' The bounce mailbox holds only this test's bounce (a run stopped earlier may have left one).
+        For Each d As String In New String() {"new", "cur"}
+            If Directory.Exists(Path.Combine(Boxes, "bounce.test/bounce", d)) Then
+                For Each f As String In Directory.GetFiles(Path.Combine(Boxes, "bounce.test/bounce", d))
+                    File.Delete(f)
+                Next
+            End If
+        Next
+        Dim smtp As New Net.Mail.SmtpClient("127.0.0.1", 25)
+        smtp.Send("MAILER-DAEMON@smtp.test", "news-c" & camId & "-g" & groupId & "e-" & ids(2) & "@bounce.test", "Undelivered Mail Returned to Sender", "user unknown")
+        smtp.Send("bob@mail.test", "unsub@mail.test", "unsubscribe " & tag, "please remove me")
+        WaitForMail("bounce.test/bounce", "news-c" & camId & "-g")
+        WaitForMail("mail.test/unsub", "unsubscribe " & tag)
+
+        Dim task As New mailing.qqMaintenance
+        task.DoTask()
+
+        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM tblCamSent WHERE CamId = @p0 AND GroupId = @p1 AND Status = 0 AND TotalEmails = 3", camId, groupId))
+        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM tblReturn WHERE EmailId = @p0", ids(2)))
+        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM tblEmailGroupLink WHERE GroupId = @p0 AND EmailId = @p1 AND Unsubscribed = 1", groupId, ids(1)))
+        Assert.Contains("Subject: Re:unsubscribe " & tag, WaitForMail("mail.test/bob", "You are off the list " & tag))
+        ' Every message read is deleted.
+        Assert.Equal(0, Directory.GetFiles(Path.Combine(Boxes, "bounce.test/bounce/new")).Length + Directory.GetFiles(Path.Combine(Boxes, "bounce.test/bounce/cur")).Length)
+    End Sub
+
+    ' 25: Mono's installer host finds 003's ProjectInstaller in renviDor.exe and installs and uninstalls
+    ' the service with it.
+    <Fact>
+    Public Sub InstallUtilInstallsAndUninstallsQqMailSend()
+        Dim exe As String = GetType(renviDor.qqMailSend).Assembly.Location
+        For Each args As String In New String() {"", "/uninstall "}
+            ' Mono's installutil reads an argument that starts with "/" as an option, so the path is relative.
+            Dim p As Process = Process.Start(New ProcessStartInfo("mono", "/usr/lib/mono/4.5/installutil.exe " & args & Path.GetFileName(exe)) With {
+                .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True, .WorkingDirectory = Path.GetDirectoryName(exe)})
+            Dim output As String = p.StandardOutput.ReadToEnd() & p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            Assert.True(p.ExitCode = 0, output)
+            Assert.DoesNotContain("Can not create installer", output)
+        Next
+    End Sub
+
+    ' 27: 005's Installer1 tries to start both services; Mono cannot control services, so each
+    ' attempt ends in its message box (closed here as a user would), and the install still finishes.
+    <Fact>
+    Public Sub Installer1TriesToStartBothServices()
+        Dim boxes As New List(Of String)
+        Dim done As Boolean = False
+        Dim closer As New Threading.Thread(
+            Sub()
+                While Not done
+                    Try
+                        For Each f As Windows.Forms.Form In Windows.Forms.Application.OpenForms
+                            SyncLock boxes
+                                If Not boxes.Contains(f.GetHashCode().ToString) Then boxes.Add(f.GetHashCode().ToString)
+                            End SyncLock
+                            f.BeginInvoke(New Windows.Forms.MethodInvoker(AddressOf f.Close))
+                        Next
+                    Catch ex As InvalidOperationException
+                    End Try
+                    Threading.Thread.Sleep(200)
+                End While
+            End Sub)
+        closer.IsBackground = True
+        closer.Start()
+        Try
+            Dim installer As New RemoveTmp.Installer1
+            installer.Install(New Hashtable)
+        Finally
+            done = True
+        End Try
+        Assert.Equal(2, boxes.Count)
+    End Sub
+
+    ' ---- helpers: the settings page's procedure, lists, newsletters and sends made by their procedures ----
+
+    Private Sub Settings(ByVal server As String, ByVal user As String, ByVal pass As String, ByVal direct As Boolean, ByVal multi As Boolean)
+        Exec("EXEC Proc_SettingUpdate @SmtpServer = @p0, @smtpUser = @p1, @SmtpPass = @p2, @ApplicationUrl = 'http://127.0.0.1:8080/', " &
+             "@CatchAllDomain = '@bounce.test', @SoftReturn = 0, @PopServer = '127.0.0.1', @PopUser = 'bounce@bounce.test', @PopPass = 'bounce', " &
+             "@AutoBounced = 1, @DirectSend = @p3, @MultiThread = @p4", server, user, pass, direct, multi)
+    End Sub
+
+    Private Function NewList(ByRef ids() As Integer, ByVal ParamArray addresses() As String) As Integer
+        Dim owner As Integer = Scalar("SELECT UserId FROM tblUser WHERE UserName = 'admin'")
+        Exec("EXEC Proc_GroupAdd @GroupName = @p0, @GroupDescription = '', @OwnerId = @p1, @ReplyToEmail = '', @UseConfirmText = 0, " &
+             "@DoubleOptin = 0, @ConfirmText = '', @OptinRedirectUrl = '', @OptoutRedirectUrl = '', @UseEmailUnSubscription = 0, @PopServer = '', " &
+             "@PopUser = '', @PopPass = '', @EmailResponder = '', @AutoBounced = 1, @ConfirmTextSubject = '', @EmailFormat = 1, @DblOptinUrl = ''", NewTag(), owner)
+        Dim groupId As Integer = Scalar("SELECT MAX(GroupId) FROM tblGroup")
+        ReDim ids(addresses.Length - 1)
+        For i As Integer = 0 To addresses.Length - 1
+            Dim name As String = StrConv(addresses(i).Split("@"c)(0), VbStrConv.ProperCase)
+            Exec("DECLARE @id int; EXEC Proc_SubscriberAdd @GroupId = @p0, @isHtml = 1, @isConfirm = 1, @EmailAddress = @p1, @FirstName = @p2, " &
+                 "@LastName = '', @CategoryId = 0, @Sex = 2, @Company = '', @Address = '', @PostCode = '', @City = @p3, @Country = '', " &
+                 "@OtherInfo1 = '', @OtherInfo2 = '', @rEmailId = @id OUTPUT", groupId, addresses(i), name, If(name = "Alice", "Alicetown", "Bobville"))
+            ids(i) = Scalar("SELECT e.EmailId FROM tblEmailAddress e JOIN tblEmailGroupLink l ON l.EmailId = e.EmailId WHERE l.GroupId = @p0 AND e.EmailAddress = @p1", groupId, addresses(i))
+        Next
+        Return groupId
+    End Function
+
+    Private Function NewCampaign(ByVal groupId As Integer, ByVal tag As String) As Integer
+        Dim owner As Integer = Scalar("SELECT OwnerId FROM tblGroup WHERE GroupId = @p0", groupId)
+        Exec("EXEC Proc_CamAdd @GroupId = @p0, @OwnerId = @p1, @CamName = @p2, @Subject = @p3, @HtmlBody = @p4, @TextBody = '', @UseHtmlEditor = 0",
+             groupId, owner, tag, tag & " for ##FirstName##",
+             "<html><body><p>Hello ##FirstName## from ##City##</p><p><a href=""http://example.com/news"">more news</a></p></body></html>")
+        Return Scalar("SELECT MAX(CamId) FROM tblCampaign WHERE CamName = @p0", tag)
+    End Function
+
+    Private Function Queue(ByVal camId As Integer, ByVal groupId As Integer) As Integer
+        Exec("EXEC Proc_CamSendAdd @CamId = @p0, @GroupId = @p1, @IsSubCategory = 0, @CategoryWhere = ''", camId, groupId)
+        Return Scalar("SELECT MAX(SentId) FROM tblCamSent WHERE CamId = @p0", camId)
+    End Function
+
+    Private Shared Sub Send(ByVal sentId As Integer)
+        Dim s As New renviDor.qqSending
+        s.SentId = sentId
+        s.isRetry = False
+        s.SendCampaign()
+    End Sub
+
+    Private Shared Function NewTag() As String
+        Return "T" & Guid.NewGuid.ToString("N").Substring(0, 10)
+    End Function
+
+    Private Shared Sub Invoke(ByVal target As Object, ByVal method As String)
+        target.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, Nothing)
+    End Sub
+
+    ''' <summary>The first delivered mail of the mailbox (domain/user) holding the text, quoted-printable undone; Nothing if none.</summary>
+    Private Shared Function FindMail(ByVal box As String, ByVal text As String) As String
+        Dim dir As String = Path.Combine(Boxes, box)
+        If Not Directory.Exists(dir) Then Return Nothing
+        For Each f As String In Directory.GetFiles(dir, "*", SearchOption.AllDirectories)
+            If Path.GetFileName(Path.GetDirectoryName(f)) = "new" OrElse Path.GetFileName(Path.GetDirectoryName(f)) = "cur" Then
+                Dim mail As String = File.ReadAllText(f).Replace("=" & vbCrLf, "").Replace("=" & vbLf, "").Replace("=3D", "=")
+                If mail.Contains(text) Then Return mail
+            End If
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Function WaitForMail(ByVal box As String, ByVal text As String) As String
+        For i As Integer = 1 To 80
+            Dim mail As String = FindMail(box, text)
+            If mail IsNot Nothing Then Return mail
+            Threading.Thread.Sleep(250)
+        Next
+        Throw New Xunit.Sdk.XunitException("no mail with " & text & " in the mailbox " & box)
+    End Function
+
+    Private Function Command(ByVal cn As SqlConnection, ByVal sql As String, ByVal values() As Object) As SqlCommand
+        Dim cmd As New SqlCommand(sql, cn)
+        For i As Integer = 0 To values.Length - 1
+            cmd.Parameters.AddWithValue("@p" & i, values(i))
+        Next
+        Return cmd
+    End Function
+
+    Private Sub Exec(ByVal sql As String, ByVal ParamArray values() As Object)
+        Using cn As New SqlConnection(Con)
+            cn.Open()
+            Command(cn, sql, values).ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Private Function Scalar(ByVal sql As String, ByVal ParamArray values() As Object) As Integer
+        Using cn As New SqlConnection(Con)
+            cn.Open()
+            Return CInt(Command(cn, sql, values).ExecuteScalar())
+        End Using
+    End Function
+End Class

@@ -1,0 +1,372 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Net
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports System.Web
+Imports Xunit
+
+''' <summary>
+''' Jobs 2-7 (lists, import, export, sign-up form, public subscribe with double opt-in, subscribers)
+''' through the running site (scripts/web.sh, port WEB_PORT or 8080) as a browser uses it.
+''' </summary>
+Public Class WebListTests
+    Private ReadOnly Site As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("WEB_PORT"), "8080") & "/"
+    Private ReadOnly Jar As New CookieContainer
+    Private Html As String
+    Private Url As String
+    Private Disposition As String
+    Private Con As String
+
+    Public Sub New()
+        Con = TestDatabase.Install()
+    End Sub
+
+    ' 2: lists are added (confirm text, double opt-in, POP unsubscribe box checked live), sorted and
+    ' edited; at the free edition's two lists the add buttons are disabled and stay so on postbacks.
+    <Fact>
+    Public Sub ListsAreAddedSortedEditedAndLimitedByLicence()
+        Exec("UPDATE tblGroup SET isDel = 1")
+        SignIn()
+        Open("List.aspx")
+        Assert.EndsWith("/ListView.aspx", Url)
+        Open("ListAdd.aspx")
+        PostBack("GroupAdd", "add list")
+        Assert.Contains("list name can not be blank", Html)
+        PostBack("__EVENTTARGET", "UseConfirmText", "UseConfirmText", "on")
+        PostBack("__EVENTTARGET", "DoubleOptin", "DoubleOptin", "on")
+        PostBack("TxtName", "News", "TxtConfirmTextSubject", "Please confirm", "TxtConfirmText", "Welcome", "GroupAdd", "add list")
+        Assert.Contains("##ConfirmLink## needs to be placed within confirm text", Html)
+        PostBack("TxtConfirmText", "Welcome, please click ##ConfirmLink##", "GroupAdd", "add list")
+        Assert.EndsWith("/ListView.aspx", Url)
+
+        Open("ListAdd.aspx")
+        PostBack("__EVENTTARGET", "UseEmail", "UseEmail", "on")
+        PostBack("TxtName", "Offers", "TxtPopServer", "127.0.0.1", "TxtPopUser", "unsub@mail.test", "TxtPopPass", "wrong", "GroupAdd2", "add list")
+        Assert.Contains("pop account setting is not correct", Html)
+        PostBack("TxtPopPass", "unsub", "GroupAdd2", "add list")
+        Assert.EndsWith("/ListView.aspx", Url)
+        Assert.Matches(New Regex("News.*Offers", RegexOptions.Singleline), Html)
+        PostBack("__EVENTTARGET", SortLink("double opt-in"))
+        Assert.Matches(New Regex("Offers.*News", RegexOptions.Singleline), Html)
+
+        Open("ListAdd.aspx")
+        Assert.Contains("you have reached the max. lists allowed in your license", Html)
+        PostBack("__EVENTTARGET", "UseEmail", "UseEmail", "on")
+        Assert.Contains("disabled", Regex.Match(Html, "<input[^>]*id=""GroupAdd""[^>]*>").Value)
+        Assert.Contains("disabled", Regex.Match(Html, "<input[^>]*id=""GroupAdd2""[^>]*>").Value)
+
+        Open("ListEdit.aspx?id=" & CStr(Scalar("SELECT GroupGUID FROM tblGroup WHERE isDel = 0 AND GroupName = 'Offers'")))
+        Assert.Equal("unsub", Attr(Regex.Match(Html, "<input[^>]*name=""TxtPopPass""[^>]*>").Value, "value"))
+        PostBack("TxtDes", "monthly offers", "GroupUpdate", "save")
+        Assert.EndsWith("/ListView.aspx", Url)
+        Assert.Contains("monthly offers", Html)
+    End Sub
+
+    ' 3: a CSV file is uploaded into a list; its valid lines become subscribers, the bad line is
+    ' skipped, and the upload under qqimport is removed afterwards.
+    <Fact>
+    Public Sub CsvImportAddsValidLinesAndRemovesTheUpload()
+        Dim g As Integer = NewList(0, "")
+        SignIn()
+        Open("ListImport.aspx")
+        PostBack("DdList", Guid(g), "DdFormat", "csv", "enter", "next")
+        Assert.Contains("ListImportCsv.aspx?id=" & Guid(g), Url)
+        Upload("File1", "subscribers.csv", "ann@example.com" & vbCrLf & "this is not an address" & vbCrLf & "ben@example.com" & vbCrLf & "cid@example.com" & vbCrLf, "upload", "import")
+        Assert.EndsWith("/ListImportDone.aspx", Url)
+        Dim uploads As String = Path.Combine(Path.GetDirectoryName(GetType(WebListTests).Assembly.Location), "../../../../004_mailing/src/qqimport")
+        Assert.True(Directory.GetFiles(uploads, "subscribers.csv", SearchOption.AllDirectories).Length > 0)
+        Dim n As Integer
+        For i As Integer = 1 To 60
+            n = CInt(Scalar("SELECT COUNT(*) FROM vwEmailGroup WHERE GroupId = @p0", g))
+            If n = 3 AndAlso Directory.GetFiles(uploads, "subscribers.csv", SearchOption.AllDirectories).Length = 0 Then Exit For
+            Threading.Thread.Sleep(500)
+        Next
+        Assert.Equal(3, n)
+        Assert.Equal(0, Directory.GetFiles(uploads, "subscribers.csv", SearchOption.AllDirectories).Length)
+    End Sub
+
+    ' 4: the chosen list's members of the chosen kinds come back as outputexcel.xls.
+    <Fact>
+    Public Sub ExportSendsTheChosenMembersAsExcelFile()
+        Dim g As Integer = NewList(2, "")
+        Exec("UPDATE tblEmailGroupLink SET Unsubscribed = 1 WHERE GroupId = @p0 AND EmailId = (SELECT MIN(EmailId) FROM tblEmailGroupLink WHERE GroupId = @p0)", g)
+        Dim gone As String = CStr(Scalar("SELECT MIN(EmailAddress) FROM vwEmailGroup WHERE GroupId = @p0 AND Unsubscribed = 1", g))
+        Dim kept As String = CStr(Scalar("SELECT MIN(EmailAddress) FROM vwEmailGroup WHERE GroupId = @p0 AND Unsubscribed = 0", g))
+        SignIn()
+        Open("ListExport.aspx")
+        PostBack("DdList", Guid(g), "NormalUser", Nothing, "generate", "export")
+        Assert.Contains("please select at least one type of memeber to export", Html)
+        PostBack("NormalUser", "on", "generate", "export")
+        Assert.Equal("attachment; filename=outputexcel.xls", Disposition)
+        Assert.Contains("<td>" & kept & "</td>", Html)
+        Assert.DoesNotContain(gone, Html)
+        Open("ListExport.aspx")
+        PostBack("DdList", Guid(g), "NormalUser", Nothing, "UnSub", "on", "generate", "export")
+        Assert.Contains("<td>" & gone & "</td>", Html)
+        Assert.DoesNotContain(kept, Html)
+    End Sub
+
+    ' 5: the generated sign-up form posts the chosen fields to newssignup.aspx, which adds the
+    ' visitor to the list in the form's category.
+    <Fact>
+    Public Sub SignUpFormIsGeneratedAndAddsTheVisitor()
+        Dim g As Integer = NewList(0, "")
+        SignIn()
+        Open("ListSignUpForm.aspx")
+        PostBack("__EVENTTARGET", "CkSubCategory", "CkSubCategory", "on")
+        PostBack("DdList", Guid(g), "Fields", "FirstName", "Fields", "City", "TxtCategory", "7", "generate", "generate")
+        Dim code As String = Field("TxtCode")
+        Assert.Matches("<form method=""post"" action=""[^""]*/newssignup\.aspx"">", code)
+        Assert.Contains("name=""FirstName""", code)
+        Assert.DoesNotContain("name=""LastName""", code)
+        Assert.Contains("<input type=""hidden"" name=""Category"" value=""7"">", code)
+
+        ' posted as the visitor's browser sends it, to this site's newssignup.aspx
+        Html = code.Replace(Regex.Match(code, "http://[^""]*/newssignup\.aspx").Value, Site & "newssignup.aspx")
+        PostBack("EmailAddress", "dee@example.com", "FirstName", "Dee", "City", "Oslo")
+        Assert.EndsWith("/confirm.aspx", Url)
+        Assert.Equal(7, CInt(Scalar("SELECT CategoryId FROM vwEmailGroup WHERE GroupId = @p0 AND EmailAddress = 'dee@example.com' AND City = 'Oslo'", g)))
+    End Sub
+
+    ' 6: with double opt-in a visitor's sign-up waits until the link in the confirmation mail,
+    ' which arrives over SMTP and POP3, is followed; a bad address is not added.
+    <Fact>
+    Public Sub DoubleOptInMailConfirmsTheSubscription()
+        Dim subject As String = "Confirm " & System.Guid.NewGuid().ToString("N")
+        Dim g As Integer = NewList(0, subject)
+        Open("login.aspx")
+        Html = "<form method=""post"" action=""newssignup.aspx""><input type=""hidden"" name=""GroupGuid"" value=""" & Guid(g) & """></form>"
+        PostBack("EmailAddress", "not-an-address")
+        Assert.EndsWith("/confirm.aspx", Url)
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblEmailGroupLink WHERE GroupId = @p0", g)))
+        Html = "<form method=""post"" action=""newssignup.aspx""><input type=""hidden"" name=""GroupGuid"" value=""" & Guid(g) & """></form>"
+        PostBack("EmailAddress", "bob@mail.test", "FirstName", "Bob")
+        Assert.EndsWith("/confirm.aspx", Url)
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblEmailGroupLink WHERE GroupId = @p0 AND isConfirm = 0", g)))
+
+        Dim link As String = Nothing
+        For i As Integer = 1 To 40
+            link = ConfirmLinkInMail("bob@mail.test", "bob", subject)
+            If link IsNot Nothing Then Exit For
+            Threading.Thread.Sleep(500)
+        Next
+        Assert.NotNull(link)
+        Open(Site & Regex.Match(link, "NewsSignUpConfirm\.aspx\?.*").Value)
+        Assert.EndsWith("/confirm.aspx", Url)
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblEmailGroupLink WHERE GroupId = @p0 AND isConfirm = 1", g)))
+    End Sub
+
+    ' 7: subscribers are added, searched by address, name and category, edited, put on and taken
+    ' off another list, and removed.
+    <Fact>
+    Public Sub SubscribersAreAddedSearchedEditedAndRemoved()
+        Dim g As Integer = NewList(1, "")
+        Dim other As Integer = NewList(0, "")
+        SignIn()
+        Open("Member.aspx")
+        Assert.EndsWith("/MemberSearch.aspx", Url)
+        Open("MemberAdd.aspx")
+        PostBack("DdList", Guid(g), "TxtEmail", "eve@", "MemberAdd", "add")
+        Assert.Contains("not a valid email address", Html)
+        PostBack("TxtEmail", "eve@example.com", "TxtLastName", "Evans", "Sex", "IsFemale", "TxtCategory", "3", "MemberAdd2", "add")
+        Assert.EndsWith("/MemberAddDone.aspx", Url)
+
+        Open("MemberSearch.aspx")
+        PostBack("DdList", Guid(g), "DdSearchBy", "LastName", "TxtKeyword", "vans", "Search", "search")
+        Assert.Contains("eve@example.com", Html)
+        Assert.Contains("1 records found", Html)
+        Open("MemberSearch.aspx?g=" & Guid(g) & "&s=EmailAddress&p=1&k=example&c=3")
+        Assert.Contains("eve@example.com", Html)
+        Assert.Contains("1 records found", Html)
+        Open(Link("edit"))
+        Assert.Equal("Evans", Attr(Regex.Match(Html, "<input[^>]*name=""TxtLastName""[^>]*>").Value, "value"))
+        PostBack("TxtCity", "Bergen", "MemberUpdate", "save")
+        Assert.EndsWith("/MemberEditDone.aspx", Url)
+        Assert.Equal("Bergen", CStr(Scalar("SELECT City FROM tblEmailAddress WHERE EmailAddress = 'eve@example.com'")))
+
+        Open("MemberSearch.aspx?g=" & Guid(g) & "&s=EmailAddress&p=1&k=eve&c=all")
+        Open(Link("edit"))
+        PostBack("DdAvailable", Guid(other), "AddNew", "add")
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM vwEmailGroup WHERE GroupId = @p0 AND EmailAddress = 'eve@example.com'", other)))
+        Open(Link("remove from list", Guid(other)))
+        Assert.Contains("/MemberEdit.aspx?id=", Url)
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblEmailGroupLink l JOIN tblEmailAddress a ON a.EmailId = l.EmailId WHERE a.EmailAddress = 'eve@example.com'")))
+
+        Open("MemberSearch.aspx?g=" & Guid(g) & "&s=EmailAddress&p=1&k=eve&c=all")
+        Open(Link("remove"))
+        Assert.Contains("/MemberSearch.aspx?", Url)
+        Assert.Contains("0 records found", Html)
+    End Sub
+
+    ' ---- the browser: GET, post back the form the page rendered with some fields changed, upload ----
+
+    Private Sub Open(ByVal target As String, Optional ByVal body As Byte() = Nothing, Optional ByVal type As String = Nothing)
+        Dim req As HttpWebRequest = CType(WebRequest.Create(If(target.StartsWith("http"), target, Site & target)), HttpWebRequest)
+        req.CookieContainer = Jar
+        req.Timeout = 120000
+        If body IsNot Nothing Then
+            req.Method = "POST"
+            req.ContentType = type
+            Using s As Stream = req.GetRequestStream()
+                s.Write(body, 0, body.Length)
+            End Using
+        End If
+        Dim r As HttpWebResponse
+        Try
+            r = CType(req.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            Using sr As New StreamReader(ex.Response.GetResponseStream())
+                Throw New Exception(target & ": " & ex.Message & vbCrLf & Regex.Match(sr.ReadToEnd(), "<!--(.*?)-->|$", RegexOptions.Singleline).Groups(1).Value, ex)
+            End Using
+        End Try
+        Using sr As New StreamReader(r.GetResponseStream(), Encoding.UTF8)
+            Html = sr.ReadToEnd()
+        End Using
+        Url = r.ResponseUri.ToString()
+        Disposition = r.Headers("Content-Disposition")
+        r.Close()
+    End Sub
+
+    ''' <summary>The fields the browser would post for the page's form, the name/value pairs given
+    ''' replacing those of that name (Nothing drops it; a name given twice posts both).</summary>
+    Private Function Form(ByVal pairs() As String) As List(Of KeyValuePair(Of String, String))
+        Dim f As New List(Of KeyValuePair(Of String, String))
+        For Each m As Match In Regex.Matches(Html, "<input\b[^>]*>", RegexOptions.IgnoreCase)
+            Dim type As String = If(Attr(m.Value, "type"), "text").ToLower()
+            If type = "submit" OrElse type = "button" OrElse type = "file" Then Continue For
+            If (type = "checkbox" OrElse type = "radio") AndAlso Not Regex.IsMatch(m.Value, "\schecked\b", RegexOptions.IgnoreCase) Then Continue For
+            f.Add(New KeyValuePair(Of String, String)(Attr(m.Value, "name"), If(Attr(m.Value, "value"), If(type = "checkbox" OrElse type = "radio", "on", ""))))
+        Next
+        For Each m As Match In Regex.Matches(Html, "<textarea\b[^>]*>.*?</textarea>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            f.Add(New KeyValuePair(Of String, String)(Attr(m.Value, "name"), Field(Attr(m.Value, "name"))))
+        Next
+        For Each m As Match In Regex.Matches(Html, "<select\b[^>]*>.*?</select>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Dim opt As Match = Regex.Match(m.Value, "<option\b[^>]*\sselected\b[^>]*>", RegexOptions.IgnoreCase)
+            If Not opt.Success AndAlso Not m.Value.Contains("multiple") Then opt = Regex.Match(m.Value, "<option\b[^>]*>", RegexOptions.IgnoreCase)
+            If opt.Success Then f.Add(New KeyValuePair(Of String, String)(Attr(m.Value, "name"), Attr(opt.Value, "value")))
+        Next
+        For i As Integer = 0 To pairs.Length - 1 Step 2
+            Dim name As String = pairs(i)
+            If Array.IndexOf(pairs, name) = i Then f.RemoveAll(Function(p) p.Key = name)
+            If pairs(i + 1) IsNot Nothing Then f.Add(New KeyValuePair(Of String, String)(name, pairs(i + 1)))
+        Next
+        f.RemoveAll(Function(p) p.Key Is Nothing)
+        Return f
+    End Function
+
+    Private Function Action() As String
+        Dim a As String = HttpUtility.HtmlDecode(Attr(Regex.Match(Html, "<form\b[^>]*>", RegexOptions.IgnoreCase).Value, "action"))
+        Return New Uri(New Uri(Url), a).ToString()
+    End Function
+
+    Private Sub PostBack(ByVal ParamArray pairs() As String)
+        Dim sb As New StringBuilder
+        For Each p As KeyValuePair(Of String, String) In Form(pairs)
+            sb.Append(If(sb.Length = 0, "", "&")).Append(HttpUtility.UrlEncode(p.Key)).Append("=").Append(HttpUtility.UrlEncode(p.Value))
+        Next
+        Open(Action(), Encoding.UTF8.GetBytes(sb.ToString()), "application/x-www-form-urlencoded")
+    End Sub
+
+    ''' <summary>Posts the form as multipart/form-data with a file in the file input named field.</summary>
+    Private Sub Upload(ByVal field As String, ByVal fileName As String, ByVal content As String, ByVal ParamArray pairs() As String)
+        Dim boundary As String = "----" & System.Guid.NewGuid().ToString("N")
+        Dim sb As New StringBuilder
+        For Each p As KeyValuePair(Of String, String) In Form(pairs)
+            sb.Append("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & p.Key & """" & vbCrLf & vbCrLf & p.Value & vbCrLf)
+        Next
+        sb.Append("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & field & """; filename=""" & fileName & """" & vbCrLf)
+        sb.Append("Content-Type: text/csv" & vbCrLf & vbCrLf & content & vbCrLf & "--" & boundary & "--" & vbCrLf)
+        Open(Action(), Encoding.UTF8.GetBytes(sb.ToString()), "multipart/form-data; boundary=" & boundary)
+    End Sub
+
+    Private Shared Function Attr(ByVal tag As String, ByVal name As String) As String
+        Dim m As Match = Regex.Match(tag, "\s" & name & "\s*=\s*(?:""([^""]*)""|'([^']*)'|([^\s>""']+))", RegexOptions.IgnoreCase)
+        If Not m.Success Then Return Nothing
+        Return HttpUtility.HtmlDecode(m.Groups(1).Value & m.Groups(2).Value & m.Groups(3).Value)
+    End Function
+
+    ''' <summary>The text of the text area with this id.</summary>
+    Private Function Field(ByVal id As String) As String
+        Dim m As Match = Regex.Match(Html, "<textarea\b[^>]*\sname=""" & id & """[^>]*>(.*?)</textarea>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        Assert.True(m.Success, id & " not on the page " & Url)
+        Return HttpUtility.HtmlDecode(Regex.Replace(m.Groups(1).Value, "^\r?\n", ""))
+    End Function
+
+    ''' <summary>The address of the first link on the page with this text (and this in its address).</summary>
+    Private Function Link(ByVal text As String, Optional ByVal within As String = "") As String
+        Dim m As Match = Regex.Match(Html, "<a\b[^>]*\shref=""([^""]*" & within & "[^""]*)""[^>]*>" & text & "</a>")
+        Assert.True(m.Success, "no link " & text & " on " & Url)
+        Return New Uri(New Uri(Url), HttpUtility.HtmlDecode(m.Groups(1).Value)).ToString()
+    End Function
+
+    ''' <summary>The postback target of a grid's sort link in the header.</summary>
+    Private Function SortLink(ByVal text As String) As String
+        Return Regex.Match(HttpUtility.HtmlDecode(Html), "__doPostBack\('([^']*)',''\)"">" & text & "<").Groups(1).Value
+    End Function
+
+    Private Sub SignIn()
+        Open("login.aspx")
+        PostBack("txtUser", "admin", "txtPass", "admin", "Button1", "Sign in")
+        Assert.DoesNotContain("login.aspx", Url.ToLower())
+    End Sub
+
+    ''' <summary>The confirmation link in the mail with this subject in the mailbox, read with the
+    ''' web app's own POP3 client; the mail is deleted once read.</summary>
+    Private Shared Function ConfirmLinkInMail(ByVal user As String, ByVal pass As String, ByVal subject As String) As String
+        Dim pop As New mailing.qqPop
+        pop.PopServer = "127.0.0.1"
+        pop.PopUser = user
+        pop.PopPass = pass
+        pop.Login()
+        pop.GetStat()
+        Dim link As String = Nothing
+        For i As Integer = pop.MaxMsgNr To 1 Step -1
+            Dim m As mailing.MailMessage = pop.PraseMsg(i)
+            If m IsNot Nothing AndAlso m.Subject = subject Then
+                link = Regex.Match(m.RawContent, "http://\S*NewsSignUpConfirm\.aspx\?g=\d+&e=\S+").Value
+                pop.Del(i)
+                Exit For
+            End If
+        Next
+        pop.logout()
+        Return link
+    End Function
+
+    ' ---- the data a test starts from ----
+
+    ''' <summary>A list of the administrator's with n subscribers m(EmailId)@example.com whose
+    ''' sign-ups land on confirm.aspx; with a subject, it sends a double opt-in confirmation.</summary>
+    Private Function NewList(ByVal n As Integer, ByVal subject As String) As Integer
+        Dim name As String = "list " & System.Guid.NewGuid().ToString("N")
+        Exec("INSERT INTO tblGroup (GroupName, OwnerId, OptinRedirectUrl, DblOptinUrl, EmailFormat, UseConfirmText, DoubleOptin, ConfirmTextSubject, ConfirmText) " &
+             "VALUES (@p0, 1, @p1, @p1, 1, @p2, @p2, @p3, 'Please confirm: ##ConfirmLink##')", name, Site & "confirm.aspx", subject <> "", subject)
+        Dim g As Integer = CInt(Scalar("SELECT GroupId FROM tblGroup WHERE GroupName = @p0", name))
+        For i As Integer = 1 To n
+            Exec("INSERT INTO tblEmailAddress (OwnerId, EmailAddress) VALUES (1, @p0)", name & i)
+            Dim e As Integer = CInt(Scalar("SELECT EmailId FROM tblEmailAddress WHERE EmailAddress = @p0", name & i))
+            Exec("UPDATE tblEmailAddress SET EmailAddress = @p1 WHERE EmailId = @p0; INSERT INTO tblEmailGroupLink (EmailId, GroupId) VALUES (@p0, @p2)", e, "m" & e & "@example.com", g)
+        Next
+        Return g
+    End Function
+
+    Private Function Guid(ByVal g As Integer) As String
+        Return CStr(Scalar("SELECT GroupGUID FROM tblGroup WHERE GroupId = @p0", g))
+    End Function
+
+    Private Function Scalar(ByVal sql As String, ByVal ParamArray args() As Object) As Object
+        Using cn As New SqlConnection(Con)
+            cn.Open()
+            Dim cmd As New SqlCommand(sql, cn)
+            For i As Integer = 0 To args.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, args(i))
+            Next
+            Dim v As Object = cmd.ExecuteScalar()
+            Return If(TypeOf v Is System.Guid, v.ToString(), v)
+        End Using
+    End Function
+
+    Private Sub Exec(ByVal sql As String, ByVal ParamArray args() As Object)
+        Scalar(sql, args)
+    End Sub
+End Class

@@ -1,0 +1,334 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Net
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports System.Web
+Imports Xunit
+
+''' <summary>
+''' Jobs 8-12 and 31 through the running site (scripts/web.sh) as a browser uses it: signed in as
+''' admin, each page fetched over HTTP and its form posted back with the fields the page rendered.
+''' </summary>
+Public Class WebNewsletterTests
+    Private ReadOnly Site As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("WEB_PORT"), "8080") & "/"
+    Private ReadOnly Jar As New CookieContainer
+    Private Html As String
+    Private Url As String
+    Private Con As String
+
+    Public Sub New()
+        Con = TestDatabase.Install()
+    End Sub
+
+    ' 8: a newsletter is written (link check, "get text"), listed, previewed with a subscriber's fields and edited.
+    <Fact>
+    Public Sub NewsletterIsWrittenListedPreviewedAndEdited()
+        Dim g As Integer = NewList(2)
+        SignIn()
+        Open("NewsletterAdd.aspx")
+        Dim body As String = "<html><head><meta http-equiv=""Content-Type"" content=""text/html; charset=utf-8""></head><body><p>Dear ##FirstName##</p><a href=""news.html"">news</a></body></html>"
+        PostBack("TxtName", "Spring " & g, "DdList", Guid(g), "TxtSubject", "Spring news", "TxtHtmlBody", body, "CampaignAdd", "save")
+        Assert.Contains("invalid url: news.html", Html)
+        body = body.Replace("news.html", "http://example.com/news.html")
+        PostBack("TxtHtmlBody", body, "butGetText", "get text")
+        Assert.Contains("Dear ##FirstName##", Field("TxtTextBody"))
+        PostBack("CampaignAdd", "save")
+        Assert.EndsWith("/NewsletterView.aspx", Url)
+        Assert.Contains("Spring " & g, Html)
+        Dim cam As String = CStr(Scalar("SELECT CamGuid FROM tblCampaign WHERE GroupId = @p0", g))
+        Open("NewsletterPreview.aspx?id=" & cam)
+        Assert.Contains("<p>Dear First2</p>", Html)
+        Open("NewsletterEdit.aspx?id=" & cam)
+        ' Mono writes a server table row's indentation before a text area's text; in a browser the
+        ' page's script takes it off again, here the test does.
+        Assert.Equal(body, Field("TxtHtmlBody").TrimStart())
+        PostBack("TxtSubject", "Spring news 2", "CampaignUpdate", "update")
+        Assert.Equal("Spring news 2", CStr(Scalar("SELECT Subject FROM tblCampaign WHERE GroupId = @p0", g)))
+    End Sub
+
+    ' 31: 006's uEditor shows the HTML body in its text area (other browsers) or behind its
+    ' design frame (Internet Explorer) and hands the posted HTML back unchanged.
+    <Fact>
+    Public Sub EditorRendersAndRoundTripsHtml()
+        Dim g As Integer = NewList(1)
+        Dim body As String = "<html><head></head><body><b>Bold &amp; ""quoted""</b></body></html>"
+        SignIn()
+        Open("NewsletterAdd.aspx")
+        PostBack("TxtName", "Editor " & g, "DdList", Guid(g), "TxtSubject", "s", "TxtHtmlBody", body, "CkUseEditor", "on")
+        ' (The tab of Mono's indentation again, see above.)
+        Assert.Equal(body, Field("UEditor1").TrimStart())
+        PostBack("CampaignAdd", "save")
+        Assert.Equal(body, CStr(Scalar("SELECT HtmlBody FROM tblCampaign WHERE GroupId = @p0", g)).TrimStart())
+
+        UserAgent = "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.1)"
+        Open("NewsletterEdit.aspx?id=" & CStr(Scalar("SELECT CamGuid FROM tblCampaign WHERE GroupId = @p0", g)))
+        PostBack("CkUseEditor", "on")
+        Assert.Contains("<iframe id=""UEditor1_uEditor"" src=""uEditor/uEditor.htm""", Html)
+        ' The design frame's script posts the body behind a "1" (HTML view) or "2" (design view).
+        PostBack("UEditor1", "2" & body.Replace("Bold", "Bolder"), "CampaignUpdate", "update")
+        Assert.Equal(body.Replace("Bold", "Bolder"), CStr(Scalar("SELECT HtmlBody FROM tblCampaign WHERE GroupId = @p0", g)))
+    End Sub
+
+    ' 9: one newsletter sent now (a queued send for the service), one scheduled, shown with the clock and cancelled.
+    <Fact>
+    Public Sub NewsletterIsSentNowOrScheduledAndTheScheduleCancelled()
+        Dim g As Integer = NewList(3)
+        Dim cam As Integer = NewCampaign(g)
+        Dim camGuid As String = CStr(Scalar("SELECT CamGuid FROM tblCampaign WHERE CamId = @p0", cam))
+        SignIn()
+        Open("NewsletterSend.aspx?id=" & camGuid)
+        PostBack("enter", "next")
+        PostBack("enter", "next")
+        Assert.Contains("immediately", Html)
+        Assert.Equal("3", Field("LbEmailNr", "span"))
+        PostBack("enter", "send")
+        Assert.EndsWith("/NewsletterSendDone.aspx", Url)
+        Assert.Equal(3, CInt(Scalar("SELECT TotalEmails FROM tblCamSent WHERE CamId = @p0 AND Status = 0", cam)))
+
+        Open("NewsletterSend.aspx?id=" & camGuid)
+        PostBack("enter", "next")
+        PostBack("when", "rbSchedule", "__EVENTTARGET", "rbSchedule")
+        PostBack("TxtDate", Now.AddDays(2).ToString("yyyy/MM/dd"), "DdHour", "9", "enter", "next")
+        PostBack("enter", "send")
+        Assert.Equal(Now.AddDays(2).Date.AddHours(9), CDate(Scalar("SELECT SendDate FROM tblSchedule WHERE CamId = @p0 AND isDone = 0", cam)))
+        Open("NewsletterView.aspx")
+        Assert.Contains("img/clock.gif", Html)
+        Open("NewsletterScheduleDel.aspx?id=" & camGuid)
+        Assert.EndsWith("/NewsletterView.aspx", Url)
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblSchedule WHERE CamId = @p0", cam)))
+    End Sub
+
+    ' 9, the licence: the free edition sends to lists of at most 1,000 addresses; step 3 says so,
+    ' links to the licence page and offers no send button.
+    <Fact>
+    Public Sub FreeEditionDoesNotSendToAListOverItsCap()
+        Dim g As Integer = NewList(1)
+        Dim rows As New StringBuilder
+        For i As Integer = 1 To 1000
+            rows.Append(If(i = 1, "", ",")).Append("(1, 'cap").Append(i).Append("-").Append(g).Append("@example.com')")
+        Next
+        Exec("INSERT INTO tblEmailAddress (OwnerId, EmailAddress) VALUES " & rows.ToString())
+        Exec("INSERT INTO tblEmailGroupLink (EmailId, GroupId) SELECT EmailId, @p0 FROM tblEmailAddress WHERE EmailAddress LIKE @p1", g, "cap%-" & g & "@example.com")
+        Dim cam As Integer = NewCampaign(g)
+        SignIn()
+        Open("NewsletterSend.aspx?id=" & CStr(Scalar("SELECT CamGuid FROM tblCampaign WHERE CamId = @p0", cam)))
+        PostBack("enter", "next")
+        PostBack("enter", "next")
+        Assert.Equal("1001", Field("LbEmailNr", "span"))
+        Assert.Contains("max. 1000 emails", Html)
+        Assert.Contains("<a href=""SettingLicense.aspx"">", Html)
+        Assert.Matches("<input type=""submit"" name=""enter""[^>]*disabled", Html)
+    End Sub
+
+    ' 10: the open pixel, the tracked link and the opt-out link of a delivered mail, as 003 writes them.
+    <Fact>
+    Public Sub MailOpenClickAndOptOutAreRecorded()
+        Dim g As Integer = NewList(1)
+        Dim cam As Integer = NewCampaign(g)
+        Dim e As Integer = CInt(Scalar("SELECT MIN(EmailId) FROM tblEmailGroupLink WHERE GroupId = @p0", g))
+        Dim link As Integer = NewLink(cam, "http://example.com/offer.html")
+
+        Dim r As HttpWebResponse = Open("img.aspx?c=" & cam & "&e=" & e)
+        Assert.Equal("image/gif", r.ContentType)
+        Assert.StartsWith("GIF89a", Html)
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblOpen WHERE CamId = @p0 AND EmailId = @p1 AND OpenIp = '127.0.0.1'", cam, e)))
+
+        r = Open("mr.aspx?l=" & link & "&e=" & e, follow:=False)
+        Assert.Equal("http://example.com/offer.html", r.Headers("Location"))
+        Assert.Contains("ComeFrom=Newsletter." & cam, r.Headers("Set-Cookie"))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblClick WHERE LinkId = @p0 AND EmailId = @p1", link, e)))
+
+        r = Open("Optout.aspx?g=" & g & "&c=" & cam & "&e=" & renviDor.Encryption.Encrypt(e), follow:=False)
+        Assert.Equal("http://127.0.0.1/bye.html", r.Headers("Location"))
+        Assert.True(CBool(Scalar("SELECT Unsubscribed FROM tblEmailGroupLink WHERE GroupId = @p0 AND EmailId = @p1", g, e)))
+    End Sub
+
+    ' 11: a campaign's activity, clicks and opens, each down to the subscriber.
+    <Fact>
+    Public Sub CampaignReportsShowSendsOpensAndClicks()
+        Dim g As Integer = NewList(4)
+        Dim cam As Integer = NewCampaign(g)
+        Dim camGuid As String = CStr(Scalar("SELECT CamGuid FROM tblCampaign WHERE CamId = @p0", cam))
+        Dim e As Integer = CInt(Scalar("SELECT MIN(EmailId) FROM tblEmailGroupLink WHERE GroupId = @p0", g))
+        Dim link As Integer = NewLink(cam, "http://example.com/a.html")
+        Exec("EXEC Proc_CamSendAdd @p0, @p1, 0, 'all'", cam, g)
+        Exec("EXEC Proc_OpenAdd @p0, @p1, '10.0.0.1'; EXEC Proc_OpenAdd @p0, @p1, '10.0.0.1'", cam, e)
+        Exec("DECLARE @u varchar(500); EXEC Proc_ClickAdd @p1, @p0, @u OUTPUT", link, e)
+        SignIn()
+
+        Open("ReportActivity.aspx?id=" & camGuid)
+        Assert.Equal("4", Field("LbTotalEmail", "span"))
+        Assert.Equal("2", Field("HLOpen", "a"))
+        Assert.Equal("1", Field("HLOpenUnique", "a"))
+        Assert.Equal("1", Field("HLClick", "a"))
+        Assert.Contains("all", Field("dgSentLog", "table"))
+        Open("ReportClick.aspx?id=" & camGuid)
+        Dim linkGuid As String = CStr(Scalar("SELECT LinkGuid FROM tblLink WHERE LinkId = @p0", link))
+        Assert.Contains("http://example.com/a.html", Html)
+        Open("ReportClickDetail.aspx?id=" & linkGuid)
+        Assert.Contains("m" & e & "@example.com", Html)
+        Open("ReportOpen.aspx?id=" & camGuid)
+        Dim detail As Match = Regex.Match(Html, "href=""(ReportOpenDetail\.aspx\?[^""]+)""")
+        Assert.Contains(Now.ToString("yyyy-MM-dd"), detail.Value)
+        Open(HttpUtility.HtmlDecode(detail.Groups(1).Value))
+        Assert.Contains("m" & e & "@example.com", Html)
+        Assert.Contains("10.0.0.1", Html)
+    End Sub
+
+    ' 12: a list's subscriptions, unsubscriptions and bounces over dates, and its bounced addresses.
+    <Fact>
+    Public Sub ListReportsShowSubscriptionsAndBounces()
+        Dim g As Integer = NewList(3)
+        Dim first As Integer = CInt(Scalar("SELECT MIN(EmailId) FROM tblEmailGroupLink WHERE GroupId = @p0", g))
+        Exec("DECLARE @u varchar(300); EXEC Proc_UnSubscribe @p0, 0, @p1, @u OUTPUT", first, g)
+        Exec("EXEC Proc_HandleReturn @p0", first + 1)
+        SignIn()
+
+        Open("ReportSubscription.aspx")
+        PostBack("DdList", Guid(g), "Search", "view")
+        Assert.Equal(New String() {"3", "1", "1", "+ 1"}, New String() {Field("LbutSub", "a"), Field("LbutUnSub", "a"), Field("LbutBounce", "a"), Field("LbNetGain", "span")})
+        PostBack("__EVENTTARGET", "LbutUnSub")
+        Assert.Contains("m" & first & "@example.com", Field("dgDetail", "table"))
+
+        Open("ReportBounced.aspx")
+        PostBack("DdList", Guid(g), "Search", "view")
+        Assert.Equal("1", Field("LbBounced", "a"))
+        PostBack("__EVENTTARGET", "LbBounced")
+        Assert.Contains("m" & (first + 1) & "@example.com", Field("dgDetail", "table"))
+    End Sub
+
+    ' ---- the browser: GET, and post back the form the page rendered with some fields changed ----
+
+    Private UserAgent As String = "Mozilla/5.0 (X11; Linux x86_64; rv:115.0) Gecko/20100101 Firefox/115.0"
+
+    Private Function Open(ByVal path As String, Optional ByVal form As String = Nothing, Optional ByVal follow As Boolean = True) As HttpWebResponse
+        Dim req As HttpWebRequest = CType(WebRequest.Create(If(path.StartsWith("http"), path, Site & path)), HttpWebRequest)
+        req.CookieContainer = Jar
+        req.AllowAutoRedirect = follow
+        req.UserAgent = UserAgent
+        If form IsNot Nothing Then
+            req.Method = "POST"
+            req.ContentType = "application/x-www-form-urlencoded"
+            Dim b As Byte() = Encoding.UTF8.GetBytes(form)
+            Using s As Stream = req.GetRequestStream()
+                s.Write(b, 0, b.Length)
+            End Using
+        End If
+        Dim r As HttpWebResponse
+        Try
+            r = CType(req.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            Using sr As New StreamReader(ex.Response.GetResponseStream())
+                Throw New Exception(path & ": " & ex.Message & vbCrLf & sr.ReadToEnd(), ex)
+            End Using
+        End Try
+        Using sr As New StreamReader(r.GetResponseStream(), Encoding.UTF8)
+            Html = sr.ReadToEnd()
+        End Using
+        Url = r.ResponseUri.ToString()
+        r.Close()
+        Return r
+    End Function
+
+    ''' <summary>Posts the page's form back: what the browser would send, then the given name/value
+    ''' pairs (Nothing drops a field). Buttons are sent only when named.</summary>
+    Private Sub PostBack(ByVal ParamArray pairs() As String)
+        Dim f As New List(Of KeyValuePair(Of String, String))
+        For Each m As Match In Regex.Matches(Html, "<input\b[^>]*>", RegexOptions.IgnoreCase)
+            Dim type As String = Attr(m.Value, "type").ToLower()
+            If type = "submit" OrElse type = "button" OrElse type = "image" Then Continue For
+            If (type = "checkbox" OrElse type = "radio") AndAlso Not Regex.IsMatch(m.Value, "\schecked\b", RegexOptions.IgnoreCase) Then Continue For
+            Dim v As String = Attr(m.Value, "value")
+            If v Is Nothing AndAlso (type = "checkbox" OrElse type = "radio") Then v = "on"
+            f.Add(New KeyValuePair(Of String, String)(Attr(m.Value, "name"), If(v, "")))
+        Next
+        For Each m As Match In Regex.Matches(Html, "<textarea\b[^>]*>.*?</textarea>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            f.Add(New KeyValuePair(Of String, String)(Attr(m.Value, "name"), Field(Attr(m.Value, "name"))))
+        Next
+        For Each m As Match In Regex.Matches(Html, "<select\b[^>]*>.*?</select>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Dim opt As Match = Regex.Match(m.Value, "<option\b[^>]*\sselected\b[^>]*>", RegexOptions.IgnoreCase)
+            If Not opt.Success Then opt = Regex.Match(m.Value, "<option\b[^>]*>", RegexOptions.IgnoreCase)
+            If opt.Success Then f.Add(New KeyValuePair(Of String, String)(Attr(m.Value, "name"), Attr(opt.Value, "value")))
+        Next
+        For i As Integer = 0 To pairs.Length - 1 Step 2
+            Dim name As String = pairs(i)
+            f.RemoveAll(Function(p) p.Key = name)
+            If pairs(i + 1) IsNot Nothing Then f.Add(New KeyValuePair(Of String, String)(name, pairs(i + 1)))
+        Next
+        Dim sb As New StringBuilder
+        For Each p As KeyValuePair(Of String, String) In f
+            If p.Key Is Nothing Then Continue For
+            sb.Append(If(sb.Length = 0, "", "&")).Append(HttpUtility.UrlEncode(p.Key)).Append("=").Append(HttpUtility.UrlEncode(p.Value))
+        Next
+        Dim action As String = HttpUtility.HtmlDecode(Attr(Regex.Match(Html, "<form\b[^>]*>", RegexOptions.IgnoreCase).Value, "action"))
+        Open(New Uri(New Uri(Url), action).ToString(), sb.ToString())
+    End Sub
+
+    Private Shared Function Attr(ByVal tag As String, ByVal name As String) As String
+        Dim m As Match = Regex.Match(tag, "\s" & name & "\s*=\s*(?:""([^""]*)""|'([^']*)')", RegexOptions.IgnoreCase)
+        If Not m.Success Then Return If(name = "type", "text", Nothing)
+        Return HttpUtility.HtmlDecode(m.Groups(1).Value & m.Groups(2).Value)
+    End Function
+
+    ''' <summary>The shown content of the element with this id (a text area's text by default).</summary>
+    Private Function Field(ByVal id As String, Optional ByVal tag As String = "textarea") As String
+        Dim m As Match = Regex.Match(Html, "<" & tag & "\b[^>]*\s(?:id|name)=""" & id & """[^>]*>(.*?)</" & tag & ">", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        Assert.True(m.Success, id & " not on the page " & Url)
+        Dim v As String = m.Groups(1).Value
+        If tag = "textarea" Then v = Regex.Replace(v, "^\r?\n", "")
+        Return If(tag = "table", v, HttpUtility.HtmlDecode(v))
+    End Function
+
+    Private Sub SignIn()
+        Open("login.aspx")
+        PostBack("txtUser", "admin", "txtPass", "admin", "Button1", "Sign in")
+        Assert.DoesNotContain("login.aspx", Url.ToLower())
+    End Sub
+
+    ' ---- the data a test starts from ----
+
+    ''' <summary>A list of the administrator's with n confirmed subscribers m(EmailId)@example.com,
+    ''' FirstName First1..n; the opt-out goes to http://127.0.0.1/bye.html.</summary>
+    Private Function NewList(ByVal n As Integer) As Integer
+        Dim name As String = "list " & System.Guid.NewGuid().ToString("N")
+        Exec("INSERT INTO tblGroup (GroupName, OwnerId, OptoutRedirectUrl, EmailFormat) VALUES (@p0, 1, 'http://127.0.0.1/bye.html', 1)", name)
+        Dim g As Integer = CInt(Scalar("SELECT GroupId FROM tblGroup WHERE GroupName = @p0", name))
+        For i As Integer = 1 To n
+            Exec("INSERT INTO tblEmailAddress (OwnerId, EmailAddress, FirstName) VALUES (1, @p0, @p1)", name & i, "First" & i)
+            Dim e As Integer = CInt(Scalar("SELECT EmailId FROM tblEmailAddress WHERE EmailAddress = @p0", name & i))
+            Exec("UPDATE tblEmailAddress SET EmailAddress = @p1 WHERE EmailId = @p0; INSERT INTO tblEmailGroupLink (EmailId, GroupId) VALUES (@p0, @p2)", e, "m" & e & "@example.com", g)
+        Next
+        Return g
+    End Function
+
+    Private Function NewCampaign(ByVal g As Integer) As Integer
+        Exec("INSERT INTO tblCampaign (CamName, GroupId, OwnerId, Subject, HtmlBody, TextBody) VALUES (@p1, @p0, 1, 'news', '<html><body>news</body></html>', 'news text')", g, "newsletter " & g)
+        Return CInt(Scalar("SELECT CamId FROM tblCampaign WHERE GroupId = @p0", g))
+    End Function
+
+    ''' <summary>A tracked link as 003's sender adds it through Proc_LinkAdd.</summary>
+    Private Function NewLink(ByVal cam As Integer, ByVal target As String) As Integer
+        Return CInt(Scalar("DECLARE @l int; EXEC Proc_LinkAdd @p0, @p1, @p1, @l OUTPUT; SELECT @l", cam, target))
+    End Function
+
+    Private Function Guid(ByVal g As Integer) As String
+        Return CStr(Scalar("SELECT GroupGUID FROM tblGroup WHERE GroupId = @p0", g))
+    End Function
+
+    Private Function Scalar(ByVal sql As String, ByVal ParamArray args() As Object) As Object
+        Using cn As New SqlConnection(Con)
+            cn.Open()
+            Dim cmd As New SqlCommand(sql, cn)
+            For i As Integer = 0 To args.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, args(i))
+            Next
+            Dim v As Object = cmd.ExecuteScalar()
+            Return If(TypeOf v Is System.Guid, v.ToString(), v)
+        End Using
+    End Function
+
+    Private Sub Exec(ByVal sql As String, ByVal ParamArray args() As Object)
+        Scalar(sql, args)
+    End Sub
+End Class
