@@ -1,15 +1,15 @@
 #!/bin/bash
-# Starts or stops the web app 004: nginx on 127.0.0.1:$WEB_PORT (default 8080) in front of Debian's
+# Starts or stops the web app 004: nginx on 127.0.0.1:$WEB_PORT (default 80, where the code's own links expect the site) in front of Debian's
 # fastcgi-mono-server4 (on port WEB_PORT+1000), serving the site folder 004_mailing/src (build it first
 # with dotnet build; this builds nothing). Pids, logs and nginx's files go to $RUN_DIR/web-$WEB_PORT
 # (RUN_DIR defaults to run/), so copies on other ports can run side by side.
 # The code links to its pages in more than one case (Login.aspx, login.aspx); Linux is case-sensitive,
 # so nginx maps every request to the site's file of that name in any case (a map made at start).
-# usage: [WEB_PORT=8080] [RUN_DIR=run] bash scripts/web.sh start|stop
+# usage: [WEB_PORT=80] [RUN_DIR=run] bash scripts/web.sh start|stop
 set -eu
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
 SITE=$ROOT/004_mailing/src
-PORT=${WEB_PORT:-8080}
+PORT=${WEB_PORT:-80}
 FCGI=$((PORT + 1000))
 RUN=$(mkdir -p "${RUN_DIR:-$ROOT/run}" && cd "${RUN_DIR:-$ROOT/run}" && pwd)/web-$PORT
 

@@ -8,10 +8,10 @@ Imports Xunit
 
 ''' <summary>
 ''' Jobs 2-7 (lists, import, export, sign-up form, public subscribe with double opt-in, subscribers)
-''' through the running site (scripts/web.sh, port WEB_PORT or 8080) as a browser uses it.
+''' through the running site (scripts/web.sh, port WEB_PORT or 80) as a browser uses it.
 ''' </summary>
 Public Class WebListTests
-    Private ReadOnly Site As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("WEB_PORT"), "8080") & "/"
+    Private ReadOnly Site As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("WEB_PORT"), "80") & "/"
     Private ReadOnly Jar As New CookieContainer
     Private Html As String
     Private Url As String

@@ -11,7 +11,7 @@ Imports Xunit
 ''' admin, each page fetched over HTTP and its form posted back with the fields the page rendered.
 ''' </summary>
 Public Class WebNewsletterTests
-    Private ReadOnly Site As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("WEB_PORT"), "8080") & "/"
+    Private ReadOnly Site As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("WEB_PORT"), "80") & "/"
     Private ReadOnly Jar As New CookieContainer
     Private Html As String
     Private Url As String

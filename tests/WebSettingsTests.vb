@@ -7,7 +7,7 @@ Imports Xunit
 
 ''' <summary>
 ''' The web app's sign-in and settings jobs, through the running site (scripts/web.sh, port WEB_PORT or
-''' 8080) over HTTP, as a browser does them.
+''' 80) over HTTP, as a browser does them.
 ''' </summary>
 Public Class WebSettingsTests
 
@@ -44,7 +44,7 @@ Public Class WebSettingsTests
     Public Sub GlobalSettingsAreCheckedLiveAndSaved()
         Dim b As Browser = Browser.SignIn("admin", "admin")
         b.Open("SettingGlobal.aspx")
-        b.Submit("Update1", "TxtSmtpServer=127.0.0.1", "TxtSmtpUser=alice@mail.test", "TxtSmtpPass=wrong", "TxtApplicationUrl=http://127.0.0.1:8080/")
+        b.Submit("Update1", "TxtSmtpServer=127.0.0.1", "TxtSmtpUser=alice@mail.test", "TxtSmtpPass=wrong", "TxtApplicationUrl=http://127.0.0.1/")
         Assert.Contains("smtp setting is not correct, Login failed", b.Html)
         b.Submit("Update1", "TxtSmtpPass=alice", "CkMultiThreads=on")
         Assert.Contains("record has been updated on:", b.Html)
@@ -56,7 +56,7 @@ Public Class WebSettingsTests
         b.Submit("Update1", "TxtPopPass=bounce")
         Assert.Contains("record has been updated on:", b.Html)
         b.Open("SettingGlobal.aspx")
-        Assert.Equal("http://127.0.0.1:8080/", b.Field("TxtApplicationUrl"))
+        Assert.Equal("http://127.0.0.1/", b.Field("TxtApplicationUrl"))
         Assert.Equal("bounce@bounce.test", b.Field("TxtPopUser"))
         Assert.Equal("on", b.Field("CkMultiThreads"))
         Assert.Null(b.Field("CkDirectSend"))
@@ -133,7 +133,7 @@ Public Class WebSettingsTests
 
     ''' <summary>A browser of the site: one cookie jar, the last page, and its form filled in as shown.</summary>
     Private Class Browser
-        Private Shared ReadOnly Site As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("WEB_PORT"), "8080") & "/"
+        Private Shared ReadOnly Site As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("WEB_PORT"), "80") & "/"
         Private ReadOnly m_Cookies As New CookieContainer
         Public Url As String
         Public Html As String

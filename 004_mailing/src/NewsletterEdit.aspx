@@ -2,7 +2,10 @@
 <%@ Register TagPrefix="uc1" TagName="header" Src="header.ascx" %>
 <%@ Register TagPrefix="zen" Namespace="ZENTEFEN.Controls.Web" Assembly="ZENTEFENControlsWeb" %>
 <html>
-<head><title>edit newsletter</title><link rel="stylesheet" href="style.css"></head>
+<head><title>edit newsletter</title><link rel="stylesheet" href="style.css">
+<%-- the editor gives other browsers a text area of Height rows (265 by default) --%>
+<style type="text/css">textarea#UEditor1 { height: 300px; }</style>
+</head>
 <body>
 <form id="Form1" method="post" runat="server">
 <uc1:header id="Header1" runat="server" TagId="3" SubTagId="31"/>
