@@ -8,7 +8,7 @@
 #   dovecot   POP3 on 127.0.0.1:110 over the same mailboxes; the logins of postfix's AUTH as well.
 #   dnsmasq   DNS on 127.0.0.1:10053 (the DnsMxServer setting): MX of mail.test and bounce.test is localhost.
 # Mailboxes (login / password):  alice@mail.test / alice   bob@mail.test / bob   unsub@mail.test / unsub
-#                                bounce@bounce.test / bounce (catch-all of bounce.test)
+#                                offers@mail.test / offers   bounce@bounce.test / bounce (catch-all of bounce.test)
 # usage: bash scripts/mail.sh start|stop
 set -eu
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
@@ -16,7 +16,7 @@ RUN=$ROOT/run/mail
 PF=$RUN/postfix
 DC=$RUN/dovecot
 BOXES=$RUN/mailboxes
-USERS="alice@mail.test:alice bob@mail.test:bob unsub@mail.test:unsub bounce@bounce.test:bounce"
+USERS="alice@mail.test:alice bob@mail.test:bob unsub@mail.test:unsub offers@mail.test:offers bounce@bounce.test:bounce"
 
 alive() { [ -f "$1" ] && kill -0 "$(cat "$1")" 2>/dev/null; }
 port_open() { (exec 3<>/dev/tcp/127.0.0.1/$1) 2>/dev/null; }

@@ -214,6 +214,8 @@ Public Class ServiceTests
     End Sub
 
     ' ---- helpers: the settings page's procedure, lists, newsletters and sends made by their procedures ----
+    ' (An address is one row per owner, which another test may have added with other fields: NewList
+    ' adds with Proc_SubscriberAddUpdate, the add that replaces an existing address's fields.)
 
     Private Sub Settings(ByVal server As String, ByVal user As String, ByVal pass As String, ByVal direct As Boolean, ByVal multi As Boolean)
         Exec("EXEC Proc_SettingUpdate @SmtpServer = @p0, @smtpUser = @p1, @SmtpPass = @p2, @ApplicationUrl = 'http://127.0.0.1:8080/', " &
@@ -230,7 +232,7 @@ Public Class ServiceTests
         ReDim ids(addresses.Length - 1)
         For i As Integer = 0 To addresses.Length - 1
             Dim name As String = StrConv(addresses(i).Split("@"c)(0), VbStrConv.ProperCase)
-            Exec("DECLARE @id int; EXEC Proc_SubscriberAdd @GroupId = @p0, @isHtml = 1, @isConfirm = 1, @EmailAddress = @p1, @FirstName = @p2, " &
+            Exec("DECLARE @id int; EXEC Proc_SubscriberAddUpdate @GroupId = @p0, @isHtml = 1, @isConfirm = 1, @EmailAddress = @p1, @FirstName = @p2, " &
                  "@LastName = '', @CategoryId = 0, @Sex = 2, @Company = '', @Address = '', @PostCode = '', @City = @p3, @Country = '', " &
                  "@OtherInfo1 = '', @OtherInfo2 = '', @rEmailId = @id OUTPUT", groupId, addresses(i), name, If(name = "Alice", "Alicetown", "Bobville"))
             ids(i) = Scalar("SELECT e.EmailId FROM tblEmailAddress e JOIN tblEmailGroupLink l ON l.EmailId = e.EmailId WHERE l.GroupId = @p0 AND e.EmailAddress = @p1", groupId, addresses(i))

@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports System.Web
 Imports Xunit
 
 ''' <summary>
@@ -42,9 +41,10 @@ Public Class WebListTests
 
         Open("ListAdd.aspx")
         PostBack("__EVENTTARGET", "UseEmail", "UseEmail", "on")
-        PostBack("TxtName", "Offers", "TxtPopServer", "127.0.0.1", "TxtPopUser", "unsub@mail.test", "TxtPopPass", "wrong", "GroupAdd2", "add list")
+        ' (a mailbox of its own: the maintenance pass reads every list's unsubscribe mailbox, first list first)
+        PostBack("TxtName", "Offers", "TxtPopServer", "127.0.0.1", "TxtPopUser", "offers@mail.test", "TxtPopPass", "wrong", "GroupAdd2", "add list")
         Assert.Contains("pop account setting is not correct", Html)
-        PostBack("TxtPopPass", "unsub", "GroupAdd2", "add list")
+        PostBack("TxtPopPass", "offers", "GroupAdd2", "add list")
         Assert.EndsWith("/ListView.aspx", Url)
         Assert.Matches(New Regex("News.*Offers", RegexOptions.Singleline), Html)
         PostBack("__EVENTTARGET", SortLink("double opt-in"))
@@ -57,7 +57,7 @@ Public Class WebListTests
         Assert.Contains("disabled", Regex.Match(Html, "<input[^>]*id=""GroupAdd2""[^>]*>").Value)
 
         Open("ListEdit.aspx?id=" & CStr(Scalar("SELECT GroupGUID FROM tblGroup WHERE isDel = 0 AND GroupName = 'Offers'")))
-        Assert.Equal("unsub", Attr(Regex.Match(Html, "<input[^>]*name=""TxtPopPass""[^>]*>").Value, "value"))
+        Assert.Equal("offers", Attr(Regex.Match(Html, "<input[^>]*name=""TxtPopPass""[^>]*>").Value, "value"))
         PostBack("TxtDes", "monthly offers", "GroupUpdate", "save")
         Assert.EndsWith("/ListView.aspx", Url)
         Assert.Contains("monthly offers", Html)
@@ -133,6 +133,8 @@ Public Class WebListTests
     ' which arrives over SMTP and POP3, is followed; a bad address is not added.
     <Fact>
     Public Sub DoubleOptInMailConfirmsTheSubscription()
+        ' the confirmation goes out through the SMTP server of the global settings, which other tests change
+        Exec("UPDATE enumSetting SET SmtpServer = @p0, SmtpUser = @p1, SmtpPass = @p1", "127.0.0.1", "")
         Dim subject As String = "Confirm " & System.Guid.NewGuid().ToString("N")
         Dim g As Integer = NewList(0, subject)
         Open("login.aspx")
@@ -256,14 +258,16 @@ Public Class WebListTests
     End Function
 
     Private Function Action() As String
-        Dim a As String = HttpUtility.HtmlDecode(Attr(Regex.Match(Html, "<form\b[^>]*>", RegexOptions.IgnoreCase).Value, "action"))
+        Dim a As String = WebUtility.HtmlDecode(Attr(Regex.Match(Html, "<form\b[^>]*>", RegexOptions.IgnoreCase).Value, "action"))
         Return New Uri(New Uri(Url), a).ToString()
     End Function
 
+    ' WebUtility, not System.Web's HttpUtility: on Mono that one puts the web configuration in place of
+    ' this process's App.config, whose DnsMxServer the service code run by other tests reads.
     Private Sub PostBack(ByVal ParamArray pairs() As String)
         Dim sb As New StringBuilder
         For Each p As KeyValuePair(Of String, String) In Form(pairs)
-            sb.Append(If(sb.Length = 0, "", "&")).Append(HttpUtility.UrlEncode(p.Key)).Append("=").Append(HttpUtility.UrlEncode(p.Value))
+            sb.Append(If(sb.Length = 0, "", "&")).Append(WebUtility.UrlEncode(p.Key)).Append("=").Append(WebUtility.UrlEncode(p.Value))
         Next
         Open(Action(), Encoding.UTF8.GetBytes(sb.ToString()), "application/x-www-form-urlencoded")
     End Sub
@@ -283,26 +287,26 @@ Public Class WebListTests
     Private Shared Function Attr(ByVal tag As String, ByVal name As String) As String
         Dim m As Match = Regex.Match(tag, "\s" & name & "\s*=\s*(?:""([^""]*)""|'([^']*)'|([^\s>""']+))", RegexOptions.IgnoreCase)
         If Not m.Success Then Return Nothing
-        Return HttpUtility.HtmlDecode(m.Groups(1).Value & m.Groups(2).Value & m.Groups(3).Value)
+        Return WebUtility.HtmlDecode(m.Groups(1).Value & m.Groups(2).Value & m.Groups(3).Value)
     End Function
 
     ''' <summary>The text of the text area with this id.</summary>
     Private Function Field(ByVal id As String) As String
         Dim m As Match = Regex.Match(Html, "<textarea\b[^>]*\sname=""" & id & """[^>]*>(.*?)</textarea>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         Assert.True(m.Success, id & " not on the page " & Url)
-        Return HttpUtility.HtmlDecode(Regex.Replace(m.Groups(1).Value, "^\r?\n", ""))
+        Return WebUtility.HtmlDecode(Regex.Replace(m.Groups(1).Value, "^\r?\n", ""))
     End Function
 
     ''' <summary>The address of the first link on the page with this text (and this in its address).</summary>
     Private Function Link(ByVal text As String, Optional ByVal within As String = "") As String
         Dim m As Match = Regex.Match(Html, "<a\b[^>]*\shref=""([^""]*" & within & "[^""]*)""[^>]*>" & text & "</a>")
         Assert.True(m.Success, "no link " & text & " on " & Url)
-        Return New Uri(New Uri(Url), HttpUtility.HtmlDecode(m.Groups(1).Value)).ToString()
+        Return New Uri(New Uri(Url), WebUtility.HtmlDecode(m.Groups(1).Value)).ToString()
     End Function
 
     ''' <summary>The postback target of a grid's sort link in the header.</summary>
     Private Function SortLink(ByVal text As String) As String
-        Return Regex.Match(HttpUtility.HtmlDecode(Html), "__doPostBack\('([^']*)',''\)"">" & text & "<").Groups(1).Value
+        Return Regex.Match(WebUtility.HtmlDecode(Html), "__doPostBack\('([^']*)',''\)"">" & text & "<").Groups(1).Value
     End Function
 
     Private Sub SignIn()

@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports System.Web
 Imports Xunit
 
 ''' <summary>
@@ -171,7 +170,7 @@ Public Class WebNewsletterTests
         Open("ReportOpen.aspx?id=" & camGuid)
         Dim detail As Match = Regex.Match(Html, "href=""(ReportOpenDetail\.aspx\?[^""]+)""")
         Assert.Contains(Now.ToString("yyyy-MM-dd"), detail.Value)
-        Open(HttpUtility.HtmlDecode(detail.Groups(1).Value))
+        Open(WebUtility.HtmlDecode(detail.Groups(1).Value))
         Assert.Contains("m" & e & "@example.com", Html)
         Assert.Contains("10.0.0.1", Html)
     End Sub
@@ -182,6 +181,8 @@ Public Class WebNewsletterTests
         Dim g As Integer = NewList(3)
         Dim first As Integer = CInt(Scalar("SELECT MIN(EmailId) FROM tblEmailGroupLink WHERE GroupId = @p0", g))
         Exec("DECLARE @u varchar(300); EXEC Proc_UnSubscribe @p0, 0, @p1, @u OUTPUT", first, g)
+        ' one return marks an address bounced only with the global soft return setting at 0, which other tests change
+        Exec("UPDATE enumSetting SET SoftReturn = @p0", 0)
         Exec("EXEC Proc_HandleReturn @p0", first + 1)
         SignIn()
 
@@ -231,6 +232,8 @@ Public Class WebNewsletterTests
         Return r
     End Function
 
+    ' WebUtility, not System.Web's HttpUtility: on Mono that one puts the web configuration in place of
+    ' this process's App.config, whose DnsMxServer the service code run by other tests reads.
     ''' <summary>Posts the page's form back: what the browser would send, then the given name/value
     ''' pairs (Nothing drops a field). Buttons are sent only when named.</summary>
     Private Sub PostBack(ByVal ParamArray pairs() As String)
@@ -259,16 +262,16 @@ Public Class WebNewsletterTests
         Dim sb As New StringBuilder
         For Each p As KeyValuePair(Of String, String) In f
             If p.Key Is Nothing Then Continue For
-            sb.Append(If(sb.Length = 0, "", "&")).Append(HttpUtility.UrlEncode(p.Key)).Append("=").Append(HttpUtility.UrlEncode(p.Value))
+            sb.Append(If(sb.Length = 0, "", "&")).Append(WebUtility.UrlEncode(p.Key)).Append("=").Append(WebUtility.UrlEncode(p.Value))
         Next
-        Dim action As String = HttpUtility.HtmlDecode(Attr(Regex.Match(Html, "<form\b[^>]*>", RegexOptions.IgnoreCase).Value, "action"))
+        Dim action As String = WebUtility.HtmlDecode(Attr(Regex.Match(Html, "<form\b[^>]*>", RegexOptions.IgnoreCase).Value, "action"))
         Open(New Uri(New Uri(Url), action).ToString(), sb.ToString())
     End Sub
 
     Private Shared Function Attr(ByVal tag As String, ByVal name As String) As String
         Dim m As Match = Regex.Match(tag, "\s" & name & "\s*=\s*(?:""([^""]*)""|'([^']*)')", RegexOptions.IgnoreCase)
         If Not m.Success Then Return If(name = "type", "text", Nothing)
-        Return HttpUtility.HtmlDecode(m.Groups(1).Value & m.Groups(2).Value)
+        Return WebUtility.HtmlDecode(m.Groups(1).Value & m.Groups(2).Value)
     End Function
 
     ''' <summary>The shown content of the element with this id (a text area's text by default).</summary>
@@ -277,7 +280,7 @@ Public Class WebNewsletterTests
         Assert.True(m.Success, id & " not on the page " & Url)
         Dim v As String = m.Groups(1).Value
         If tag = "textarea" Then v = Regex.Replace(v, "^\r?\n", "")
-        Return If(tag = "table", v, HttpUtility.HtmlDecode(v))
+        Return If(tag = "table", v, WebUtility.HtmlDecode(v))
     End Function
 
     Private Sub SignIn()

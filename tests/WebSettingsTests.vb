@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports System.Web
 Imports Xunit
 
 ''' <summary>
@@ -44,7 +43,8 @@ Public Class WebSettingsTests
     Public Sub GlobalSettingsAreCheckedLiveAndSaved()
         Dim b As Browser = Browser.SignIn("admin", "admin")
         b.Open("SettingGlobal.aspx")
-        b.Submit("Update1", "TxtSmtpServer=127.0.0.1", "TxtSmtpUser=alice@mail.test", "TxtSmtpPass=wrong", "TxtApplicationUrl=http://127.0.0.1/")
+        ' starts with direct sending and auto bounce off, whatever other tests left in the settings
+        b.Submit("Update1", "TxtSmtpServer=127.0.0.1", "TxtSmtpUser=alice@mail.test", "TxtSmtpPass=wrong", "TxtApplicationUrl=http://127.0.0.1/", "CkDirectSend", "CkAutoBounced")
         Assert.Contains("smtp setting is not correct, Login failed", b.Html)
         b.Submit("Update1", "TxtSmtpPass=alice", "CkMultiThreads=on")
         Assert.Contains("record has been updated on:", b.Html)
@@ -169,6 +169,8 @@ Public Class WebSettingsTests
             Post(Nothing, control, changes)
         End Sub
 
+        ' WebUtility, not System.Web's HttpUtility: on Mono that one puts the web configuration in place of
+        ' this process's App.config, whose DnsMxServer the service code run by other tests reads.
         Private Sub Post(ByVal button As String, ByVal eventTarget As String, ByVal changes() As String)
             Dim f As Specialized.NameValueCollection = Fields()
             f("__EVENTTARGET") = eventTarget
@@ -180,10 +182,10 @@ Public Class WebSettingsTests
             Dim body As New StringBuilder
             For Each k As String In f.AllKeys
                 For Each v As String In f.GetValues(k)
-                    body.Append(HttpUtility.UrlEncode(k)).Append("="c).Append(HttpUtility.UrlEncode(v)).Append("&"c)
+                    body.Append(WebUtility.UrlEncode(k)).Append("="c).Append(WebUtility.UrlEncode(v)).Append("&"c)
                 Next
             Next
-            Dim action As String = HttpUtility.HtmlDecode(Regex.Match(Html, "<form[^>]*action=""([^""]*)""").Groups(1).Value)
+            Dim action As String = WebUtility.HtmlDecode(Regex.Match(Html, "<form[^>]*action=""([^""]*)""").Groups(1).Value)
             Send(New Uri(New Uri(Url), action).ToString(), body.ToString())
         End Sub
 
@@ -205,13 +207,13 @@ Public Class WebSettingsTests
                 End If
             Next
             For Each m As Match In Regex.Matches(Html, "<textarea\b([^>]*)>(.*?)</textarea>", RegexOptions.Singleline)
-                f(Attr(m.Groups(1).Value, "name")) = HttpUtility.HtmlDecode(m.Groups(2).Value.TrimStart(ControlChars.Cr, ControlChars.Lf))
+                f(Attr(m.Groups(1).Value, "name")) = WebUtility.HtmlDecode(m.Groups(2).Value.TrimStart(ControlChars.Cr, ControlChars.Lf))
             Next
             Return f
         End Function
 
         Private Shared Function Attr(ByVal tag As String, ByVal name As String) As String
-            Return HttpUtility.HtmlDecode(Regex.Match(tag, "\b" & name & "=""([^""]*)""", RegexOptions.IgnoreCase).Groups(1).Value)
+            Return WebUtility.HtmlDecode(Regex.Match(tag, "\b" & name & "=""([^""]*)""", RegexOptions.IgnoreCase).Groups(1).Value)
         End Function
 
         Private Sub Send(ByVal target As String, ByVal body As String)
