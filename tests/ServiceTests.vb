@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Reflection
 Imports Xunit
@@ -11,13 +10,11 @@ Imports Xunit
 ''' </summary>
 Public Class ServiceTests
 
-    ' Installed on first use, before the services' modules read the registry.
-    Private ReadOnly Property Con As String
-        Get
-            Return TestDatabase.Install()
-        End Get
-    End Property
     Private Shared ReadOnly Boxes As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(ServiceTests).Assembly.Location), "../../../../run/mail/mailboxes"))
+    ' What a test sends: its tag (the newsletter's name, in its subject), the list, the ids of the list's
+    ' addresses, the newsletter and its queued send.
+    Private ReadOnly tag As String = NewTag()
+    Private ids() As Integer, groupId, camId, sentId As Integer
 
     ' 19 + 24: a due send goes out through the relay (after the login check) to each address of the
     ' list with its fields merged, tracking links, the open image, a text part and the bounce address;
@@ -25,11 +22,7 @@ Public Class ServiceTests
     <Fact>
     Public Sub CheckTaskSendsDueCampaignAndRecordsRefusedAddressAsReturn()
         Settings("127.0.0.1", "alice@mail.test", "alice", False, False)
-        Dim tag As String = NewTag()
-        Dim ids() As Integer = Nothing
-        Dim groupId As Integer = NewList(ids, "alice@mail.test", "bob@mail.test", "nobody@mail.test")
-        Dim camId As Integer = NewCampaign(groupId, tag)
-        Dim sentId As Integer = Queue(camId, groupId)
+        NewSend("alice@mail.test", "bob@mail.test", "nobody@mail.test")
 
         Dim svc As New renviDor.qqMailSend
         Invoke(svc, "OnStop")
@@ -43,19 +36,16 @@ Public Class ServiceTests
         Assert.Contains("http://127.0.0.1:8080/img.aspx?c=" & camId & "&e=" & ids(0), mail)
         Assert.Contains("Content-type: text/plain; charset=us-ascii", mail)
         Assert.Contains("Hello Bob from Bobville", WaitForMail("mail.test/bob", tag))
-        Assert.Equal(2, Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId))
-        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM tblReturn WHERE EmailId = @p0 AND CamId = @p1", ids(2), camId))
-        Assert.Equal(2, Scalar("SELECT Status FROM tblCamSent WHERE SentId = @p0", sentId))
+        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId)))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblReturn WHERE EmailId = @p0 AND CamId = @p1", ids(2), camId)))
+        Assert.Equal(2, CInt(Scalar("SELECT Status FROM tblCamSent WHERE SentId = @p0", sentId)))
     End Sub
 
     ' 20: an address whose sending failed is sent again by the retry pass and marked done.
     <Fact>
     Public Sub CheckRetryTaskResendsFailedAddress()
         Settings("127.0.0.1", "", "", False, False)
-        Dim tag As String = NewTag()
-        Dim ids() As Integer = Nothing
-        Dim groupId As Integer = NewList(ids, "alice@mail.test")
-        Dim sentId As Integer = Queue(NewCampaign(groupId, tag), groupId)
+        NewSend("alice@mail.test")
         Exec("UPDATE tblCamSent SET Status = 2 WHERE SentId = @p0", sentId)
         ' What the sender records when a message cannot be handed over.
         Exec("EXEC Proc_SentErrAdd @SentId = @p0, @EmailId = @p1", sentId, ids(0))
@@ -65,8 +55,8 @@ Public Class ServiceTests
         svc.CheckRetryTask()
 
         Assert.Contains("Hello Alice", WaitForMail("mail.test/alice", tag))
-        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM tblSentErr WHERE SentId = @p0 AND EmailId = @p1 AND isDone = 1", sentId, ids(0)))
-        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblSentErr WHERE SentId = @p0 AND EmailId = @p1 AND isDone = 1", sentId, ids(0))))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId)))
     End Sub
 
     ' 21: with direct sending the message goes to the MX host of the recipient's domain (the name
@@ -74,15 +64,12 @@ Public Class ServiceTests
     <Fact>
     Public Sub DirectSendDeliversByMxRecord()
         Settings("127.0.0.2", "", "", True, False)
-        Dim tag As String = NewTag()
-        Dim ids() As Integer = Nothing
-        Dim groupId As Integer = NewList(ids, "alice@mail.test")
-        Dim sentId As Integer = Queue(NewCampaign(groupId, tag), groupId)
+        NewSend("alice@mail.test")
 
         Send(sentId)
 
         Assert.Contains("Hello Alice", WaitForMail("mail.test/alice", tag))
-        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId)))
     End Sub
 
     ' 22: multi-threaded sending hands each address to qqSmtpMulti on the thread pool, which records
@@ -90,20 +77,17 @@ Public Class ServiceTests
     <Fact>
     Public Sub MultiThreadSendingDeliversAndRecordsStatus()
         Settings("127.0.0.1", "", "", False, True)
-        Dim tag As String = NewTag()
-        Dim ids() As Integer = Nothing
-        Dim groupId As Integer = NewList(ids, "alice@mail.test", "bob@mail.test")
-        Dim sentId As Integer = Queue(NewCampaign(groupId, tag), groupId)
+        NewSend("alice@mail.test", "bob@mail.test")
 
         Send(sentId)
 
         Assert.Contains("Hello Alice", WaitForMail("mail.test/alice", tag))
         Assert.Contains("Hello Bob", WaitForMail("mail.test/bob", tag))
         For i As Integer = 1 To 40
-            If Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId) = 2 Then Exit For
+            If CInt(Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId)) = 2 Then Exit For
             Threading.Thread.Sleep(250)
         Next
-        Assert.Equal(2, Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId))
+        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId)))
     End Sub
 
     ' 23: a relay login that the server refuses stops the run before any mail: the send goes back to
@@ -111,19 +95,16 @@ Public Class ServiceTests
     <Fact>
     Public Sub FailedSmtpLoginRollsBackTheSend()
         Settings("127.0.0.1", "alice@mail.test", "wrong", False, False)
-        Dim tag As String = NewTag()
-        Dim ids() As Integer = Nothing
-        Dim groupId As Integer = NewList(ids, "alice@mail.test")
-        Dim sentId As Integer = Queue(NewCampaign(groupId, tag), groupId)
+        NewSend("alice@mail.test")
         ' As Proc_SendingTaskList leaves a send it hands out.
         Exec("UPDATE tblCamSent SET Status = 1 WHERE SentId = @p0", sentId)
-        Dim errors As Integer = Scalar("SELECT COUNT(*) FROM tblErrLog WHERE ErrDes LIKE 'SMTP server validation failure%'")
+        Dim errors As Integer = CInt(Scalar("SELECT COUNT(*) FROM tblErrLog WHERE ErrDes LIKE 'SMTP server validation failure%'"))
 
         Send(sentId)
 
-        Assert.Equal(0, Scalar("SELECT Status FROM tblCamSent WHERE SentId = @p0", sentId))
-        Assert.Equal(0, Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId))
-        Assert.Equal(errors + 1, Scalar("SELECT COUNT(*) FROM tblErrLog WHERE ErrDes LIKE 'SMTP server validation failure%'"))
+        Assert.Equal(0, CInt(Scalar("SELECT Status FROM tblCamSent WHERE SentId = @p0", sentId)))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId)))
+        Assert.Equal(errors + 1, CInt(Scalar("SELECT COUNT(*) FROM tblErrLog WHERE ErrDes LIKE 'SMTP server validation failure%'")))
         Threading.Thread.Sleep(1000)
         Assert.Null(FindMail("mail.test/alice", tag))
     End Sub
@@ -134,11 +115,9 @@ Public Class ServiceTests
     <Fact>
     Public Sub MaintenancePassSchedulesReadsBouncesAndUnsubscribes()
         Settings("127.0.0.1", "", "", False, False)
-        Dim tag As String = NewTag()
-        Dim ids() As Integer = Nothing
-        Dim groupId As Integer = NewList(ids, "alice@mail.test", "bob@mail.test", "dave@mail.test")
+        NewList("alice@mail.test", "bob@mail.test", "dave@mail.test")
         Exec("UPDATE tblGroup SET UseEmailUnSubscription = 1, PopServer = '127.0.0.1', PopUser = 'unsub@mail.test', PopPass = 'unsub', EmailUnSubScriptionResponder = @p1 WHERE GroupId = @p0", groupId, "You are off the list " & tag)
-        Dim camId As Integer = NewCampaign(groupId, tag)
+        camId = NewCampaign(groupId, tag)
         Exec("EXEC Proc_ScheduleAdd @CamId = @p0, @SendDate = @p1, @GroupId = @p2, @IsSubCategory = 0, @CategoryWhere = ''", camId, Now.AddMinutes(-1), groupId)
         ' The bounce mailbox holds only this test's bounce (a run stopped earlier may have left one).
         For Each d As String In New String() {"new", "cur"}
@@ -157,9 +136,9 @@ Public Class ServiceTests
         Dim task As New mailing.qqMaintenance
         task.DoTask()
 
-        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM tblCamSent WHERE CamId = @p0 AND GroupId = @p1 AND Status = 0 AND TotalEmails = 3", camId, groupId))
-        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM tblReturn WHERE EmailId = @p0", ids(2)))
-        Assert.Equal(1, Scalar("SELECT COUNT(*) FROM tblEmailGroupLink WHERE GroupId = @p0 AND EmailId = @p1 AND Unsubscribed = 1", groupId, ids(1)))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblCamSent WHERE CamId = @p0 AND GroupId = @p1 AND Status = 0 AND TotalEmails = 3", camId, groupId)))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblReturn WHERE EmailId = @p0", ids(2))))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblEmailGroupLink WHERE GroupId = @p0 AND EmailId = @p1 AND Unsubscribed = 1", groupId, ids(1))))
         Assert.Contains("Subject: Re:unsubscribe " & tag, WaitForMail("mail.test/bob", "You are off the list " & tag))
         ' Every message read is deleted.
         Assert.Equal(0, Directory.GetFiles(Path.Combine(Boxes, "bounce.test/bounce/new")).Length + Directory.GetFiles(Path.Combine(Boxes, "bounce.test/bounce/cur")).Length)
@@ -223,35 +202,37 @@ Public Class ServiceTests
              "@AutoBounced = 1, @DirectSend = @p3, @MultiThread = @p4", server, user, pass, direct, multi)
     End Sub
 
-    Private Function NewList(ByRef ids() As Integer, ByVal ParamArray addresses() As String) As Integer
-        Dim owner As Integer = Scalar("SELECT UserId FROM tblUser WHERE UserName = 'admin'")
+    Private Sub NewList(ByVal ParamArray addresses() As String)
+        Dim owner As Integer = CInt(Scalar("SELECT UserId FROM tblUser WHERE UserName = 'admin'"))
         Exec("EXEC Proc_GroupAdd @GroupName = @p0, @GroupDescription = '', @OwnerId = @p1, @ReplyToEmail = '', @UseConfirmText = 0, " &
              "@DoubleOptin = 0, @ConfirmText = '', @OptinRedirectUrl = '', @OptoutRedirectUrl = '', @UseEmailUnSubscription = 0, @PopServer = '', " &
              "@PopUser = '', @PopPass = '', @EmailResponder = '', @AutoBounced = 1, @ConfirmTextSubject = '', @EmailFormat = 1, @DblOptinUrl = ''", NewTag(), owner)
-        Dim groupId As Integer = Scalar("SELECT MAX(GroupId) FROM tblGroup")
+        groupId = CInt(Scalar("SELECT MAX(GroupId) FROM tblGroup"))
         ReDim ids(addresses.Length - 1)
         For i As Integer = 0 To addresses.Length - 1
             Dim name As String = StrConv(addresses(i).Split("@"c)(0), VbStrConv.ProperCase)
             Exec("DECLARE @id int; EXEC Proc_SubscriberAddUpdate @GroupId = @p0, @isHtml = 1, @isConfirm = 1, @EmailAddress = @p1, @FirstName = @p2, " &
                  "@LastName = '', @CategoryId = 0, @Sex = 2, @Company = '', @Address = '', @PostCode = '', @City = @p3, @Country = '', " &
                  "@OtherInfo1 = '', @OtherInfo2 = '', @rEmailId = @id OUTPUT", groupId, addresses(i), name, If(name = "Alice", "Alicetown", "Bobville"))
-            ids(i) = Scalar("SELECT e.EmailId FROM tblEmailAddress e JOIN tblEmailGroupLink l ON l.EmailId = e.EmailId WHERE l.GroupId = @p0 AND e.EmailAddress = @p1", groupId, addresses(i))
+            ids(i) = CInt(Scalar("SELECT e.EmailId FROM tblEmailAddress e JOIN tblEmailGroupLink l ON l.EmailId = e.EmailId WHERE l.GroupId = @p0 AND e.EmailAddress = @p1", groupId, addresses(i)))
         Next
-        Return groupId
-    End Function
+    End Sub
 
     Private Function NewCampaign(ByVal groupId As Integer, ByVal tag As String) As Integer
-        Dim owner As Integer = Scalar("SELECT OwnerId FROM tblGroup WHERE GroupId = @p0", groupId)
+        Dim owner As Integer = CInt(Scalar("SELECT OwnerId FROM tblGroup WHERE GroupId = @p0", groupId))
         Exec("EXEC Proc_CamAdd @GroupId = @p0, @OwnerId = @p1, @CamName = @p2, @Subject = @p3, @HtmlBody = @p4, @TextBody = '', @UseHtmlEditor = 0",
              groupId, owner, tag, tag & " for ##FirstName##",
              "<html><body><p>Hello ##FirstName## from ##City##</p><p><a href=""http://example.com/news"">more news</a></p></body></html>")
-        Return Scalar("SELECT MAX(CamId) FROM tblCampaign WHERE CamName = @p0", tag)
+        Return CInt(Scalar("SELECT MAX(CamId) FROM tblCampaign WHERE CamName = @p0", tag))
     End Function
 
-    Private Function Queue(ByVal camId As Integer, ByVal groupId As Integer) As Integer
+    ''' <summary>A newsletter with the test's tag to a new list of these addresses, queued for sending.</summary>
+    Private Sub NewSend(ByVal ParamArray addresses() As String)
+        NewList(addresses)
+        camId = NewCampaign(groupId, tag)
         Exec("EXEC Proc_CamSendAdd @CamId = @p0, @GroupId = @p1, @IsSubCategory = 0, @CategoryWhere = ''", camId, groupId)
-        Return Scalar("SELECT MAX(SentId) FROM tblCamSent WHERE CamId = @p0", camId)
-    End Function
+        sentId = CInt(Scalar("SELECT MAX(SentId) FROM tblCamSent WHERE CamId = @p0", camId))
+    End Sub
 
     Private Shared Sub Send(ByVal sentId As Integer)
         Dim s As New renviDor.qqSending
@@ -261,7 +242,7 @@ Public Class ServiceTests
     End Sub
 
     Private Shared Function NewTag() As String
-        Return "T" & Guid.NewGuid.ToString("N").Substring(0, 10)
+        Return "T" & System.Guid.NewGuid.ToString("N").Substring(0, 10)
     End Function
 
     Private Shared Sub Invoke(ByVal target As Object, ByVal method As String)
@@ -288,27 +269,5 @@ Public Class ServiceTests
             Threading.Thread.Sleep(250)
         Next
         Throw New Xunit.Sdk.XunitException("no mail with " & text & " in the mailbox " & box)
-    End Function
-
-    Private Function Command(ByVal cn As SqlConnection, ByVal sql As String, ByVal values() As Object) As SqlCommand
-        Dim cmd As New SqlCommand(sql, cn)
-        For i As Integer = 0 To values.Length - 1
-            cmd.Parameters.AddWithValue("@p" & i, values(i))
-        Next
-        Return cmd
-    End Function
-
-    Private Sub Exec(ByVal sql As String, ByVal ParamArray values() As Object)
-        Using cn As New SqlConnection(Con)
-            cn.Open()
-            Command(cn, sql, values).ExecuteNonQuery()
-        End Using
-    End Sub
-
-    Private Function Scalar(ByVal sql As String, ByVal ParamArray values() As Object) As Integer
-        Using cn As New SqlConnection(Con)
-            cn.Open()
-            Return CInt(Command(cn, sql, values).ExecuteScalar())
-        End Using
     End Function
 End Class

@@ -32,4 +32,21 @@ Public Module TestDatabase
         m_Con = db
         Return m_Con
     End Function
+
+    ''' <summary>The first value the SQL returns (a uniqueidentifier as text); @p0, @p1, ... are the args.</summary>
+    Public Function Scalar(ByVal sql As String, ByVal ParamArray args() As Object) As Object
+        Using cn As New SqlConnection(Install())
+            cn.Open()
+            Dim cmd As New SqlCommand(sql, cn)
+            For i As Integer = 0 To args.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, args(i))
+            Next
+            Dim v As Object = cmd.ExecuteScalar()
+            Return If(TypeOf v Is System.Guid, v.ToString(), v)
+        End Using
+    End Function
+
+    Public Sub Exec(ByVal sql As String, ByVal ParamArray args() As Object)
+        Scalar(sql, args)
+    End Sub
 End Module

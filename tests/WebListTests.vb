@@ -1,7 +1,4 @@
-Imports System.Data.SqlClient
 Imports System.IO
-Imports System.Net
-Imports System.Text
 Imports System.Text.RegularExpressions
 Imports Xunit
 
@@ -10,16 +7,7 @@ Imports Xunit
 ''' through the running site (scripts/web.sh, port WEB_PORT or 80) as a browser uses it.
 ''' </summary>
 Public Class WebListTests
-    Private ReadOnly Site As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("WEB_PORT"), "80") & "/"
-    Private ReadOnly Jar As New CookieContainer
-    Private Html As String
-    Private Url As String
-    Private Disposition As String
-    Private Con As String
-
-    Public Sub New()
-        Con = TestDatabase.Install()
-    End Sub
+    Inherits Browser
 
     ' 2: lists are added (confirm text, double opt-in, POP unsubscribe box checked live), sorted and
     ' edited; at the free edition's two lists the add buttons are disabled and stay so on postbacks.
@@ -201,120 +189,6 @@ Public Class WebListTests
         Assert.Contains("0 records found", Html)
     End Sub
 
-    ' ---- the browser: GET, post back the form the page rendered with some fields changed, upload ----
-
-    Private Sub Open(ByVal target As String, Optional ByVal body As Byte() = Nothing, Optional ByVal type As String = Nothing)
-        Dim req As HttpWebRequest = CType(WebRequest.Create(If(target.StartsWith("http"), target, Site & target)), HttpWebRequest)
-        req.CookieContainer = Jar
-        req.Timeout = 120000
-        If body IsNot Nothing Then
-            req.Method = "POST"
-            req.ContentType = type
-            Using s As Stream = req.GetRequestStream()
-                s.Write(body, 0, body.Length)
-            End Using
-        End If
-        Dim r As HttpWebResponse
-        Try
-            r = CType(req.GetResponse(), HttpWebResponse)
-        Catch ex As WebException When ex.Response IsNot Nothing
-            Using sr As New StreamReader(ex.Response.GetResponseStream())
-                Throw New Exception(target & ": " & ex.Message & vbCrLf & Regex.Match(sr.ReadToEnd(), "<!--(.*?)-->|$", RegexOptions.Singleline).Groups(1).Value, ex)
-            End Using
-        End Try
-        Using sr As New StreamReader(r.GetResponseStream(), Encoding.UTF8)
-            Html = sr.ReadToEnd()
-        End Using
-        Url = r.ResponseUri.ToString()
-        Disposition = r.Headers("Content-Disposition")
-        r.Close()
-    End Sub
-
-    ''' <summary>The fields the browser would post for the page's form, the name/value pairs given
-    ''' replacing those of that name (Nothing drops it; a name given twice posts both).</summary>
-    Private Function Form(ByVal pairs() As String) As List(Of KeyValuePair(Of String, String))
-        Dim f As New List(Of KeyValuePair(Of String, String))
-        For Each m As Match In Regex.Matches(Html, "<input\b[^>]*>", RegexOptions.IgnoreCase)
-            Dim type As String = If(Attr(m.Value, "type"), "text").ToLower()
-            If type = "submit" OrElse type = "button" OrElse type = "file" Then Continue For
-            If (type = "checkbox" OrElse type = "radio") AndAlso Not Regex.IsMatch(m.Value, "\schecked\b", RegexOptions.IgnoreCase) Then Continue For
-            f.Add(New KeyValuePair(Of String, String)(Attr(m.Value, "name"), If(Attr(m.Value, "value"), If(type = "checkbox" OrElse type = "radio", "on", ""))))
-        Next
-        For Each m As Match In Regex.Matches(Html, "<textarea\b[^>]*>.*?</textarea>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            f.Add(New KeyValuePair(Of String, String)(Attr(m.Value, "name"), Field(Attr(m.Value, "name"))))
-        Next
-        For Each m As Match In Regex.Matches(Html, "<select\b[^>]*>.*?</select>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            Dim opt As Match = Regex.Match(m.Value, "<option\b[^>]*\sselected\b[^>]*>", RegexOptions.IgnoreCase)
-            If Not opt.Success AndAlso Not m.Value.Contains("multiple") Then opt = Regex.Match(m.Value, "<option\b[^>]*>", RegexOptions.IgnoreCase)
-            If opt.Success Then f.Add(New KeyValuePair(Of String, String)(Attr(m.Value, "name"), Attr(opt.Value, "value")))
-        Next
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            Dim name As String = pairs(i)
-            If Array.IndexOf(pairs, name) = i Then f.RemoveAll(Function(p) p.Key = name)
-            If pairs(i + 1) IsNot Nothing Then f.Add(New KeyValuePair(Of String, String)(name, pairs(i + 1)))
-        Next
-        f.RemoveAll(Function(p) p.Key Is Nothing)
-        Return f
-    End Function
-
-    Private Function Action() As String
-        Dim a As String = WebUtility.HtmlDecode(Attr(Regex.Match(Html, "<form\b[^>]*>", RegexOptions.IgnoreCase).Value, "action"))
-        Return New Uri(New Uri(Url), a).ToString()
-    End Function
-
-    ' WebUtility, not System.Web's HttpUtility: on Mono that one puts the web configuration in place of
-    ' this process's App.config, whose DnsMxServer the service code run by other tests reads.
-    Private Sub PostBack(ByVal ParamArray pairs() As String)
-        Dim sb As New StringBuilder
-        For Each p As KeyValuePair(Of String, String) In Form(pairs)
-            sb.Append(If(sb.Length = 0, "", "&")).Append(WebUtility.UrlEncode(p.Key)).Append("=").Append(WebUtility.UrlEncode(p.Value))
-        Next
-        Open(Action(), Encoding.UTF8.GetBytes(sb.ToString()), "application/x-www-form-urlencoded")
-    End Sub
-
-    ''' <summary>Posts the form as multipart/form-data with a file in the file input named field.</summary>
-    Private Sub Upload(ByVal field As String, ByVal fileName As String, ByVal content As String, ByVal ParamArray pairs() As String)
-        Dim boundary As String = "----" & System.Guid.NewGuid().ToString("N")
-        Dim sb As New StringBuilder
-        For Each p As KeyValuePair(Of String, String) In Form(pairs)
-            sb.Append("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & p.Key & """" & vbCrLf & vbCrLf & p.Value & vbCrLf)
-        Next
-        sb.Append("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & field & """; filename=""" & fileName & """" & vbCrLf)
-        sb.Append("Content-Type: text/csv" & vbCrLf & vbCrLf & content & vbCrLf & "--" & boundary & "--" & vbCrLf)
-        Open(Action(), Encoding.UTF8.GetBytes(sb.ToString()), "multipart/form-data; boundary=" & boundary)
-    End Sub
-
-    Private Shared Function Attr(ByVal tag As String, ByVal name As String) As String
-        Dim m As Match = Regex.Match(tag, "\s" & name & "\s*=\s*(?:""([^""]*)""|'([^']*)'|([^\s>""']+))", RegexOptions.IgnoreCase)
-        If Not m.Success Then Return Nothing
-        Return WebUtility.HtmlDecode(m.Groups(1).Value & m.Groups(2).Value & m.Groups(3).Value)
-    End Function
-
-    ''' <summary>The text of the text area with this id.</summary>
-    Private Function Field(ByVal id As String) As String
-        Dim m As Match = Regex.Match(Html, "<textarea\b[^>]*\sname=""" & id & """[^>]*>(.*?)</textarea>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        Assert.True(m.Success, id & " not on the page " & Url)
-        Return WebUtility.HtmlDecode(Regex.Replace(m.Groups(1).Value, "^\r?\n", ""))
-    End Function
-
-    ''' <summary>The address of the first link on the page with this text (and this in its address).</summary>
-    Private Function Link(ByVal text As String, Optional ByVal within As String = "") As String
-        Dim m As Match = Regex.Match(Html, "<a\b[^>]*\shref=""([^""]*" & within & "[^""]*)""[^>]*>" & text & "</a>")
-        Assert.True(m.Success, "no link " & text & " on " & Url)
-        Return New Uri(New Uri(Url), WebUtility.HtmlDecode(m.Groups(1).Value)).ToString()
-    End Function
-
-    ''' <summary>The postback target of a grid's sort link in the header.</summary>
-    Private Function SortLink(ByVal text As String) As String
-        Return Regex.Match(WebUtility.HtmlDecode(Html), "__doPostBack\('([^']*)',''\)"">" & text & "<").Groups(1).Value
-    End Function
-
-    Private Sub SignIn()
-        Open("login.aspx")
-        PostBack("txtUser", "admin", "txtPass", "admin", "Button1", "Sign in")
-        Assert.DoesNotContain("login.aspx", Url.ToLower())
-    End Sub
-
     ''' <summary>The confirmation link in the mail with this subject in the mailbox, read with the
     ''' web app's own POP3 client; the mail is deleted once read.</summary>
     Private Shared Function ConfirmLinkInMail(ByVal user As String, ByVal pass As String, ByVal subject As String) As String
@@ -336,41 +210,4 @@ Public Class WebListTests
         pop.logout()
         Return link
     End Function
-
-    ' ---- the data a test starts from ----
-
-    ''' <summary>A list of the administrator's with n subscribers m(EmailId)@example.com whose
-    ''' sign-ups land on confirm.aspx; with a subject, it sends a double opt-in confirmation.</summary>
-    Private Function NewList(ByVal n As Integer, ByVal subject As String) As Integer
-        Dim name As String = "list " & System.Guid.NewGuid().ToString("N")
-        Exec("INSERT INTO tblGroup (GroupName, OwnerId, OptinRedirectUrl, DblOptinUrl, EmailFormat, UseConfirmText, DoubleOptin, ConfirmTextSubject, ConfirmText) " &
-             "VALUES (@p0, 1, @p1, @p1, 1, @p2, @p2, @p3, 'Please confirm: ##ConfirmLink##')", name, Site & "confirm.aspx", subject <> "", subject)
-        Dim g As Integer = CInt(Scalar("SELECT GroupId FROM tblGroup WHERE GroupName = @p0", name))
-        For i As Integer = 1 To n
-            Exec("INSERT INTO tblEmailAddress (OwnerId, EmailAddress) VALUES (1, @p0)", name & i)
-            Dim e As Integer = CInt(Scalar("SELECT EmailId FROM tblEmailAddress WHERE EmailAddress = @p0", name & i))
-            Exec("UPDATE tblEmailAddress SET EmailAddress = @p1 WHERE EmailId = @p0; INSERT INTO tblEmailGroupLink (EmailId, GroupId) VALUES (@p0, @p2)", e, "m" & e & "@example.com", g)
-        Next
-        Return g
-    End Function
-
-    Private Function Guid(ByVal g As Integer) As String
-        Return CStr(Scalar("SELECT GroupGUID FROM tblGroup WHERE GroupId = @p0", g))
-    End Function
-
-    Private Function Scalar(ByVal sql As String, ByVal ParamArray args() As Object) As Object
-        Using cn As New SqlConnection(Con)
-            cn.Open()
-            Dim cmd As New SqlCommand(sql, cn)
-            For i As Integer = 0 To args.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, args(i))
-            Next
-            Dim v As Object = cmd.ExecuteScalar()
-            Return If(TypeOf v Is System.Guid, v.ToString(), v)
-        End Using
-    End Function
-
-    Private Sub Exec(ByVal sql As String, ByVal ParamArray args() As Object)
-        Scalar(sql, args)
-    End Sub
 End Class

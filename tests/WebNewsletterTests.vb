@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports System.Text.RegularExpressions
@@ -10,15 +8,7 @@ Imports Xunit
 ''' admin, each page fetched over HTTP and its form posted back with the fields the page rendered.
 ''' </summary>
 Public Class WebNewsletterTests
-    Private ReadOnly Site As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("WEB_PORT"), "80") & "/"
-    Private ReadOnly Jar As New CookieContainer
-    Private Html As String
-    Private Url As String
-    Private Con As String
-
-    Public Sub New()
-        Con = TestDatabase.Install()
-    End Sub
+    Inherits Browser
 
     ' 8: a newsletter is written (link check, "get text"), listed, previewed with a subscriber's fields and edited.
     <Fact>
@@ -199,111 +189,7 @@ Public Class WebNewsletterTests
         Assert.Contains("m" & (first + 1) & "@example.com", Field("dgDetail", "table"))
     End Sub
 
-    ' ---- the browser: GET, and post back the form the page rendered with some fields changed ----
-
-    Private UserAgent As String = "Mozilla/5.0 (X11; Linux x86_64; rv:115.0) Gecko/20100101 Firefox/115.0"
-
-    Private Function Open(ByVal path As String, Optional ByVal form As String = Nothing, Optional ByVal follow As Boolean = True) As HttpWebResponse
-        Dim req As HttpWebRequest = CType(WebRequest.Create(If(path.StartsWith("http"), path, Site & path)), HttpWebRequest)
-        req.CookieContainer = Jar
-        req.AllowAutoRedirect = follow
-        req.UserAgent = UserAgent
-        If form IsNot Nothing Then
-            req.Method = "POST"
-            req.ContentType = "application/x-www-form-urlencoded"
-            Dim b As Byte() = Encoding.UTF8.GetBytes(form)
-            Using s As Stream = req.GetRequestStream()
-                s.Write(b, 0, b.Length)
-            End Using
-        End If
-        Dim r As HttpWebResponse
-        Try
-            r = CType(req.GetResponse(), HttpWebResponse)
-        Catch ex As WebException When ex.Response IsNot Nothing
-            Using sr As New StreamReader(ex.Response.GetResponseStream())
-                Throw New Exception(path & ": " & ex.Message & vbCrLf & sr.ReadToEnd(), ex)
-            End Using
-        End Try
-        Using sr As New StreamReader(r.GetResponseStream(), Encoding.UTF8)
-            Html = sr.ReadToEnd()
-        End Using
-        Url = r.ResponseUri.ToString()
-        r.Close()
-        Return r
-    End Function
-
-    ' WebUtility, not System.Web's HttpUtility: on Mono that one puts the web configuration in place of
-    ' this process's App.config, whose DnsMxServer the service code run by other tests reads.
-    ''' <summary>Posts the page's form back: what the browser would send, then the given name/value
-    ''' pairs (Nothing drops a field). Buttons are sent only when named.</summary>
-    Private Sub PostBack(ByVal ParamArray pairs() As String)
-        Dim f As New List(Of KeyValuePair(Of String, String))
-        For Each m As Match In Regex.Matches(Html, "<input\b[^>]*>", RegexOptions.IgnoreCase)
-            Dim type As String = Attr(m.Value, "type").ToLower()
-            If type = "submit" OrElse type = "button" OrElse type = "image" Then Continue For
-            If (type = "checkbox" OrElse type = "radio") AndAlso Not Regex.IsMatch(m.Value, "\schecked\b", RegexOptions.IgnoreCase) Then Continue For
-            Dim v As String = Attr(m.Value, "value")
-            If v Is Nothing AndAlso (type = "checkbox" OrElse type = "radio") Then v = "on"
-            f.Add(New KeyValuePair(Of String, String)(Attr(m.Value, "name"), If(v, "")))
-        Next
-        For Each m As Match In Regex.Matches(Html, "<textarea\b[^>]*>.*?</textarea>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            f.Add(New KeyValuePair(Of String, String)(Attr(m.Value, "name"), Field(Attr(m.Value, "name"))))
-        Next
-        For Each m As Match In Regex.Matches(Html, "<select\b[^>]*>.*?</select>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            Dim opt As Match = Regex.Match(m.Value, "<option\b[^>]*\sselected\b[^>]*>", RegexOptions.IgnoreCase)
-            If Not opt.Success Then opt = Regex.Match(m.Value, "<option\b[^>]*>", RegexOptions.IgnoreCase)
-            If opt.Success Then f.Add(New KeyValuePair(Of String, String)(Attr(m.Value, "name"), Attr(opt.Value, "value")))
-        Next
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            Dim name As String = pairs(i)
-            f.RemoveAll(Function(p) p.Key = name)
-            If pairs(i + 1) IsNot Nothing Then f.Add(New KeyValuePair(Of String, String)(name, pairs(i + 1)))
-        Next
-        Dim sb As New StringBuilder
-        For Each p As KeyValuePair(Of String, String) In f
-            If p.Key Is Nothing Then Continue For
-            sb.Append(If(sb.Length = 0, "", "&")).Append(WebUtility.UrlEncode(p.Key)).Append("=").Append(WebUtility.UrlEncode(p.Value))
-        Next
-        Dim action As String = WebUtility.HtmlDecode(Attr(Regex.Match(Html, "<form\b[^>]*>", RegexOptions.IgnoreCase).Value, "action"))
-        Open(New Uri(New Uri(Url), action).ToString(), sb.ToString())
-    End Sub
-
-    Private Shared Function Attr(ByVal tag As String, ByVal name As String) As String
-        Dim m As Match = Regex.Match(tag, "\s" & name & "\s*=\s*(?:""([^""]*)""|'([^']*)')", RegexOptions.IgnoreCase)
-        If Not m.Success Then Return If(name = "type", "text", Nothing)
-        Return WebUtility.HtmlDecode(m.Groups(1).Value & m.Groups(2).Value)
-    End Function
-
-    ''' <summary>The shown content of the element with this id (a text area's text by default).</summary>
-    Private Function Field(ByVal id As String, Optional ByVal tag As String = "textarea") As String
-        Dim m As Match = Regex.Match(Html, "<" & tag & "\b[^>]*\s(?:id|name)=""" & id & """[^>]*>(.*?)</" & tag & ">", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        Assert.True(m.Success, id & " not on the page " & Url)
-        Dim v As String = m.Groups(1).Value
-        If tag = "textarea" Then v = Regex.Replace(v, "^\r?\n", "")
-        Return If(tag = "table", v, WebUtility.HtmlDecode(v))
-    End Function
-
-    Private Sub SignIn()
-        Open("login.aspx")
-        PostBack("txtUser", "admin", "txtPass", "admin", "Button1", "Sign in")
-        Assert.DoesNotContain("login.aspx", Url.ToLower())
-    End Sub
-
     ' ---- the data a test starts from ----
-
-    ''' <summary>A list of the administrator's with n confirmed subscribers m(EmailId)@example.com,
-    ''' FirstName First1..n; the opt-out goes to http://127.0.0.1/bye.html.</summary>
-    Private Function NewList(ByVal n As Integer) As Integer
-        Dim name As String = "list " & System.Guid.NewGuid().ToString("N")
-        Exec("INSERT INTO tblGroup (GroupName, OwnerId, OptoutRedirectUrl, EmailFormat) VALUES (@p0, 1, 'http://127.0.0.1/bye.html', 1)", name)
-        Dim g As Integer = CInt(Scalar("SELECT GroupId FROM tblGroup WHERE GroupName = @p0", name))
-        For i As Integer = 1 To n
-            Exec("INSERT INTO tblEmailAddress (OwnerId, EmailAddress, FirstName) VALUES (1, @p0, @p1)", name & i, "First" & i)
-            Dim e As Integer = CInt(Scalar("SELECT EmailId FROM tblEmailAddress WHERE EmailAddress = @p0", name & i))
-            Exec("UPDATE tblEmailAddress SET EmailAddress = @p1 WHERE EmailId = @p0; INSERT INTO tblEmailGroupLink (EmailId, GroupId) VALUES (@p0, @p2)", e, "m" & e & "@example.com", g)
-        Next
-        Return g
-    End Function
 
     Private Function NewCampaign(ByVal g As Integer) As Integer
         Exec("INSERT INTO tblCampaign (CamName, GroupId, OwnerId, Subject, HtmlBody, TextBody) VALUES (@p1, @p0, 1, 'news', '<html><body>news</body></html>', 'news text')", g, "newsletter " & g)
@@ -314,24 +200,4 @@ Public Class WebNewsletterTests
     Private Function NewLink(ByVal cam As Integer, ByVal target As String) As Integer
         Return CInt(Scalar("DECLARE @l int; EXEC Proc_LinkAdd @p0, @p1, @p1, @l OUTPUT; SELECT @l", cam, target))
     End Function
-
-    Private Function Guid(ByVal g As Integer) As String
-        Return CStr(Scalar("SELECT GroupGUID FROM tblGroup WHERE GroupId = @p0", g))
-    End Function
-
-    Private Function Scalar(ByVal sql As String, ByVal ParamArray args() As Object) As Object
-        Using cn As New SqlConnection(Con)
-            cn.Open()
-            Dim cmd As New SqlCommand(sql, cn)
-            For i As Integer = 0 To args.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, args(i))
-            Next
-            Dim v As Object = cmd.ExecuteScalar()
-            Return If(TypeOf v Is System.Guid, v.ToString(), v)
-        End Using
-    End Function
-
-    Private Sub Exec(ByVal sql As String, ByVal ParamArray args() As Object)
-        Scalar(sql, args)
-    End Sub
 End Class
