@@ -30,6 +30,8 @@
   </table>
   <p><asp:Button id="GroupAdd2" runat="server" Text="add list" /></p>
 </div>
+<script type="text/javascript" src="textarea.js"></script>
+<script type="text/javascript">dropIndent(['TxtConfirmText', 'TxtResponder']);</script>
 </form>
 </body>
 </html>

@@ -28,17 +28,8 @@
   <tr><td colspan="2">merge fields: ##EmailAddress## ##FirstName## ##LastName## ##Company## ##Address## ##PostCode## ##City## ##Country## ##OtherInfo1## ##OtherInfo2## ##Unsubscribe##</td></tr>
   <tr><td colspan="2"><asp:Button id="CampaignUpdate2" runat="server" Text="update newsletter"/></td></tr>
 </table>
-<script type="text/javascript">
-// Mono writes the indentation of a server table row (one tab) before the text of a text area in it;
-// take it off again so that the HTML goes back as it came.
-(function () {
-  var ids = ['TxtHtmlBody', 'UEditor1'];
-  for (var i = 0; i < ids.length; i++) {
-    var t = document.getElementById(ids[i]);
-    if (t && t.tagName == 'TEXTAREA' && t.value.charAt(0) == '\t') t.value = t.value.substring(1);
-  }
-})();
-</script>
+<script type="text/javascript" src="textarea.js"></script>
+<script type="text/javascript">dropIndent(['TxtHtmlBody', 'UEditor1']);</script>
 </div>
 </form>
 </body>
