@@ -63,6 +63,18 @@ Public Class DatabaseInstallTests
         End Using
     End Sub
 
+    ' 007: a login that the server refuses leaves the form with its own message and installs nothing.
+    <Fact>
+    Public Sub WrongLoginIsRefusedWithTheFormsMessage()
+        Using f As New InstallDatabase.Form1
+            f.Controls("cbSqlServer").Text = "127.0.0.1"
+            f.Controls("TxtPass").Text = "wrong"
+            Priv(f, "Button1_Click", f, EventArgs.Empty)
+            Assert.Equal("login failed, please try again.", f.Controls("LbMsg").Text)
+            Assert.False(f.Controls("PB1").Visible)
+        End Using
+    End Sub
+
     Private Shared Function Priv(ByVal target As Object, ByVal method As String, ByVal ParamArray args() As Object) As Object
         Try
             Return target.GetType().GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
