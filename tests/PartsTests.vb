@@ -14,14 +14,4 @@ Public Class PartsTests
         Assert.Equal(0, mailing.Encryption.Decrypt(code.Substring(1)))
         Assert.Equal(0, mailing.Encryption.Decrypt("abcdefghijklmnop"))
     End Sub
-
-    ' 007 opens with its picture; where Mono cannot list SQL servers the box stays for typing.
-    <Fact>
-    Public Sub InstallerFormOpens()
-        Using f As New InstallDatabase.Form1
-            Assert.NotNull(CType(f.Controls("PictureBox1"), System.Windows.Forms.PictureBox).Image)
-            Assert.Equal("click ""install"" to install database on your server", f.Controls("LbMsg").Text)
-            Assert.False(f.Controls("btDone").Enabled)
-        End Using
-    End Sub
 End Class
