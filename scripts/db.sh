@@ -15,8 +15,7 @@ wait_for() { # wait_for SECONDS command...
   for _ in $(seq 1 $((n * 4))); do "$@" >/dev/null 2>&1 && return 0; sleep 0.25; done
   return 1
 }
-port_open() { (exec 3<>/dev/tcp/127.0.0.1/$1) 2>/dev/null; }
-alive() { [ -f "$1" ] && kill -0 "$(cat "$1")" 2>/dev/null; }
+. "$ROOT/scripts/lib.sh"
 
 start() {
   mkdir -p "$DB"
@@ -62,19 +61,8 @@ CNF
 }
 
 stop() {
-  for p in tds mariadb; do
-    if alive "$RUN/$p.pid"; then
-      local pid; pid=$(cat "$RUN/$p.pid")
-      kill "$pid"
-      for _ in $(seq 1 120); do kill -0 "$pid" 2>/dev/null || break; sleep 0.25; done
-    fi
-    rm -f "$RUN/$p.pid"
-  done
+  stop_pids "$RUN" tds mariadb
   echo "database stopped"
 }
 
-case "${1:-}" in
-  start) start ;;
-  stop) stop ;;
-  *) echo "usage: $0 start|stop" >&2; exit 2 ;;
-esac
+run_command "${1:-}"

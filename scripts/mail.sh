@@ -18,8 +18,7 @@ DC=$RUN/dovecot
 BOXES=$RUN/mailboxes
 USERS="alice@mail.test:alice bob@mail.test:bob unsub@mail.test:unsub offers@mail.test:offers bounce@bounce.test:bounce"
 
-alive() { [ -f "$1" ] && kill -0 "$(cat "$1")" 2>/dev/null; }
-port_open() { (exec 3<>/dev/tcp/127.0.0.1/$1) 2>/dev/null; }
+. "$ROOT/scripts/lib.sh"
 wait_port() { for _ in $(seq 1 120); do port_open "$1" && return 0; sleep 0.25; done; return 1; }
 
 configure() {
@@ -148,19 +147,8 @@ start() {
 }
 
 stop() {
-  for p in dnsmasq postfix dovecot; do
-    if alive "$RUN/$p.pid"; then
-      local pid; pid=$(cat "$RUN/$p.pid")
-      kill "$pid"
-      for _ in $(seq 1 120); do kill -0 "$pid" 2>/dev/null || break; sleep 0.25; done
-    fi
-    rm -f "$RUN/$p.pid"
-  done
+  stop_pids "$RUN" dnsmasq postfix dovecot
   echo "mail stopped"
 }
 
-case "${1:-}" in
-  start) start ;;
-  stop) stop ;;
-  *) echo "usage: $0 start|stop" >&2; exit 2 ;;
-esac
+run_command "${1:-}"

@@ -11,7 +11,7 @@ ROOT=$(cd "$(dirname "$0")/.." && pwd)
 RUN=$ROOT/run/services
 export MONO_IOMAP=all
 
-alive() { [ -f "$1" ] && kill -0 "$(cat "$1")" 2>/dev/null; }
+. "$ROOT/scripts/lib.sh"
 
 start_one() { # start_one NAME EXE
   local name=$1 exe
@@ -35,19 +35,9 @@ start() {
 }
 
 stop() {
-  for name in qqMaintenance qqMailSend; do
-    if alive "$RUN/$name.pid"; then
-      local pid; pid=$(cat "$RUN/$name.pid")
-      kill "$pid"
-      for _ in $(seq 1 120); do kill -0 "$pid" 2>/dev/null || break; sleep 0.25; done
-    fi
-    rm -f "$RUN/$name.pid" "$RUN/$name.lock"
-  done
+  stop_pids "$RUN" qqMaintenance qqMailSend
+  rm -f "$RUN/qqMaintenance.lock" "$RUN/qqMailSend.lock"
   echo "services stopped"
 }
 
-case "${1:-}" in
-  start) start ;;
-  stop) stop ;;
-  *) echo "usage: $0 start|stop" >&2; exit 2 ;;
-esac
+run_command "${1:-}"

@@ -7,7 +7,7 @@ export MONO_IOMAP=all
 dotnet build All.slnx -v q -nologo || { echo "0 passed, 1 failed"; exit 1; }
 # Only the servers that this run starts are stopped again: a group with all its ports answering is
 # used as it is; one with some of them answering is completed by its start and left running.
-port_open() { (exec 3<>/dev/tcp/127.0.0.1/$1) 2>/dev/null; }
+. scripts/lib.sh
 declare -A PORTS=([db]="3307 1433" [mail]="25 110 10053" [web]="${WEB_PORT:-80}")
 started=""
 for s in db mail web; do

@@ -13,7 +13,7 @@ PORT=${WEB_PORT:-80}
 FCGI=$((PORT + 1000))
 RUN=$(mkdir -p "${RUN_DIR:-$ROOT/run}" && cd "${RUN_DIR:-$ROOT/run}" && pwd)/web-$PORT
 
-alive() { [ -f "$1" ] && kill -0 "$(cat "$1")" 2>/dev/null; }
+. "$ROOT/scripts/lib.sh"
 
 start() {
   if alive "$RUN/nginx.pid" && alive "$RUN/fcgi.pid"; then echo "web app already up on http://127.0.0.1:$PORT/"; return; fi
@@ -75,19 +75,8 @@ CONF
 }
 
 stop() {
-  for p in nginx fcgi; do
-    if alive "$RUN/$p.pid"; then
-      local pid; pid=$(cat "$RUN/$p.pid")
-      kill "$pid"
-      for _ in $(seq 1 40); do kill -0 "$pid" 2>/dev/null || break; sleep 0.25; done
-    fi
-    rm -f "$RUN/$p.pid"
-  done
+  stop_pids "$RUN" nginx fcgi
   echo "web app stopped"
 }
 
-case "${1:-}" in
-  start) start ;;
-  stop) stop ;;
-  *) echo "usage: $0 start|stop" >&2; exit 2 ;;
-esac
+run_command "${1:-}"
