@@ -596,7 +596,7 @@ Public Class qqSmtpMulti
 
         ' The "zz" specifier gives only a signed hour offset, so "00" is appended for the
         ' minutes. At UTC+8 this gives "+08" & "00" = "+0800".
-        strMailData = strMailData + "Date: " + Now.ToString("ddd, d MMM yyyy hh:mm:ss zz") + "00" + vbCrLf
+        strMailData = strMailData + "Date: " + Now.ToString("ddd, d MMM yyyy HH:mm:ss zz") + "00" + vbCrLf
 
         'Added to encode the M_FromName portion to Quoted-Printable format
         strFrom = m_From

@@ -315,7 +315,7 @@ Public Class qqSmtp
 
 
         '邮件头信息
-        strMsg = strMsg + "Date: " + Now.ToString("ddd, d MMM yyyy hh:mm:ss zz") + "00" + vbCrLf
+        strMsg = strMsg + "Date: " + Now.ToString("ddd, d MMM yyyy HH:mm:ss zz") + "00" + vbCrLf
         '考虑发件人姓名
         Dim strFromWithName As String = m_From
         If m_FromName <> "" Then
