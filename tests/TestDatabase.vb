@@ -29,6 +29,9 @@ Public Module TestDatabase
         f.ExecuteOneByOne(f.GetSql("Data"), db)
         f.ExecuteOneByOne("Exec Proc_Init", db)
         f.WriteToRegistry(db)
+        ' Mono writes a registry change to its store about 3 seconds later (or at exit); the site's
+        ' process reads the value once, at its first page, so it must be on disk before that.
+        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\RenbemexMail").Flush()
         m_Con = db
         Return m_Con
     End Function
