@@ -70,6 +70,7 @@ Public Class ListImportAddPre
         DdList.DataTextField = "GroupName"
         DdList.DataValueField = "GroupGUID"
         DdList.DataBind()
+        dsReader.Close()
     End Sub
 
     Private Sub ButNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButNext.Click

@@ -142,6 +142,7 @@ Public Class NewsletterSend3
             strHtmlBody = DeNullString(mySqlHelper("HtmlBody"))
             strTextBody = DeNullString(mySqlHelper("TextBody"))
         End While
+        mySqlHelper.Close()
 
         Dim sqlGetEmailMimeType As String
         Dim EmailMimeType As Integer

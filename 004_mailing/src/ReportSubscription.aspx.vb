@@ -242,6 +242,7 @@ Public Class ReportSubscription
         DrSub = SqlHelper.ExecuteReader(strConnect, CommandType.StoredProcedure, "Proc_SubscriptionDetail", paraMeters)
         dgDetail.DataSource = DrSub
         dgDetail.DataBind()
+        DrSub.Close()
         dgDetail.Visible = True
     End Sub
 
@@ -269,6 +270,7 @@ Public Class ReportSubscription
         DrSub = SqlHelper.ExecuteReader(strConnect, CommandType.StoredProcedure, "Proc_ReturnDetail", paraMeters)
         dgDetail.DataSource = DrSub
         dgDetail.DataBind()
+        DrSub.Close()
         dgDetail.Visible = True
     End Sub
 

@@ -55,6 +55,7 @@ Public Class SettingRole
         reader = SqlHelper.ExecuteReader(strConnect, CommandType.Text, strSql)
         RoleTable.DataSource = reader
         RoleTable.DataBind()
+        reader.Close()
     End Sub
 
     Private Sub AddNewRole_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AddNewRole.Click

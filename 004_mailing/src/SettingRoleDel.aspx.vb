@@ -70,6 +70,7 @@ Public Class SettingRoleDel
         DdRole.DataValueField = "RoleId"
         DdRole.DataTextField = "RoleName"
         DdRole.DataBind()
+        reader.Close()
     End Sub
 
     Private Sub RemoveRole_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RemoveRole.Click

@@ -62,6 +62,7 @@ Public Class SettingUserAdd
         DdRole.DataValueField = "RoleId"
         DdRole.DataTextField = "RoleName"
         DdRole.DataBind()
+        reader.Close()
     End Sub
 
     ''' <summary>

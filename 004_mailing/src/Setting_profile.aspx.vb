@@ -100,6 +100,7 @@ Public Class SettingProfile
         DdRole.DataValueField = "RoleId"
         DdRole.DataTextField = "RoleName"
         DdRole.DataBind()
+        myReader.Close()
         DdRole.SelectedIndex = RoleIndex(sRoleId)
 
     End Sub

@@ -64,6 +64,7 @@ Public Class test
             Response.Write(Server.HtmlEncode(sqlIns))
 
         End While
+        dtr.Close()
     End Sub
 
     Public Sub tblAction()
@@ -82,6 +83,7 @@ Public Class test
             Response.Write(Server.HtmlEncode(sqlIns))
 
         End While
+        dtr.Close()
     End Sub
 
     Public Sub tblMenuSub()
@@ -102,6 +104,7 @@ Public Class test
             Response.Write(Server.HtmlEncode(sqlIns))
 
         End While
+        dtr.Close()
     End Sub
 
     Public Sub enumSex()
@@ -120,6 +123,7 @@ Public Class test
             Response.Write(Server.HtmlEncode(sqlIns))
 
         End While
+        dtr.Close()
     End Sub
 
     Public Sub enumEmailFormat()
@@ -138,6 +142,7 @@ Public Class test
             Response.Write(Server.HtmlEncode(sqlIns))
 
         End While
+        dtr.Close()
     End Sub
 
     Private Sub Button6_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button6.Click
