@@ -86,6 +86,8 @@ Public Class WebNewsletterTests
         Open("NewsletterScheduleDel.aspx?id=" & camGuid)
         Assert.EndsWith("/NewsletterView.aspx", Url)
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblSchedule WHERE CamId = @p0", cam)))
+        Open("NewsletterSend2.aspx")
+        Assert.Contains("No newsletter selected", Html)
     End Sub
 
     ' 9, the licence: the free edition sends to lists of at most 1,000 addresses; step 3 says so,

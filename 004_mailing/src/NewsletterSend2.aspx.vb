@@ -53,7 +53,7 @@ Public Class NewsletterSend2
                 Response.Redirect("AuthError.aspx")
             End If
         End If
-        strId = Request.QueryString("id").Trim
+        strId = If(Request.QueryString("id"), "").Trim
         ' A blank id still renders the page, but the submit button is disabled so nothing can be
         ' sent on.
         If strId = "" Then
