@@ -56,7 +56,7 @@ Public Class WebSettingsTests
         Assert.Equal("bounce@bounce.test", Field("TxtPopUser"))
         Assert.Equal("on", Field("CkMultiThreads"))
         Assert.Null(Field("CkDirectSend"))
-        PostBack("__EVENTTARGET", "CkAutoBounced", "CkAutoBounced", Nothing)
+        PostBack("__EVENTTARGET", "CkAutoBounced", "CkAutoBounced", Nothing, "TxtSoftReturn", "")
         PostBack("CkMultiThreads", Nothing, "Update1", "pressed")
         Assert.Contains("record has been updated on:", Html)
     End Sub

@@ -131,9 +131,9 @@ Public Class SettingGlobal
         strApplicationUrl = TxtApplicationUrl.Text.Trim
         ' The catch-all domain is saved untrimmed, while Validation checks the trimmed text.
         strCatchAll = TxtCatchAll.Text
-        ' Validation checks soft return only when auto bounce is on, but CInt here needs a number
-        ' in the box either way.
-        intSoftReturn = CInt(TxtSoftReturn.Text.Trim)
+        ' Validation checks soft return only when auto bounce is on; with it off a blank or
+        ' non-numeric box is saved as 0.
+        If IsNumeric(TxtSoftReturn.Text.Trim) Then intSoftReturn = CInt(TxtSoftReturn.Text.Trim)
 
         strPopServer = TxtPopServer.Text.Trim
         strPopUser = TxtPopUser.Text.Trim
