@@ -166,6 +166,8 @@ Public Class WebListTests
         PostBack("DdList", Guid(g), "DdSearchBy", "LastName", "TxtKeyword", "vans", "Search", "search")
         Assert.Contains("eve@example.com", Html)
         Assert.Contains("1 records found", Html)
+        PostBack("DdList", Guid(g), "DdSearchBy", "LastName", "TxtKeyword", "Evans & Sons", "Search", "search")
+        Assert.Contains("0 records found", Html)
         Open("MemberSearch.aspx?g=" & Guid(g) & "&s=EmailAddress&p=1&k=example&c=3")
         Assert.Contains("eve@example.com", Html)
         Assert.Contains("1 records found", Html)

@@ -219,7 +219,7 @@ Public Class MemberSearch
         Dim SearchBy As String = DdSearchBy.SelectedValue
         Dim StrCategory As String = DdCategory.SelectedValue
         Dim StrUrl As String = "MemberSearch.aspx?g=" & StrGroupGUID & "&c=" & StrCategory & _
-            "&k=" & Keyword & _
+            "&k=" & Web.HttpUtility.UrlEncode(Keyword) & _
             "&s=" & SearchBy & "&p=1"
         Response.Redirect(StrUrl)
     End Sub
