@@ -11,6 +11,13 @@ Public Class LibraryTests
         Assert.Contains("Hello World", text)
         Assert.Contains("Site http://example.com/x", text)
         Assert.DoesNotContain("<", text)
+
+        ' With a base: a named anchor before text, self-closing line breaks, an unquoted href before
+        ' other attributes, secure, mail and root-relative links (003's and 004's copies alike).
+        For Each copy As Object In New Object() {New HtmlToText.RemoveTag, New renviDor.RemoveTag, New mailing.RemoveTag}
+            copy.HtmlBody = "<base href=""http://example.com/news/""><a name=""top""></a>Intro<br/>Next<br /><a href=http://example.com/u class=x>U</a> <a href=""https://example.com/s"">S</a> <a href=""mailto:a@example.com"">M</a> <a href=""/r.html"">R</a>"
+            Assert.Equal("Intro" & vbCrLf & "Next" & vbCrLf & "U http://example.com/u  S https://example.com/s  M mailto:a@example.com  R http://example.com/r.html", copy.ReturnText)
+        Next
     End Sub
 
     ' 002: the links of a newsletter, its base URL and the links made absolute against it.

@@ -182,7 +182,7 @@ Public Class RemoveTag
         strInput = Regex.Replace(strInput, "</OL>", "<br>", RegexOptions.IgnoreCase)
 
 
-        strInput = Regex.Replace(strInput, "<br>", vbCrLf, RegexOptions.IgnoreCase)
+        strInput = Regex.Replace(strInput, "<br\s*/?>", vbCrLf, RegexOptions.IgnoreCase)
 
         ' Patterns match by prefix, so "b" also strips <body> and <blockquote>. Closing tags
         ' become a space so neighbouring words stay apart.
@@ -231,7 +231,7 @@ Public Class RemoveTag
 		End If
 		' Alternatives in order: double-quoted href, single-quoted href, unquoted href ending at
 		' ">", unquoted href ending at whitespace.
-		Dim strPattern As String = "<a\s.*?href\s*=\s*(""(?<strUrl>\S.*?)"".*?\>(?<strText>.*?)\<\/a\>|'(?<strUrl>\S.*?)'.*?\>(?<strText>.*?)\<\/a\>|(?<strUrl>.*?)\>(?<strText>.*?)\<\/a\>|(?<strUrl>.*?)\s.*?\>(?<strText>.*?)\<\/a\>)"
+		Dim strPattern As String = "<a\s[^\>]*?href\s*=\s*(""(?<strUrl>\S.*?)"".*?\>(?<strText>.*?)\<\/a\>|'(?<strUrl>\S.*?)'.*?\>(?<strText>.*?)\<\/a\>|(?<strUrl>[^\s\>]*)\>(?<strText>.*?)\<\/a\>|(?<strUrl>.*?)\s.*?\>(?<strText>.*?)\<\/a\>)"
 		strOut = Regex.Replace(strOut, strPattern, AddressOf ReplaceLink, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 		Return strOut
 	End Function
@@ -241,12 +241,15 @@ Public Class RemoveTag
 		Dim strMatchUrl As String = m.Groups("strUrl").Value
 		Dim strMatchText As String = m.Groups("strText").Value
 		Dim newUrl As String
-		If m_BaseUrl <> "" And strMatchUrl.ToLower().IndexOf("http://") = - 1 Then
+		If m_BaseUrl <> "" And strMatchUrl.ToLower().IndexOf("http://") = - 1 And strMatchUrl.ToLower().IndexOf("https://") = - 1 And Not strMatchUrl.ToLower().StartsWith("mailto") Then
 			Dim strMethedUrl As String = strMatchUrl
+			Dim strRootUrl As String = m_BaseUrl
 			If strMethedUrl.StartsWith("/") Or strMethedUrl.StartsWith("\") Then
 				strMethedUrl = strMethedUrl.Substring(1)
+				' A root-relative link starts at the host of the base, not at its folder.
+				strRootUrl = Regex.Replace(m_BaseUrl, "^(\w+://[^/\\]*).*$", "$1")
 			End If
-			newUrl = m_BaseUrl + "/" + strMethedUrl
+			newUrl = strRootUrl + "/" + strMethedUrl
 		Else
 			newUrl = strMatchUrl
 		End If

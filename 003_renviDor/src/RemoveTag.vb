@@ -194,12 +194,12 @@ Public Class RemoveTag
         strHtml = System.Text.RegularExpressions.Regex.Replace(strHtml, "</OL>", "<br>", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
         '------------------------------------------------convert br
-        strHtml = System.Text.RegularExpressions.Regex.Replace(strHtml, "<br>", vbCrLf, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        strHtml = System.Text.RegularExpressions.Regex.Replace(strHtml, "<br\s*/?>", vbCrLf, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
         For i As Integer = 0 To arrTags.Count - 1
             Dim strTmp As String = arrTags(i)
 
-            ' Opening tags are matched by prefix, so "b" also removes <br/>, <body> and
+            ' Opening tags are matched by prefix, so "b" also removes <body> and
             ' <blockquote>, and "i" removes <img>, <input> and <iframe>. A '>' inside an attribute
             ' value ends the match early.
             sStartRegExp = "\<" & strTmp & ".*?\>"
@@ -254,7 +254,7 @@ Public Class RemoveTag
         Dim sRegexp As String
         ' The alternatives take a double-quoted, single-quoted or unquoted href. Singleline lets a
         ' link span lines, and the link text keeps any inner markup for the tag loop to remove.
-        sRegexp = "<a\s.*?href\s*=\s*(""(?<strUrl>\S.*?)"".*?\>(?<strText>.*?)\<\/a\>|'(?<strUrl>\S.*?)'.*?\>(?<strText>.*?)\<\/a\>|(?<strUrl>.*?)\>(?<strText>.*?)\<\/a\>|(?<strUrl>.*?)\s.*?\>(?<strText>.*?)\<\/a\>)"
+        sRegexp = "<a\s[^\>]*?href\s*=\s*(""(?<strUrl>\S.*?)"".*?\>(?<strText>.*?)\<\/a\>|'(?<strUrl>\S.*?)'.*?\>(?<strText>.*?)\<\/a\>|(?<strUrl>[^\s\>]*)\>(?<strText>.*?)\<\/a\>|(?<strUrl>.*?)\s.*?\>(?<strText>.*?)\<\/a\>)"
 
         strHtmlTmp = System.Text.RegularExpressions.Regex.Replace(strHtmlTmp, sRegexp, AddressOf Me.ReplaceLink, System.Text.RegularExpressions.RegexOptions.Singleline Or System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
@@ -271,13 +271,16 @@ Public Class RemoveTag
         strUrl = m.Groups("strUrl").Value
         Dim strText As String
         strText = m.Groups("strText").Value
-        If m_BaseUrl <> "" And strUrl.ToLower.IndexOf("http://") = -1 Then
+        If m_BaseUrl <> "" And strUrl.ToLower.IndexOf("http://") = -1 And strUrl.ToLower.IndexOf("https://") = -1 And Not strUrl.ToLower.StartsWith("mailto") Then
 
             Dim strOldUrl As String = strUrl
+            Dim strRootUrl As String = m_BaseUrl
             If (strOldUrl.StartsWith("/")) Or (strOldUrl.StartsWith("\")) Then
                 strOldUrl = strOldUrl.Substring(1)
+                ' A root-relative link starts at the host of the base, not at its folder.
+                strRootUrl = System.Text.RegularExpressions.Regex.Replace(m_BaseUrl, "^(\w+://[^/\\]*).*$", "$1")
             End If
-            strUrl = m_BaseUrl + "/" + strOldUrl
+            strUrl = strRootUrl + "/" + strOldUrl
 
         End If
 

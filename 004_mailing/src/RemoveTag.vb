@@ -196,7 +196,7 @@ Public Class RemoveTag
 
         ' This must run before the tag loop, because the "b" entry would otherwise delete every
         ' <br> and the line break with it.
-        RemoveHtmlTag = System.Text.RegularExpressions.Regex.Replace(RemoveHtmlTag, "<br>", vbCrLf, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        RemoveHtmlTag = System.Text.RegularExpressions.Regex.Replace(RemoveHtmlTag, "<br\s*/?>", vbCrLf, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
 
         ' Each pattern matches any tag whose name begins with the entry, so "b" also removes <br>,
@@ -231,7 +231,7 @@ Public Class RemoveTag
         GetBaseUrl(strHtmlBody)
         If m_BaseUrl<>"" Then
             ' One trailing slash is dropped because ReplaceLink always joins with "/". Base "x/"
-            ' and href "/a.htm" give "x/a.htm".
+            ' and href "a.htm" give "x/a.htm".
             If m_BaseUrl.EndsWith("/") Or m_BaseUrl.EndsWith("\") Then
                 m_BaseUrl = m_BaseUrl.Substring(0, m_BaseUrl.Length - 1)
             End If
@@ -239,7 +239,7 @@ Public Class RemoveTag
         Dim regstr As String
         ' The quoted forms are tried first, then an unquoted address ending at ">". The link text
         ' may still hold markup, which the tag loop removes later.
-        regstr = "<a\s.*?href\s*=\s*(""(?<strUrl>\S.*?)"".*?\>(?<strText>.*?)\<\/a\>|'(?<strUrl>\S.*?)'.*?\>(?<strText>.*?)\<\/a\>|(?<strUrl>.*?)\>(?<strText>.*?)\<\/a\>|(?<strUrl>.*?)\s.*?\>(?<strText>.*?)\<\/a\>)"
+        regstr = "<a\s[^\>]*?href\s*=\s*(""(?<strUrl>\S.*?)"".*?\>(?<strText>.*?)\<\/a\>|'(?<strUrl>\S.*?)'.*?\>(?<strText>.*?)\<\/a\>|(?<strUrl>[^\s\>]*)\>(?<strText>.*?)\<\/a\>|(?<strUrl>.*?)\s.*?\>(?<strText>.*?)\<\/a\>)"
         ProcessLink = System.Text.RegularExpressions.Regex.Replace(ProcessLink, regstr, New System.Text.RegularExpressions.MatchEvaluator(AddressOf ReplaceLink), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
     End Function
     Private Function ReplaceLink(ByVal m As System.Text.RegularExpressions.Match) As String
@@ -250,12 +250,15 @@ Public Class RemoveTag
         Url = m.Groups("strUrl").Value
         Text = m.Groups("strText").Value
 
-        If (m_BaseUrl<>"") And (Url.ToLower.IndexOf("http://")=-1) Then
+        If (m_BaseUrl<>"") And (Url.ToLower.IndexOf("http://")=-1) And (Url.ToLower.IndexOf("https://")=-1) And Not Url.ToLower.StartsWith("mailto") Then
             Dim UrlPath As String = Url
+            Dim RootUrl As String = m_BaseUrl
             If UrlPath.StartsWith("/") Or UrlPath.StartsWith("\") Then
                 UrlPath = UrlPath.Substring(1)
+                ' A root-relative link starts at the host of the base, not at its folder.
+                RootUrl = System.Text.RegularExpressions.Regex.Replace(m_BaseUrl, "^(\w+://[^/\\]*).*$", "$1")
             End If
-            RealUrl = m_BaseUrl + "/" + UrlPath
+            RealUrl = RootUrl + "/" + UrlPath
         Else
             RealUrl = Url
         End If
