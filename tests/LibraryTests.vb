@@ -27,6 +27,11 @@ Public Class LibraryTests
         g.HtmlBody = "<base href=""http://example.com/news/""><a href=""a.html"">a</a> <a href='/b.html'>b</a> <a href=""javascript:x()"">j</a> <a href=""http://other.example/c"">c</a> <a href=""a.html"">again</a>"
         Assert.Equal("http://example.com/news/", g.BaseUrl)
         Assert.Equal(New String() {"a.html", "/b.html", "http://other.example/c"}, g.UrlList.ToArray(GetType(String)))
-        Assert.Equal(New String() {"http://example.com/news/a.html", "http://example.com/news/b.html", "http://other.example/c"}, g.FullPathUrl.ToArray(GetType(String)))
+        Assert.Equal(New String() {"http://example.com/news/a.html", "http://example.com/b.html", "http://other.example/c"}, g.FullPathUrl.ToArray(GetType(String)))
+        ' Without a base tag, links are taken relative to the folder of the page's address.
+        g = New PraseUrl.GetUrlList
+        g.BrowserUrl = "http://example.com/news/index.html"
+        g.HtmlBody = "<a href=""a.html"">a</a>"
+        Assert.Equal(New String() {"http://example.com/news/a.html"}, g.FullPathUrl.ToArray(GetType(String)))
     End Sub
 End Class

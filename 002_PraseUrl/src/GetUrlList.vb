@@ -58,11 +58,11 @@ Public Class GetUrlList
             strUrl = mc.Groups("strUrl").Value
         End If
 
-        ' With no base tag, the address the page was loaded from is used, so BrowserUrl must be
-        ' set before reading.
+        ' With no base tag, the folder of the address the page was loaded from is used (its file
+        ' name and query are cut off), so BrowserUrl must be set before reading.
         If strUrl = "" Then
             If m_BrowserUrl <> "" Then
-                strUrl = m_BrowserUrl
+                strUrl = Regex.Replace(m_BrowserUrl, "^(\w+://[^/?#]*/([^?#]*/)?)[^/?#]*([?#].*)?$", "$1")
             End If
         End If
 
@@ -114,10 +114,13 @@ Public Class GetUrlList
             Dim strNewUrl As String
             ' Any link containing "http" anywhere is treated as already absolute.
             If strUrl.ToLower.IndexOf("http") = -1 Then
+                Dim strRootUrl As String = strBaseUrl
                 If strUrl.StartsWith("/") Or strUrl.StartsWith("\") Then
                     strUrl = strUrl.Substring(1, strUrl.Length - 1)
+                    ' A root-relative link starts at the host of the base, not at its folder.
+                    strRootUrl = Regex.Replace(strBaseUrl, "^(\w+://[^/\\]*).*$", "$1")
                 End If
-                strNewUrl = strBaseUrl + "/" + strUrl
+                strNewUrl = strRootUrl + "/" + strUrl
             Else
                 strNewUrl = strUrl
             End If
@@ -132,10 +135,13 @@ Public Class GetUrlList
         Dim strUrl As String
         strUrl = fUrl
         If strUrl.ToLower.IndexOf("http") = -1 Then
+            Dim strRootUrl As String = fBaseUrl
             If strUrl.StartsWith("/") Or strUrl.StartsWith("\") Then
                 strUrl = strUrl.Substring(1, strUrl.Length - 1)
+                ' A root-relative link starts at the host of the base, not at its folder.
+                strRootUrl = Regex.Replace(fBaseUrl, "^(\w+://[^/\\]*).*$", "$1")
             End If
-            strNewUrl = fBaseUrl + "/" + strUrl
+            strNewUrl = strRootUrl + "/" + strUrl
         Else
             strNewUrl = strUrl
         End If
