@@ -20,6 +20,7 @@ Public Class WebNewsletterTests
         PostBack("TxtName", "Spring " & g, "DdList", Guid(g), "TxtSubject", "Spring news", "TxtHtmlBody", body, "CampaignAdd", "save")
         Assert.Contains("invalid url: news.html", Html)
         body = body.Replace("news.html", "http://example.com/news.html")
+        body = body.Replace("</body>", "<a href=""https://example.com/s"">s</a></body>")
         PostBack("TxtHtmlBody", body, "butGetText", "get text")
         Assert.Contains("Dear ##FirstName##", Field("TxtTextBody"))
         PostBack("CampaignAdd", "save")

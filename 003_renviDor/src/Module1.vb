@@ -183,7 +183,7 @@ Module Module1
     End Function
     Public Function IsRightUrlFormat(ByVal strUrl As String) As Boolean
         IsRightUrlFormat = True
-        If strUrl.ToLower.IndexOf("http://") = -1 Then
+        If strUrl.ToLower.IndexOf("http://") = -1 And strUrl.ToLower.IndexOf("https://") = -1 Then
             IsRightUrlFormat = False
         End If
     End Function

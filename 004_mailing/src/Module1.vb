@@ -261,7 +261,7 @@ Module Module1
             blResult = True
             Return blResult
         End If
-        If strUrl.ToLower().IndexOf("http://") = -1 Then
+        If strUrl.ToLower().IndexOf("http://") = -1 And strUrl.ToLower().IndexOf("https://") = -1 Then
             blResult = False
         End If
         Return blResult
