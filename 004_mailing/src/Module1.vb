@@ -249,6 +249,7 @@ Module Module1
         Try
             Dim request As WebRequest = WebRequest.Create(strUrl)
             Dim response As WebResponse = request.GetResponse()
+            response.Close()
         Catch ex As Exception
             blResult = False
         End Try
