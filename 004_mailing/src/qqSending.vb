@@ -110,12 +110,15 @@ Public Class qqSending
         If sTarget.ToLower.StartsWith("mailto") Or sTarget.ToUpper.IndexOf("##UNSUBSCRIBE##") <> -1 Or sTarget.ToLower.StartsWith("javascript") Then Return ReplaceLink
         Dim sReplace As String
         Dim strFullUrl As String
-        If (BaseUrl <> "") And (sTarget.ToLower.IndexOf("http://") = -1) Then
+        If (BaseUrl <> "") And (sTarget.ToLower.IndexOf("http://") = -1) And (sTarget.ToLower.IndexOf("https://") = -1) Then
             Dim sRe As String = sTarget
+            Dim sRoot As String = BaseUrl
             If (sRe.StartsWith("/")) Or (sRe.StartsWith("\")) Then
                 sRe = sRe.Substring(1)
+                ' A root-relative link starts at the host of the base, not at its folder.
+                sRoot = Regex.Replace(BaseUrl, "^(\w+://[^/\\]*).*$", "$1")
             End If
-            strFullUrl = BaseUrl & "/" & sRe
+            strFullUrl = sRoot & "/" & sRe
         Else
             strFullUrl = sTarget
         End If
