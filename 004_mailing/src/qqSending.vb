@@ -293,8 +293,9 @@ Public Class qqSending
             End If
         End If
 
-        ' Charset is chosen once, from the template before personalisation, so recipient field
-        ' values play no part in it. Both branches use quoted-printable.
+        ' Charset is chosen from the template before personalisation and raised to utf-8 per
+        ' recipient below when a merged field, the subject or the sender name is not ASCII. Both
+        ' branches use quoted-printable.
         SentBody = strHtmlBody & strTextBody
         If isAscii(SentBody) Then
             sCharSet = "us-ascii"
@@ -401,6 +402,7 @@ Public Class qqSending
             sText = System.Text.RegularExpressions.Regex.Replace(sText, "\#\#\s*UNSUBSCRIBE\s*\#\#", sUnsubscribeUrl, System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
             oSmtp.HtmlBody = stringmacdefinedassub
             oSmtp.TextBody = sText
+            If Not isAscii(sSubject & Me.FromName & stringmacdefinedassub & sText) Then oSmtp.CharSet = "utf-8"
             oSmtp.Server = Me.SmtpServer
             ' Credentials are passed only when both user and password are non-empty.
             If Not (Me.SmtpUser = "") And Not (Me.SmtpPass = "") Then
