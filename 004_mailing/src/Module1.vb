@@ -249,6 +249,7 @@ Module Module1
         Try
             Dim request As WebRequest = WebRequest.Create(strUrl)
             Dim response As WebResponse = request.GetResponse()
+            response.Close()
         Catch ex As Exception
             blResult = False
         End Try
@@ -261,7 +262,7 @@ Module Module1
             blResult = True
             Return blResult
         End If
-        If strUrl.ToLower().IndexOf("http://") = -1 Then
+        If strUrl.ToLower().IndexOf("http://") = -1 And strUrl.ToLower().IndexOf("https://") = -1 Then
             blResult = False
         End If
         Return blResult

@@ -110,12 +110,15 @@ Public Class qqSending
         If sTarget.ToLower.StartsWith("mailto") Or sTarget.ToUpper.IndexOf("##UNSUBSCRIBE##") <> -1 Or sTarget.ToLower.StartsWith("javascript") Then Return ReplaceLink
         Dim sReplace As String
         Dim strFullUrl As String
-        If (BaseUrl <> "") And (sTarget.ToLower.IndexOf("http://") = -1) Then
+        If (BaseUrl <> "") And (sTarget.ToLower.IndexOf("http://") = -1) And (sTarget.ToLower.IndexOf("https://") = -1) Then
             Dim sRe As String = sTarget
+            Dim sRoot As String = BaseUrl
             If (sRe.StartsWith("/")) Or (sRe.StartsWith("\")) Then
                 sRe = sRe.Substring(1)
+                ' A root-relative link starts at the host of the base, not at its folder.
+                sRoot = Regex.Replace(BaseUrl, "^(\w+://[^/\\]*).*$", "$1")
             End If
-            strFullUrl = BaseUrl & "/" & sRe
+            strFullUrl = sRoot & "/" & sRe
         Else
             strFullUrl = sTarget
         End If
@@ -290,8 +293,9 @@ Public Class qqSending
             End If
         End If
 
-        ' Charset is chosen once, from the template before personalisation, so recipient field
-        ' values play no part in it. Both branches use quoted-printable.
+        ' Charset is chosen from the template before personalisation and raised to utf-8 per
+        ' recipient below when a merged field, the subject or the sender name is not ASCII. Both
+        ' branches use quoted-printable.
         SentBody = strHtmlBody & strTextBody
         If isAscii(SentBody) Then
             sCharSet = "us-ascii"
@@ -398,6 +402,7 @@ Public Class qqSending
             sText = System.Text.RegularExpressions.Regex.Replace(sText, "\#\#\s*UNSUBSCRIBE\s*\#\#", sUnsubscribeUrl, System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
             oSmtp.HtmlBody = stringmacdefinedassub
             oSmtp.TextBody = sText
+            If Not isAscii(sSubject & Me.FromName & stringmacdefinedassub & sText) Then oSmtp.CharSet = "utf-8"
             oSmtp.Server = Me.SmtpServer
             ' Credentials are passed only when both user and password are non-empty.
             If Not (Me.SmtpUser = "") And Not (Me.SmtpPass = "") Then
