@@ -260,7 +260,7 @@ Public Class ScriptManager
             strTemp.Append("else" & vbCrLf)
             strTemp.Append("{" & vbCrLf)
             strTemp.Append(uEditorName & ".document.clear();" & vbCrLf)
-            strTemp.Append("var strValue = document.getElementById('" & strID & "').value;" & vbCrLf)
+            strTemp.Append("var strValue = " & strHiddenTxtName & ".value;" & vbCrLf)
             strTemp.Append(" if (strValue.length>0) {" & vbCrLf)
             strTemp.Append(" if (strValue.toString().substring(0,1) ==" & Chr(39) & "1" & Chr(39) & " || strValue.toString().substring(0,1) ==" & Chr(39) & "2" & Chr(39) & ") {" & vbCrLf)
             strTemp.Append("strValue = strValue.toString().substring(1,strValue.length);}" & vbCrLf)

@@ -406,7 +406,13 @@ Public Class uEditor
 
 #Region " Custom Menubar "
     Public Class CustomMenubar
-        Public Shared StringBuilderOfMenuBar As New StringBuilder
+        ' One buffer per request, so concurrent requests and other pages never share a menubar.
+        Public Shared ReadOnly Property StringBuilderOfMenuBar() As StringBuilder
+            Get
+                If Current.Items("uEditor.CustomMenubar") Is Nothing Then Current.Items("uEditor.CustomMenubar") = New StringBuilder
+                Return Current.Items("uEditor.CustomMenubar")
+            End Get
+        End Property
         Public Sub New()
             StringBuilderOfMenuBar.Remove(0, StringBuilderOfMenuBar.Length)
         End Sub
