@@ -80,7 +80,7 @@ Public Class ColorManager
         strResult.Append("var " & strTempID & "_sColor = " & Me.strFormName & "." & Me.strID & "_objDialog.ChooseColorDlg(); }" & vbNewLine)
 
         strResult.Append("else {" & vbNewLine)
-        strResult.Append("var " & strTempID & "_sColor = " & Me.strFormName & "." & Me.strID & "_objDialog.ChooseColorDlg(" & strTempID & "_sInitColor); " & vbNewLine)
+        strResult.Append("var " & strTempID & "_sColor = " & Me.strFormName & "." & Me.strID & "_objDialog.ChooseColorDlg(" & strTempID & "_sInitColor); }" & vbNewLine)
         ' The dialog result is turned into hex digits, and toString(16) drops leading zeros. The
         ' padding below restores six digits, so 255 becomes "ff" and then "0000ff".
         strResult.Append(strTempID & "_sColor = " & strTempID & "_sColor.toString(16);" & vbNewLine)
@@ -88,7 +88,7 @@ Public Class ColorManager
         strResult.Append("if (" & strTempID & "_sColor.length < 6) {" & vbNewLine)
         strResult.Append("var " & strTempID & "_sTempString = ""000000"".substring(0,6-" & strTempID & "_sColor.length);" & vbNewLine)
         strResult.Append(strTempID & "_sColor = " & strTempID & "_sTempString.concat(" & strTempID & "_sColor);" & vbNewLine)
-        strResult.Append("}}" & vbNewLine)
+        strResult.Append("}" & vbNewLine)
 
         strResult.Append(strTempID & "_setColor(" & strTempID & "_sColor);" & vbNewLine)
         strResult.Append("}" & vbNewLine & vbNewLine)
