@@ -45,6 +45,7 @@ Imports System.IO
 #End Region
 
     Public Overrides Sub Install(ByVal stateSaver As System.Collections.IDictionary)
+        MyBase.Install(stateSaver)
         Try
             ' The script folder is removed before either service starts. Each helper catches its
             ' own errors, so one failure never skips the later steps.
