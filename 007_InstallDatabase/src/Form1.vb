@@ -145,6 +145,7 @@ Public Class Form1
                     PB1.Value = 0
                     PB1.Visible = False
                     MsgBox(sProblem, MsgBoxStyle.Critical, "error")
+                    Exit Sub
                 End Try
             ElseIf r = vbCancel Then
                 PB1.Value = 0
