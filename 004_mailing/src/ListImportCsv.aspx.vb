@@ -45,6 +45,9 @@ Public Class ListImportCsv
         End If
         Dim GroupGuid As String = Request.QueryString("id").Trim()
         Dim GroupId As Integer = mailing.Module1.GetGroupId(GroupGuid)
+        If Not isAllowed(CInt(Session("UserId")), 17) AndAlso CInt(Microsoft.ApplicationBlocks.Data.SqlHelper.ExecuteScalar(strConnect, CommandType.Text, "SELECT COUNT(*) FROM tblGroup WHERE GroupId = @GroupId AND OwnerId = @OwnerId", New SqlClient.SqlParameter("@GroupId", GroupId), New SqlClient.SqlParameter("@OwnerId", CInt(Session("UserId"))))) = 0 Then
+            Response.Redirect("AuthError.aspx")
+        End If
         Dim Sql1 = "SELECT GroupName FROM tblGroup WHERE GroupGuid='" + GroupGuid.Replace("'", "''") + "'"
         LbGroupName.Text = mailing.Module1.GetOneString(Sql1)
         If Page.IsPostBack = False Then
@@ -80,6 +83,10 @@ Public Class ListImportCsv
         Dim PostFileEx As String = System.IO.Path.GetExtension(File1.PostedFile.FileName)
         If PostFileName = "" Then
             LbMsg.Text = "please select a file"
+            Exit Sub
+        End If
+        If PostFileEx.ToLower() <> ".csv" And PostFileEx.ToLower() <> ".txt" Then
+            LbMsg.Text = "please select a csv or txt file"
             Exit Sub
         End If
         Dim SubPath As String = "qqimport\" + CStr(UserId) + "\" + mailing.Module1.NewUnique()

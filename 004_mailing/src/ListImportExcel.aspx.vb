@@ -42,6 +42,9 @@ Public Class ListImportExcel
         End If
         Dim GroupGuid As String = Request.QueryString("id").Trim()
         Dim GroupId As Integer = mailing.Module1.GetGroupId(GroupGuid)
+        If Not isAllowed(CInt(Session("UserId")), 17) AndAlso CInt(SqlHelper.ExecuteScalar(strConnect, CommandType.Text, "SELECT COUNT(*) FROM tblGroup WHERE GroupId = @GroupId AND OwnerId = @OwnerId", New SqlClient.SqlParameter("@GroupId", GroupId), New SqlClient.SqlParameter("@OwnerId", CInt(Session("UserId"))))) = 0 Then
+            Response.Redirect("AuthError.aspx")
+        End If
         Dim Sql1 = "SELECT GroupName FROM tblGroup WHERE GroupGuid='" + GroupGuid.Replace("'", "''") + "'"
         LbGroupName.Text = mailing.Module1.GetOneString(Sql1)
         If Page.IsPostBack = False Then
@@ -76,6 +79,10 @@ Public Class ListImportExcel
         Dim PostFileEx As String = System.IO.Path.GetExtension(File1.PostedFile.FileName)
         If PostFileName = "" Then
             LbMsg.Text = "please select a file"
+            Exit Sub
+        End If
+        If PostFileEx.ToLower() <> ".xls" Then
+            LbMsg.Text = "please select an Excel file (.xls)"
             Exit Sub
         End If
         Dim SubPath As String = "qqimport\" + CStr(UserId) + "\" + mailing.Module1.NewUnique()
