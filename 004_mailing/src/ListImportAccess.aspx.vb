@@ -60,6 +60,9 @@ Public Class ListImportAccess
         ElseIf (filename <> "" And filepath <> "") Then
             LbMsg.Text = "You can either enter a file name or upload a file, <br>please choose one of them, you can't use them both."
             Exit Sub
+        ElseIf filename <> "" And fileExt.ToLower() <> ".mdb" Then
+            LbMsg.Text = "please upload an Access database file (.mdb)"
+            Exit Sub
         End If
         Dim strOrgCon As String
         Dim orgFileName As String
@@ -82,7 +85,13 @@ Public Class ListImportAccess
             orgFileName = filepath
         End If
 
-        strOrgCon = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & orgFileName & ";User Id=admin;Password="
+        ' the builder quotes the path, so it stays one value of the connection string
+        Dim csb As New System.Data.Common.DbConnectionStringBuilder
+        csb("Provider") = "Microsoft.Jet.OLEDB.4.0"
+        csb("Data Source") = orgFileName
+        csb("User Id") = "admin"
+        csb("Password") = ""
+        strOrgCon = csb.ConnectionString
         Dim cf As TestConnection = New TestConnection
         cf.ConnectionString = strOrgCon
         cf.TestOle()

@@ -27,7 +27,12 @@ Public Class ListImportSql
 #End Region
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-
+        Dim nAction As Integer = mailing.Action.ImportList
+        If Session("UserId") = Nothing Then
+            Response.Redirect("Login.aspx")
+        ElseIf Not isAllowed(Session("UserId"), nAction) Then
+            Response.Redirect("AuthError.aspx")
+        End If
     End Sub
 
     Private Sub upload_ServerClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles upload.ServerClick
@@ -65,7 +70,14 @@ Public Class ListImportSql
         End If
 
 
-        Dim strOrgCon As String = "Provider=SQLOLEDB;Data Source=" & ServerName & ";Initial Catalog=" & DbName & ";User Id=" & loginName & ";Password=" & loginPass
+        ' the builder quotes each value, so a typed value cannot add keywords of its own
+        Dim csb As New System.Data.Common.DbConnectionStringBuilder
+        csb("Provider") = "SQLOLEDB"
+        csb("Data Source") = ServerName
+        csb("Initial Catalog") = DbName
+        csb("User Id") = loginName
+        csb("Password") = loginPass
+        Dim strOrgCon As String = csb.ConnectionString
 
         Dim tsOle As New TestConnection
         tsOle.ConnectionString = strOrgCon
