@@ -38,6 +38,9 @@ Public Class MemberGroupDel
         Dim IntEmailId As Integer = Decrypt(StrEmailId)
         Dim StrGroupGUID As String = Request.QueryString("g").Trim
         Dim IntGroupId As Integer = GetGroupId(StrGroupGUID)
+        If Not isAllowed(CInt(Session("UserId")), 17) AndAlso CInt(Microsoft.ApplicationBlocks.Data.SqlHelper.ExecuteScalar(strConnect, CommandType.Text, "SELECT COUNT(*) FROM tblGroup WHERE GroupId = @GroupId AND OwnerId = @OwnerId", New SqlClient.SqlParameter("@GroupId", IntGroupId), New SqlClient.SqlParameter("@OwnerId", CInt(Session("UserId"))))) = 0 Then
+            Response.Redirect("AuthError.aspx")
+        End If
 
         Dim Sql As String = "DELETE FROM tblEmailGroupLink WHERE EmailId='" & IntEmailId & "' AND GroupId='" & IntGroupId & "'"
         ExecuteSql(Sql)

@@ -38,6 +38,9 @@ Public Class MemberRemove
         Dim IntEmailId As Integer = Decrypt(StrEmailId)
         Dim StrGroupGUID As String = Request.QueryString("g").Trim
         Dim IntGroupId As Integer = GetGroupId(StrGroupGUID)
+        If Not isAllowed(CInt(Session("UserId")), 17) AndAlso CInt(Microsoft.ApplicationBlocks.Data.SqlHelper.ExecuteScalar(strConnect, CommandType.Text, "SELECT COUNT(*) FROM tblGroup WHERE GroupId = @GroupId AND OwnerId = @OwnerId", New SqlClient.SqlParameter("@GroupId", IntGroupId), New SqlClient.SqlParameter("@OwnerId", CInt(Session("UserId"))))) = 0 Then
+            Response.Redirect("AuthError.aspx")
+        End If
 
         ' Back Querystring information
         Dim SearchBy As String = Request.QueryString("s").Trim
@@ -50,8 +53,8 @@ Public Class MemberRemove
         ExecuteSql(Sql)
 
         ' Back to search page
-        Dim StrUrl As String = "MemberSearch.aspx?c=" & StrCategory & "&g=" & StrGroupGUID & "&k=" & Keyword & _
-                "&s=" & SearchBy & _
+        Dim StrUrl As String = "MemberSearch.aspx?c=" & Web.HttpUtility.UrlEncode(StrCategory) & "&g=" & Web.HttpUtility.UrlEncode(StrGroupGUID) & "&k=" & Web.HttpUtility.UrlEncode(Keyword) & _
+                "&s=" & Web.HttpUtility.UrlEncode(SearchBy) & _
                 "&p=" & PageNr
         Response.Redirect(StrUrl)
 

@@ -145,6 +145,9 @@ Public Class MemberSearch
         Dim Sql As String
         Dim StrGroupGUID As String = Request.QueryString("g").Trim
         Dim IntGroupId As Integer = GetGroupId(StrGroupGUID)
+        If Not isAllowed(CInt(Session("UserId")), 17) AndAlso CInt(SqlHelper.ExecuteScalar(strConnect, CommandType.Text, "SELECT COUNT(*) FROM tblGroup WHERE GroupId = @GroupId AND OwnerId = @OwnerId", New SqlClient.SqlParameter("@GroupId", IntGroupId), New SqlClient.SqlParameter("@OwnerId", CInt(Session("UserId"))))) = 0 Then
+            Response.Redirect("AuthError.aspx")
+        End If
         Dim Keyword As String = Request.QueryString("k").Trim
         Dim SearchBy As String = Request.QueryString("s").Trim
         ' Only known columns may be searched
