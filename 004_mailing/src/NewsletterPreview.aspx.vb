@@ -78,16 +78,16 @@ Public Class NewsletterPreview
         While myReader.Read
             ' Tokens match with any whitespace inside the double hashes and in any case, so "##
             ' firstname ##" and "##FIRSTNAME##" both work.
-            strBody = Regex.Replace(strBody, "\#\#\s*EmailAddress\s*\#\#", DeNullString(myReader("EmailAddress")), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            strBody = Regex.Replace(strBody, "\#\#\s*FIRSTNAME\s*\#\#", DeNullString(myReader("FirstName")), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            strBody = Regex.Replace(strBody, "\#\#\s*LASTNAME\s*\#\#", DeNullString(myReader("LastName")), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            strBody = Regex.Replace(strBody, "\#\#\s*COMPANY\s*\#\#", DeNullString(myReader("Company")), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            strBody = Regex.Replace(strBody, "\#\#\s*ADDRESS\s*\#\#", DeNullString(myReader("Address")), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            strBody = Regex.Replace(strBody, "\#\#\s*POSTCODE\s*\#\#", DeNullString(myReader("PostCode")), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            strBody = Regex.Replace(strBody, "\#\#\s*CITY\s*\#\#", DeNullString(myReader("City")), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            strBody = Regex.Replace(strBody, "\#\#\s*COUNTRY\s*\#\#", DeNullString(myReader("Country")), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            strBody = Regex.Replace(strBody, "\#\#\s*OTHERINFO1\s*\#\#", DeNullString(myReader("OtherInfo1")), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            strBody = Regex.Replace(strBody, "\#\#\s*OTHERINFO2\s*\#\#", DeNullString(myReader("OtherInfo2")), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            strBody = Regex.Replace(strBody, "\#\#\s*EmailAddress\s*\#\#", Server.HtmlEncode(DeNullString(myReader("EmailAddress"))), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            strBody = Regex.Replace(strBody, "\#\#\s*FIRSTNAME\s*\#\#", Server.HtmlEncode(DeNullString(myReader("FirstName"))), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            strBody = Regex.Replace(strBody, "\#\#\s*LASTNAME\s*\#\#", Server.HtmlEncode(DeNullString(myReader("LastName"))), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            strBody = Regex.Replace(strBody, "\#\#\s*COMPANY\s*\#\#", Server.HtmlEncode(DeNullString(myReader("Company"))), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            strBody = Regex.Replace(strBody, "\#\#\s*ADDRESS\s*\#\#", Server.HtmlEncode(DeNullString(myReader("Address"))), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            strBody = Regex.Replace(strBody, "\#\#\s*POSTCODE\s*\#\#", Server.HtmlEncode(DeNullString(myReader("PostCode"))), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            strBody = Regex.Replace(strBody, "\#\#\s*CITY\s*\#\#", Server.HtmlEncode(DeNullString(myReader("City"))), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            strBody = Regex.Replace(strBody, "\#\#\s*COUNTRY\s*\#\#", Server.HtmlEncode(DeNullString(myReader("Country"))), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            strBody = Regex.Replace(strBody, "\#\#\s*OTHERINFO1\s*\#\#", Server.HtmlEncode(DeNullString(myReader("OtherInfo1"))), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            strBody = Regex.Replace(strBody, "\#\#\s*OTHERINFO2\s*\#\#", Server.HtmlEncode(DeNullString(myReader("OtherInfo2"))), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             ' The preview fills the unsubscribe token with a fixed page name instead of a
             ' recipient-specific link.
             strBody = Regex.Replace(strBody, "\#\#\s*UNSUBSCRIBE\s*\#\#", "nounsubscribe.html", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
