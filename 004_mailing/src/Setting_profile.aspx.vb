@@ -128,6 +128,14 @@ Public Class SettingProfile
         Dim sClickTracking As Boolean = CkClickTracking.Checked
         Dim sOpenDetection As Boolean = CkOpenDetection.Checked
         Dim sRoleId As Integer = CInt(DdRole.SelectedValue)
+        If Not isAllowed(Session("UserId"), 15) Then
+            ' role and user name are changed only with right 15, as the page shows them
+            Dim objStored As New Profile
+            objStored.UserId = CurrentUserId()
+            objStored.LoadData()
+            sUserName = objStored.UserName
+            sRoleId = objStored.RoleId
+        End If
         If Not IsValidEmail(sFromEmail) Then
             ErrDes.Text = "FromEmail needs to be a valid email address"
             Exit Sub
