@@ -52,7 +52,8 @@ Public Class WebListTests
     End Sub
 
     ' 3: a CSV file is uploaded into a list; its valid lines become subscribers, the bad line is
-    ' skipped, and the upload under qqimport is removed afterwards.
+    ' skipped, and the upload under qqimport is removed afterwards. Each upload page takes only the
+    ' file kind it reads, and the SQL Server import needs a sign-in.
     <Fact>
     Public Sub CsvImportAddsValidLinesAndRemovesTheUpload()
         Dim g As Integer = NewList(0, "")
@@ -60,6 +61,8 @@ Public Class WebListTests
         Open("ListImport.aspx")
         PostBack("DdList", Guid(g), "DdFormat", "csv", "enter", "next")
         Assert.Contains("ListImportCsv.aspx?id=" & Guid(g), Url)
+        Upload("File1", "subscribers.xls", "ann@example.com", "upload", "import")
+        Assert.Contains("please select a csv or txt file", Html)
         Upload("File1", "subscribers.csv", "ann@example.com" & vbCrLf & "this is not an address" & vbCrLf & "ben@example.com" & vbCrLf & "cid@example.com" & vbCrLf, "upload", "import")
         Assert.EndsWith("/ListImportDone.aspx", Url)
         Dim uploads As String = Path.Combine(Path.GetDirectoryName(GetType(WebListTests).Assembly.Location), "../../../../004_mailing/src/qqimport")
@@ -72,6 +75,15 @@ Public Class WebListTests
         Next
         Assert.Equal(3, n)
         Assert.Equal(0, Directory.GetFiles(uploads, "subscribers.csv", SearchOption.AllDirectories).Length)
+        Open("ListImportExcel.aspx?id=" & Guid(g))
+        Upload("File1", "subscribers.csv", "ann@example.com", "upload", "import")
+        Assert.Contains("please select an Excel file (.xls)", Html)
+        Open("ListImportAccess.aspx")
+        Upload("File1", "subscribers.csv", "ann@example.com", "upload", "next")
+        Assert.Contains("please upload an Access database file (.mdb)", Html)
+        Dim guest As New Browser
+        guest.Open("ListImportSql.aspx")
+        Assert.EndsWith("/Login.aspx", guest.Url)
     End Sub
 
     ' 4: the chosen list's members of the chosen kinds come back as outputexcel.xls.
@@ -148,7 +160,8 @@ Public Class WebListTests
     End Sub
 
     ' 7: subscribers are added, searched by address, name and category, edited, put on and taken
-    ' off another list, and removed.
+    ' off another list, and removed; a user without the right to all lists (17) reaches none of
+    ' this on another's list.
     <Fact>
     Public Sub SubscribersAreAddedSearchedEditedAndRemoved()
         Dim g As Integer = NewList(1, "")
@@ -187,6 +200,24 @@ Public Class WebListTests
         Open(Link("remove"))
         Assert.Contains("/MemberSearch.aspx?", Url)
         Assert.Contains("0 records found", Html)
+
+        Dim name As String = "clerk " & g
+        Exec("INSERT INTO tblRole (RoleName) VALUES (@p0)", name)
+        Dim role As Integer = CInt(Scalar("SELECT RoleId FROM tblRole WHERE RoleName = @p0", name))
+        Exec("INSERT INTO tblRoleAction (RoleId, ActionId) VALUES (@p0, 3); INSERT INTO tblRoleAction (RoleId, ActionId) VALUES (@p0, 6); INSERT INTO tblRoleAction (RoleId, ActionId) VALUES (@p0, 7)", role)
+        Exec("INSERT INTO tblUser (UserName, Password, FromEmail, RoleId) VALUES (@p0, 'pw', 'bob@mail.test', @p1)", name, role)
+        Dim clerk As Browser = New Browser().SignIn(name, "pw")
+        Open("MemberSearch.aspx?g=" & Guid(g) & "&s=EmailAddress&p=1&k=&c=all")
+        clerk.Open(Link("remove"))
+        Assert.EndsWith("/AuthError.aspx", clerk.Url)
+        Open(Link("edit"))
+        clerk.Open(Link("remove from list", Guid(g)))
+        Assert.EndsWith("/AuthError.aspx", clerk.Url)
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblEmailGroupLink WHERE GroupId = @p0", g)))
+        clerk.Open("MemberSearch.aspx?g=" & Guid(g) & "&s=EmailAddress&p=1&k=&c=all")
+        Assert.EndsWith("/AuthError.aspx", clerk.Url)
+        clerk.Open("ListImportCsv.aspx?id=" & Guid(g))
+        Assert.EndsWith("/AuthError.aspx", clerk.Url)
     End Sub
 
     ''' <summary>The confirmation link in the mail with this subject in the mailbox, read with the

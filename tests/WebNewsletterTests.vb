@@ -28,6 +28,9 @@ Public Class WebNewsletterTests
         Dim cam As String = CStr(Scalar("SELECT CamGuid FROM tblCampaign WHERE GroupId = @p0", g))
         Open("NewsletterPreview.aspx?id=" & cam)
         Assert.Contains("<p>Dear First2</p>", Html)
+        Exec("UPDATE tblEmailAddress SET FirstName = 'Ann <Annie>' WHERE FirstName = 'First2' AND EmailId IN (SELECT EmailId FROM tblEmailGroupLink WHERE GroupId = @p0)", g)
+        Open("NewsletterPreview.aspx?id=" & cam)
+        Assert.Contains("<p>Dear Ann &lt;Annie&gt;</p>", Html)
         Open("NewsletterEdit.aspx?id=" & cam)
         ' Mono writes a server table row's indentation before a text area's text; in a browser the
         ' page's script takes it off again, here the test does.
