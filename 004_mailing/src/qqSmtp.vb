@@ -320,9 +320,9 @@ Public Class qqSmtp
         Dim strFromWithName As String = m_From
         If m_FromName <> "" Then
             strFromWithName = """" + StripLineBreaks(m_FromName) + """" + m_From
-            '用Quoted-Printable编码发件人姓名
-            If Not isAscii(strFromWithName) Then
-                strFromWithName = QPEncodeHeader(strFromWithName, m_CharSet)
+            '用Quoted-Printable编码发件人姓名(只编码姓名, 地址留在编码之外)
+            If Not isAscii(m_FromName) Then
+                strFromWithName = QPEncodeHeader(StripLineBreaks(m_FromName), "utf-8") + " " + m_From
             End If
 
         End If
@@ -337,7 +337,7 @@ Public Class qqSmtp
         '编码邮件主题
         m_Subject = StripLineBreaks(m_Subject)
         If Not isAscii(m_Subject) Then
-            m_Subject = QPEncodeHeader(m_Subject, m_CharSet)
+            m_Subject = QPEncodeHeader(m_Subject, "utf-8")
         End If
         strMsg = strMsg + "Subject: " + m_Subject + vbCrLf
 
@@ -537,8 +537,17 @@ Public Class qqSmtp
 #Region "处理发送信息结束后的内容"
 
     Private Sub Disconnect()
-        SendText("QUIT" + vbCrLf)
-        GetResponseCode()
+        '连接失败时没有网络流, 不发QUIT
+        If Not qqNetworkStream Is Nothing Then
+            SendText("QUIT" + vbCrLf)
+            GetResponseCode()
+            qqNetworkStream.Close()
+            qqNetworkStream = Nothing
+        End If
+        '关闭连接, 下次发送用新的TcpClient
+        qqTcpClient.Close()
+        qqTcpClient = New System.Net.Sockets.TcpClient()
+        isConnected = False
     End Sub
 
 #End Region
@@ -570,8 +579,10 @@ Public Class qqSmtp
         Loop
 
         If qqNetworkStream.DataAvailable Then
-            qqNetworkStream.Read(readBuffer, 0, qqTcpClient.ReceiveBufferSize)
-            strBuffer = System.Text.Encoding.ASCII.GetString(readBuffer)
+            Dim iRead As Integer = qqNetworkStream.Read(readBuffer, 0, qqTcpClient.ReceiveBufferSize)
+            strBuffer = System.Text.Encoding.ASCII.GetString(readBuffer, 0, iRead)
+            '回复分几个包到达时, 读到最后一行(代码后是空格)为止
+            If Not Regex.IsMatch(strBuffer, "(^|\n)\d{3}( [^\n]*)?\r\n$") Then strBuffer = strBuffer + GetResponse()
 
 
         Else
@@ -607,8 +618,10 @@ Public Class qqSmtp
         Loop
 
         If qqNetworkStream.DataAvailable Then
-            qqNetworkStream.Read(readBuffer, 0, qqTcpClient.ReceiveBufferSize)
-            strBuffer = System.Text.Encoding.ASCII.GetString(readBuffer)
+            Dim iRead As Integer = qqNetworkStream.Read(readBuffer, 0, qqTcpClient.ReceiveBufferSize)
+            strBuffer = System.Text.Encoding.ASCII.GetString(readBuffer, 0, iRead)
+            '回复分几个包到达时, 读到最后一行(代码后是空格)为止
+            If Not Regex.IsMatch(strBuffer, "(^|\n)\d{3}( [^\n]*)?\r\n$") Then strBuffer = strBuffer + GetResponse()
 
         Else
             strBuffer = "TIMEOUT!"
@@ -659,7 +672,7 @@ Public Class qqSmtp
         Dim CodeNo As Integer
 
         Dim lMaxline As Integer
-        Dim astrInput() As [Byte] = System.Text.Encoding.UTF8.GetBytes(strInput)
+        Dim astrInput() As [Byte] = System.Text.Encoding.GetEncoding(m_CharSet).GetBytes(strInput)
         Dim stmp As System.Text.StringBuilder = New System.Text.StringBuilder
 
         lLen = 0
@@ -711,12 +724,17 @@ Public Class qqSmtp
         Dim astrInput() As [Byte] = System.Text.Encoding.UTF8.GetBytes(fstrInput)
         Dim aHeader As System.Text.StringBuilder = New System.Text.StringBuilder
         lLen = 0
-        lMaxline = 70
+        lMaxline = 50 '一个编码字不超过75个字符
         Dim Item As [Byte]
         For Each Item In astrInput
 
             CodeNo = Item
-            If (CodeNo < 33 Or CodeNo = 61 Or CodeNo > 126) Then
+            '太长时结束这个编码字, 在下一行开始新的编码字(不拆开UTF-8字符)
+            If lLen > lMaxline And (CodeNo And &HC0) <> &H80 Then
+                aHeader.Append("?=" + vbCrLf + " =?" + fCharSet + "?Q?")
+                lLen = 0
+            End If
+            If (CodeNo < 33 Or CodeNo = 61 Or CodeNo = 63 Or CodeNo = 95 Or CodeNo > 126) Then
 
                 If CodeNo = 10 Or CodeNo = 13 Then
                     aHeader.Append(Chr(CodeNo))
@@ -739,11 +757,6 @@ Public Class qqSmtp
                 aHeader.Append(Chr(CodeNo))
                 lLen = lLen + 1
             End If
-
-            If lLen > lMaxline Then
-                aHeader.Append("=" + vbCrLf)
-                lLen = 0
-            End If
         Next
         aHeader.Replace(vbTab + vbCrLf, vbTab + "=" + vbCrLf + vbCrLf)
         aHeader.Replace(" " + vbCrLf, " =" + vbCrLf + vbCrLf)
@@ -762,7 +775,7 @@ Public Class qqSmtp
 
 #Region "发送邮件"
     Public Sub SendMail()
-
+        m_isOk = True
         TcpConnect()
         If m_isOk = False Then
             Disconnect()
@@ -818,7 +831,16 @@ Public Class qqSmtp
             Exit Sub
         End If
 
+        '自动选择的字符集, 编码, 格式和文本只用于这封邮件
+        Dim sCharSet As String = m_CharSet
+        Dim iEncoding As ContentEncoding = m_ContentTransferEncoding
+        Dim iFormat As MailFormat = m_EmailFormat
+        Dim sTextBody As String = m_TextBody
         SendMailData()
+        m_CharSet = sCharSet
+        m_ContentTransferEncoding = iEncoding
+        m_EmailFormat = iFormat
+        m_TextBody = sTextBody
         If m_isOk = False Then
             Disconnect()
             Exit Sub
