@@ -170,8 +170,9 @@ Public Class CheckSmtp
 
     Public Sub Disconnect()
         SendText("QUIT" & vbCrLf)
-        ' The reply to QUIT is read and dropped.
+        ' The reply to QUIT is read and dropped, and the connection is closed.
         GetResponseCode()
+        qqTcpClient.Close()
 
     End Sub
 
@@ -184,8 +185,6 @@ Public Class CheckSmtp
         Dim intTimeBegin As Double = Now.TimeOfDay.TotalSeconds
         Dim intTimeEnd As Double
 
-        ' The array has ReceiveBufferSize + 1 bytes. Bytes that were not filled decode as NUL
-        ' characters at the end of the string.
         Data = New Byte(qqTcpClient.ReceiveBufferSize) {}
         While qqNetworkStream.DataAvailable = False
             intTimeEnd = Now.TimeOfDay.TotalSeconds - intTimeBegin
@@ -198,10 +197,11 @@ Public Class CheckSmtp
         End While
 
         If qqNetworkStream.DataAvailable Then
-            ' A single Read takes only what has arrived so far. Anything later stays in the stream
-            ' for the next call.
-            qqNetworkStream.Read(Data, 0, qqTcpClient.ReceiveBufferSize)
-            Result = System.Text.Encoding.ASCII.GetString(Data)
+            ' A Read takes only what has arrived so far, so a reply that comes in several packets
+            ' is read on until its last line (the code followed by a space).
+            Dim Count As Integer = qqNetworkStream.Read(Data, 0, qqTcpClient.ReceiveBufferSize)
+            Result = System.Text.Encoding.ASCII.GetString(Data, 0, Count)
+            If Not System.Text.RegularExpressions.Regex.IsMatch(Result, "(^|\n)\d{3}( [^\n]*)?\r\n$") Then Result = Result & GetResponse()
         Else
             Result = "TIMEOUT!"
             Return Result
@@ -230,8 +230,9 @@ Public Class CheckSmtp
         End While
 
         If qqNetworkStream.DataAvailable Then
-            qqNetworkStream.Read(Data, 0, qqTcpClient.ReceiveBufferSize)
-            Result = System.Text.Encoding.ASCII.GetString(Data)
+            Dim Count As Integer = qqNetworkStream.Read(Data, 0, qqTcpClient.ReceiveBufferSize)
+            Result = System.Text.Encoding.ASCII.GetString(Data, 0, Count)
+            If Not System.Text.RegularExpressions.Regex.IsMatch(Result, "(^|\n)\d{3}( [^\n]*)?\r\n$") Then Result = Result & GetResponse()
         Else
             Result = "TIMEOUT!"
         End If
