@@ -484,7 +484,7 @@ Public Class qqSmtp
         End If
 
         If Not (m_Cc = "") Then
-            If m_Cc.IndexOf(">") = -1 And m_Cc.Length > 5 Then
+            If m_Cc.IndexOf(">") = -1 And m_Cc.Length > 5 And m_Cc.IndexOf(";") = -1 Then
                 m_Cc = "<" & m_Cc & ">"
             End If
 
@@ -531,6 +531,8 @@ Public Class qqSmtp
                 Dim cc() As String = m_Cc.Split(";"c)
                 Dim ss As String
                 For Each ss In cc
+                    ss = Trim(ss)
+                    If ss.IndexOf(">") = -1 Then ss = "<" & ss & ">"
                     IstrAddress = "RCPT TO:" & ss & vbNewLine
                     SendText(IstrAddress)
                     SmtpReply = GetResponse()
@@ -617,8 +619,9 @@ Public Class qqSmtp
         Dim strFrom As String = m_From
         If Not m_FromName = "" Then
             strFrom = """" & RemoveLineBreaks(m_FromName) & """" & m_From
-            If Not isAscii(strFrom) Then
-                strFrom = QPEncodeHeader(strFrom, m_CharSet)
+            '名前だけをエンコードし、アドレスはその外に置く（名前は文字セットの判定に入らないのでutf-8）
+            If Not isAscii(m_FromName) Then
+                strFrom = QPEncodeHeader(RemoveLineBreaks(m_FromName), "utf-8") & " " & m_From
             End If
         End If
 
@@ -626,7 +629,7 @@ Public Class qqSmtp
         MailHeader &= "To: " & m_To & vbNewLine
 
         If Not (m_Cc = "") AndAlso m_Cc.Length > 6 Then
-            MailHeader &= "Cc: " & m_Cc & vbNewLine
+            MailHeader &= "Cc: " & Replace(m_Cc, ";", ",") & vbNewLine
         End If
 
 
@@ -831,8 +834,14 @@ Public Class qqSmtp
     End Function
 
     Private Sub Disconnect()
-        SendText("QUIT" & vbNewLine)
-        GetResponseCode()
+        '接続に失敗した時はストリームがないので、QUITを送らない
+        If Not qqNetworkStream Is Nothing Then
+            SendText("QUIT" & vbNewLine)
+            GetResponseCode()
+            qqNetworkStream.Close()
+            qqNetworkStream = Nothing
+        End If
+        qqTcpClient.Close()
     End Sub
 
 #End Region
@@ -856,8 +865,10 @@ Public Class qqSmtp
             End If
         End While
         If qqNetworkStream.DataAvailable Then
-            qqNetworkStream.Read(inStream, 0, qqTcpClient.ReceiveBufferSize)
-            strResult = System.Text.Encoding.ASCII.GetString(inStream)
+            Dim intRead As Integer = qqNetworkStream.Read(inStream, 0, qqTcpClient.ReceiveBufferSize)
+            strResult = System.Text.Encoding.ASCII.GetString(inStream, 0, intRead)
+            '返信が幾つかのパケットで届く時は、最後の行（コードの後がスペース）まで読む
+            If Not Regex.IsMatch(strResult, "(^|\n)\d{3}( [^\n]*)?\r\n$") Then strResult = strResult & GetResponse()
         Else
             strResult = "TIMEOUT!"
             GoTo GetStringEnd
@@ -888,8 +899,10 @@ GetStringEnd:
         End While
 
         If qqNetworkStream.DataAvailable Then
-            qqNetworkStream.Read(inStream, 0, qqTcpClient.ReceiveBufferSize)
-            strResult = System.Text.Encoding.ASCII.GetString(inStream)
+            Dim intRead As Integer = qqNetworkStream.Read(inStream, 0, qqTcpClient.ReceiveBufferSize)
+            strResult = System.Text.Encoding.ASCII.GetString(inStream, 0, intRead)
+            '返信が幾つかのパケットで届く時は、最後の行（コードの後がスペース）まで読む
+            If Not Regex.IsMatch(strResult, "(^|\n)\d{3}( [^\n]*)?\r\n$") Then strResult = strResult & GetResponse()
         Else
             strResult = "TIMEOUT!"
             GoTo GetStringEnd
@@ -1000,7 +1013,7 @@ GetStringEnd:
             ''For each char
             [CByte] = BodyByte(i)
             intChar = [CByte]
-            If (intChar < 33 Or intChar = 61 Or intChar > 126) Then
+            If (intChar < 33 Or intChar = 61 Or intChar = 63 Or intChar = 95 Or intChar > 126) Then
                 If intChar = 10 Or intChar = 13 Then
                     sb.Append(ChrW(intChar))
                     PerLinelen = 0
