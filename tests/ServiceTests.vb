@@ -39,6 +39,12 @@ Public Class ServiceTests
         Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId)))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblReturn WHERE EmailId = @p0 AND CamId = @p1", ids(2), camId)))
         Assert.Equal(2, CInt(Scalar("SELECT Status FROM tblCamSent WHERE SentId = @p0", sentId)))
+
+        ' 003's qqSmtp: a sender name outside ASCII is an encoded word before the address; each Cc of a list is a recipient.
+        Dim m As New renviDor.qqSmtp With {.SmtpServer = "127.0.0.1", .From = "bob@mail.test", .FromName = "Zoë", .To = "alice@mail.test", .Cc = "bob@mail.test; alice@mail.test", .Subject = tag & "cc", .TextBody = "cc"}
+        m.SendMail()
+        Assert.True(m.isOk, m.ErrDes)
+        Assert.Contains("From: =?utf-8?Q?Zo=C3=AB?= <bob@mail.test>", WaitForMail("mail.test/bob", tag & "cc"))
     End Sub
 
     ' 20: an address whose sending failed is sent again by the retry pass and marked done.
@@ -70,6 +76,10 @@ Public Class ServiceTests
 
         Assert.Contains("Hello Alice", WaitForMail("mail.test/alice", tag))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId)))
+        ' 003's qqSmtp reports a relay that does not answer as a failure.
+        Dim m As New renviDor.qqSmtp With {.SmtpServer = "127.0.0.2", .From = "alice@mail.test", .To = "alice@mail.test", .TextBody = "x"}
+        m.SendMail()
+        Assert.False(m.isOk)
     End Sub
 
     ' 22: multi-threaded sending hands each address to qqSmtpMulti on the thread pool, which records
@@ -142,6 +152,79 @@ Public Class ServiceTests
         Assert.Contains("Subject: Re:unsubscribe " & tag, WaitForMail("mail.test/bob", "You are off the list " & tag))
         ' Every message read is deleted.
         Assert.Equal(0, Directory.GetFiles(Path.Combine(Boxes, "bounce.test/bounce/new")).Length + Directory.GetFiles(Path.Combine(Boxes, "bounce.test/bounce/cur")).Length)
+    End Sub
+
+    ' 6, 26: 004's qqSmtp (confirmation and auto-reply mails) reports a server that does not answer and
+    ' sends again with the same object; the sender's name and a long subject are encoded words, the body
+    ' is in the charset it names; SendMailOpen reconnects after a refused mail and chooses charset and
+    ' encoding for each mail.
+    <Fact>
+    Public Sub MailingSmtpReportsFailuresAndEncodesEachMail()
+        Dim m As New mailing.qqSmtp With {.Server = "127.0.0.2", .From = "bob@mail.test", .FromName = "Zoë", .To = "alice@mail.test", .Subject = tag & "s? " & New String("é"c, 40), .CharSet = "gb2312", .TextBody = "中文"}
+        m.SendMail()
+        Assert.False(m.isOk)
+        m.Server = "127.0.0.1"
+        m.SendMail()
+        Assert.True(m.isOk, m.ErrDes)
+        m.SendMail()
+        Assert.True(m.isOk, m.ErrDes)
+        Dim mail As String = WaitForMail("mail.test/alice", tag & "s")
+        Assert.Contains("From: =?utf-8?Q?Zo=C3=AB?= <bob@mail.test>", mail)
+        ' (read as stored: FindMail's undoing of soft line breaks would join the folded subject)
+        Dim raw As String = File.ReadAllText(Array.Find(Directory.GetFiles(Path.Combine(Boxes, "mail.test/alice"), "*", SearchOption.AllDirectories), Function(f) File.ReadAllText(f).Contains(tag & "s")))
+        Assert.Matches("\nSubject: =\?utf-8\?Q\?[^?\s]{1,63}\?=(\s+=\?utf-8\?Q\?[^?\s]{1,63}\?=)+\r?\nReply-To", raw)
+        Assert.Contains("charset=gb2312", mail)
+        Assert.Contains("=D6=D0=CE=C4", mail)
+
+        Dim o As New mailing.qqSmtp With {.From = "bob@mail.test", .To = "nobody@mail.test", .Subject = tag & "o1", .TextBody = "plain"}
+        o.SendMailOpen()
+        Assert.False(o.isOk)
+        o.To = "alice@mail.test"
+        o.SendMailOpen()
+        Assert.True(o.isOk, o.ErrDes)
+        o.Subject = tag & "o2"
+        o.TextBody = "Zoë"
+        o.SendMailOpen()
+        Assert.True(o.isOk, o.ErrDes)
+        Invoke(o, "Disconnect")
+        Assert.Contains("Content-type: text/plain; charset=us-ascii", WaitForMail("mail.test/alice", tag & "o1"))
+        Assert.Contains("Zo=C3=AB", WaitForMail("mail.test/alice", tag & "o2"))
+    End Sub
+
+    ' 15: the live check of the SMTP settings (004's CheckSmtp) reads an EHLO reply that comes in two
+    ' packets whole, so the login that follows gets its own replies.
+    <Fact>
+    Public Sub CheckSmtpReadsAnEhloReplyInParts()
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Parse("127.0.0.3"), 25)
+        listener.Start()
+        Dim server As New Threading.Thread(
+            Sub()
+                Try
+                    Using c As Net.Sockets.TcpClient = listener.AcceptTcpClient(), r As New StreamReader(c.GetStream()), w As New StreamWriter(c.GetStream())
+                        w.AutoFlush = True
+                        w.Write("220 fake" & vbCrLf)
+                        For Each reply As String In New String() {"250-fake|250 AUTH LOGIN", "334 VXNlcm5hbWU6", "334 UGFzc3dvcmQ6", "235 ok", "250 ok", "250 ok", "221 bye"}
+                            r.ReadLine()
+                            For Each part As String In reply.Split("|"c)
+                                w.Write(part & vbCrLf)
+                                Threading.Thread.Sleep(300)
+                            Next
+                        Next
+                    End Using
+                Catch ex As Exception
+                    ' the client went away early
+                End Try
+            End Sub)
+        server.IsBackground = True
+        server.Start()
+        Try
+            Dim check As New mailing.CheckSmtp With {.Server = "127.0.0.3", .SmtpUser = "alice@mail.test", .SmtpPass = "alice"}
+            check.CheckLogin("alice@mail.test")
+            Assert.True(check.isOk, check.ErrDes)
+        Finally
+            listener.Stop()
+            server.Join(5000)
+        End Try
     End Sub
 
     ' 25: Mono's installer host finds 003's ProjectInstaller in renviDor.exe and installs and uninstalls
