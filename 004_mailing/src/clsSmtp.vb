@@ -32,7 +32,7 @@ Public Class qqPop
         m_PopPass = ""
         m_MaxMsgNr = 0
         ' The timeout is in seconds. GetResponse uses it both for the wait for the first data and
-        ' for the whole read.
+        ' for the whole read, or for each pause of a multi-line reply.
         m_TimeOut = 60
         ' IsOk starts True and is only ever set to False, so it records whether any command has
         ' failed since construction.
@@ -114,8 +114,10 @@ Public Class qqPop
     ''' Waits up to m_TimeOut seconds for data, then reads chunk by chunk with a 300 ms pause
     ''' between reads. Reading stops at the CRLF.CRLF terminator, when the total time passes the
     ''' timeout, or when no data has arrived after a pause, which ends a single-line reply.
+    ''' A multi-line reply (bMultiLine) is read on through pauses until its terminator or an
+    ''' error line; each pause may last up to m_TimeOut seconds.
     ''' </summary>
-    Public Function GetResponse() As String
+    Public Function GetResponse(Optional ByVal bMultiLine As Boolean = False) As String
         '获得数据
         Dim qqResponse As String
         qqResponse = ""
@@ -154,11 +156,18 @@ Public Class qqPop
             ' This is the end of a multi-line reply. Servers double a leading dot on message
             ' lines, so a line holding only a dot appears only at the end.
             mEnded = Regex.IsMatch(qqResponse, "\r\n\.\r\n", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
+            ' A multi-line command that fails is answered with a single -ERR line.
+            If bMultiLine And Left(qqResponse, 3) <> "+OK" And qqResponse.EndsWith(vbCrLf) Then mEnded = True
             If mEnded Or mElapsedTime > m_TimeOut Then
                 Exit Do
             End If
 
             Threading.Thread.Sleep(300)
+            If bMultiLine Then
+                mStartTime = Now.TimeOfDay.TotalSeconds
+                Do Until qqNetworkStream.DataAvailable Or Now.TimeOfDay.TotalSeconds - mStartTime > m_TimeOut
+                Loop
+            End If
         Loop
         Return (qqResponse)
     End Function
@@ -281,7 +290,7 @@ Public Class qqPop
         SendText(strCommand)
 
         PopReply = ""
-        PopReply = GetResponse()
+        PopReply = GetResponse(True)
 
         ReplyCode = Left(PopReply, 3)
         If ReplyCode <> "+OK" Then
