@@ -383,6 +383,8 @@ Public Class qqPop
                 End If
                 nStartPos = sContent.IndexOf(strSearch, nLoop)
                 nEndPos = sContent.IndexOf(strSearch, nStartPos + 2)
+                ' A truncated message has no delimiter after its last one, so there is no part left.
+                If nEndPos = -1 Then Exit Do
                 nLoop = nEndPos
 
                 ' A part starts at the delimiter plus the boundary length, so it begins with the
@@ -439,6 +441,7 @@ Public Class qqPop
 
                         nSStartPos = sTBody.IndexOf(sSSearch, nSLoop)
                         nSEndPos = sTBody.IndexOf(sSSearch, nSStartPos + 2)
+                        If nSEndPos = -1 Then Exit Do
                         nSLoop = nSEndPos
 
                         sTSBoundary = sTBody.Substring(nSStartPos + sPBoundary.Length, nSEndPos - nSStartPos - sPBoundary.Length)
