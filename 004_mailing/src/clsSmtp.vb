@@ -353,7 +353,7 @@ Public Class qqPop
 
         ElseIf sContentType.ToLower.IndexOf("multipart") <> -1 Then
             '---------------------------------------------
-            Dim sBoundaryPattern As String = "boundary\s*=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\s\;\r\n])"
+            Dim sBoundaryPattern As String = "boundary\s*=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\s\;]+))"
             ' A quoted boundary comes back without its quotes.
             sBoundary = GetLineString(sBoundaryPattern, sHeader)
 
@@ -412,7 +412,7 @@ Public Class qqPop
                     sTextBody = sTBody
                 ElseIf sTContentType.ToLower.IndexOf("multipart") <> -1 Then
                     '有可能还有子循环
-                    Dim psBoundaryPattern As String = "boundary\s*=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\s\;\r\n])"
+                    Dim psBoundaryPattern As String = "boundary\s*=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\s\;]+))"
                     Dim sPBoundary As String
                     sPBoundary = GetLineString(psBoundaryPattern, sTHeader)
 
@@ -470,9 +470,9 @@ Public Class qqPop
                             Dim sTSFileName As String
                             ' "filename" is tried first, then "name". A quoted value is returned
                             ' without its quotes.
-                            sTSFileName = GetLineString("filename\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\;\r\n])", sTSHeader).Trim
+                            sTSFileName = GetLineString("filename\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\;\r\n]+))", sTSHeader).Trim
                             If sTSFileName = "" Then
-                                sTSFileName = GetLineString("name\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\;\r\n])", sTSHeader).Trim
+                                sTSFileName = GetLineString("name\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\;\r\n]+))", sTSHeader).Trim
                             End If
 
                             Dim sTsFileString As String
@@ -496,9 +496,9 @@ Public Class qqPop
                 ElseIf sTContentType.ToLower.IndexOf("image") <> -1 Or sTContentType.ToLower.IndexOf("audio") <> -1 Or sTContentType.ToLower.IndexOf("video") <> -1 Or sTContentType.ToLower.IndexOf("application") <> -1 Then
                     objMail.HasAttachment = True
                     Dim sTFileName As String
-                    sTFileName = GetLineString("filename\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\;\r\n])", sTHeader).Trim
+                    sTFileName = GetLineString("filename\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\;\r\n]+))", sTHeader).Trim
                     If sTFileName = "" Then
-                        sTFileName = GetLineString("name\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\;\r\n])", sTHeader).Trim
+                        sTFileName = GetLineString("name\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\;\r\n]+))", sTHeader).Trim
                     End If
                     Dim sTFileString As String
                     sTFileString = sTBody
@@ -515,10 +515,10 @@ Public Class qqPop
             ' attachment.
             objMail.HasAttachment = True
             Dim sFileName As String
-            sFileName = GetLineString("filename\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\;\r\n])", sHeader).Trim
+            sFileName = GetLineString("filename\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\;\r\n]+))", sHeader).Trim
 
             If sFileName = "" Then
-                sFileName = GetLineString("name\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\;\r\n])", sHeader).Trim
+                sFileName = GetLineString("name\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\;\r\n]+))", sHeader).Trim
             End If
             Dim sFileString As String
             sFileString = sContent
