@@ -323,8 +323,9 @@ Public Class qqPop
         Dim sTextBody As String
         Dim sHtmlBody As String
 
-        ' The header is the text after the +OK status line, up to the first blank line.
-        strPattern = "\+OK.*?\r\n(?<sReturn>.*?)\r\n\r\n"
+        ' The header is the text after the +OK status line, up to the first blank line. It keeps
+        ' the line break of its last line, so that line is read like the others.
+        strPattern = "\+OK.*?\r\n(?<sReturn>.*?\r\n)\r\n"
         sHeader = GetString(strPattern, tmpStr)
         Dim raw As String = tmpStr
         ' The body starts after the first CRLF CRLF, which is 4 characters. With no blank line,
@@ -333,13 +334,15 @@ Public Class qqPop
 
 
         ''开始解Header
-        sTo = GetLineString("To\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
-        sFrom = GetLineString("From\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
-        sCc = GetLineString("Cc\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
-        sSubject = GetLineString("Subject\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
+        ' Each name is anchored at a line start, so Delivered-To, Reply-To or a DKIM-Signature
+        ' field list (h=from:to:...) above the header is not taken for it.
+        sTo = GetLineString("(?m)^To\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
+        sFrom = GetLineString("(?m)^From\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
+        sCc = GetLineString("(?m)^Cc\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
+        sSubject = GetLineString("(?m)^Subject\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
         ' Content-Type is cut at the first ";" or line break, so parameters such as boundary are
         ' read separately. A missing header counts as text/plain.
-        sContentType = GetLineString("Content-Type\s*\:\s*(?<sReturn>.*?)[\;\r\n]", sHeader).Trim
+        sContentType = GetLineString("(?m)^Content-Type\s*\:\s*(?<sReturn>.*?)[\;\r\n]", sHeader).Trim
         If sContentType = "" Then sContentType = "text/plain"
 
         '如果是text/html的话，将直接将内容截取，去掉头信息就是正文
