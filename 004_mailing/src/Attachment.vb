@@ -184,8 +184,7 @@ Public Class Attachment
 
     ''' <summary>
     ''' Decodes until a line "end". The output name is the text after the second space of the
-    ''' "begin" line, e.g. "begin 644 a.txt" gives a.txt. A data line before any "begin" also stops
-    ''' the loop.
+    ''' "begin" line, e.g. "begin 644 a.txt" gives a.txt. Lines before the "begin" line are skipped.
     ''' </summary>
     Public Function Decode(ByVal StreamToDecode As System.IO.Stream, ByVal OutputPath As String) As String
         Dim reader As New StreamReader(StreamToDecode, System.Text.Encoding.Default, True, BufferSize)
@@ -199,11 +198,12 @@ Public Class Attachment
                 idx = line.IndexOf(" ", idx + 1)
 
                 ' The file name from the data is kept inside OutputPath.
-                outputfilename = GetPathInFolder(OutputPath + "\", line.Substring(idx + 1).Trim)
-                writer = New StreamWriter(New FileStream(outputfilename, FileMode.OpenOrCreate, FileAccess.Write), System.Text.Encoding.Default, BufferSize)
+                outputfilename = GetPathInFolder(OutputPath, line.Substring(idx + 1).Trim)
+                ' FileMode.Create overwrites an existing file of the same name.
+                writer = New StreamWriter(New FileStream(outputfilename, FileMode.Create, FileAccess.Write), System.Text.Encoding.Default, BufferSize)
                 m_FileName = line.Substring(idx + 1).Trim
-            Else
-                If line = "end" Or IsNothing(writer) Then
+            ElseIf Not IsNothing(writer) Then
+                If line = "end" Then
                     Exit Do
                 Else
                     ' The first character holds the line's byte count plus 32, e.g. 'M' (77) means
@@ -219,7 +219,8 @@ Public Class Attachment
             line = reader.ReadLine
         Loop
 
-        writer.Close()
+        ' With no "begin" line there is no writer and nothing is written.
+        If Not IsNothing(writer) Then writer.Close()
 
         Return outputfilename
     End Function
