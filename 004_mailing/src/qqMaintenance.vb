@@ -97,11 +97,9 @@ Public Class qqMaintenance
                         Dim mathcx As Match = Regex.Match(strMailTo, strPattern, RegexOptions.IgnoreCase)
                         If mathcx.Success Then
                             Dim strEmailId As String = mathcx.Groups("strEmailId").Value.ToString
-                            ' This is an implicit conversion. An empty digit run, as in
-                            ' newse-@host, or one too large for Integer throws and ends the loop
-                            ' through the Catch below.
-                            nEmailId = strEmailId
-                            ProcessReturn(nEmailId)
+                            ' An empty digit run, as in newse-@host, or one too large for Integer
+                            ' names no address, so the mail is skipped like any other non-bounce.
+                            If Integer.TryParse(strEmailId, nEmailId) Then ProcessReturn(nEmailId)
                         End If
                     End If
 
