@@ -111,7 +111,9 @@ Public Class ServiceTests
 
     ' 26: one maintenance pass turns a due schedule into a send, records the bounce waiting in the
     ' bounce mailbox as a return of the address that its bounce address names, and unsubscribes the
-    ' sender of a mail to the list's unsubscribe mailbox, answering with the list's responder text.
+    ' sender of a mail to the list's unsubscribe mailbox, answering with the list's responder text
+    ' from that mailbox. A bounce address without an id and a cut-off multipart mail are passed over,
+    ' and fields named in a DKIM-Signature are not taken for the header's own.
     <Fact>
     Public Sub MaintenancePassSchedulesReadsBouncesAndUnsubscribes()
         Settings("127.0.0.1", "", "", False, False)
@@ -130,8 +132,13 @@ Public Class ServiceTests
         Dim smtp As New Net.Mail.SmtpClient("127.0.0.1", 25)
         smtp.Send("MAILER-DAEMON@smtp.test", "news-c" & camId & "-g" & groupId & "e-" & ids(2) & "@bounce.test", "Undelivered Mail Returned to Sender", "user unknown")
         smtp.Send("bob@mail.test", "unsub@mail.test", "unsubscribe " & tag, "please remove me")
+        smtp.Send("MAILER-DAEMON@smtp.test", "news-c" & camId & "-g" & groupId & "e-@bounce.test", "Undelivered Mail Returned to Sender", "user unknown")
         WaitForMail("bounce.test/bounce", "news-c" & camId & "-g")
+        WaitForMail("bounce.test/bounce", "e-@bounce.test")
         WaitForMail("mail.test/unsub", "unsubscribe " & tag)
+        Drop("bounce.test/bounce", "To: bounce@bounce.test", "Subject: cut off", "Content-Type: multipart/mixed; boundary=""b1""", "", "preamble", "--b1", "Content-Type: text/plain", "", "half a")
+        Drop("mail.test/unsub", "DKIM-Signature: v=1; a=rsa-sha256; d=mail.test; h=from:to:subject:date; bh=YQ==; b=YQ==",
+             "From: Alice <alice@mail.test>", "Reply-To: alice@mail.test", "To: unsub@mail.test", "Subject: unsubscribe " & tag, "", "please remove me")
 
         Dim task As New mailing.qqMaintenance
         task.DoTask()
@@ -140,8 +147,54 @@ Public Class ServiceTests
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblReturn WHERE EmailId = @p0", ids(2))))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblEmailGroupLink WHERE GroupId = @p0 AND EmailId = @p1 AND Unsubscribed = 1", groupId, ids(1))))
         Assert.Contains("Subject: Re:unsubscribe " & tag, WaitForMail("mail.test/bob", "You are off the list " & tag))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblEmailGroupLink WHERE GroupId = @p0 AND EmailId = @p1 AND Unsubscribed = 1", groupId, ids(0))))
+        Dim reply As String = WaitForMail("mail.test/alice", "You are off the list " & tag)
+        Assert.Contains("From: <unsub@mail.test>", reply)
+        Assert.Contains("Subject: Re:unsubscribe " & tag, reply)
         ' Every message read is deleted.
         Assert.Equal(0, Directory.GetFiles(Path.Combine(Boxes, "bounce.test/bounce/new")).Length + Directory.GetFiles(Path.Combine(Boxes, "bounce.test/bounce/cur")).Length)
+    End Sub
+
+    ' 26: the maintenance pass's POP3 reader splits a multipart mail at a boundary that is not quoted,
+    ' so a part holding "--" (a signature line) stays whole.
+    <Fact>
+    Public Sub PopReaderSplitsMultipartMailAtUnquotedBoundary()
+        ' A first mail by SMTP makes the mailbox.
+        Call New Net.Mail.SmtpClient("127.0.0.1", 25).Send("carol@mail.test", "offers@mail.test", "first " & tag, "x")
+        WaitForMail("mail.test/offers", "first " & tag)
+        Drop("mail.test/offers", "To: offers@mail.test", "Subject: parts " & tag, "Content-Type: multipart/alternative; boundary=b1", "",
+             "--b1", "Content-Type: text/plain; charset=us-ascii", "", "plain text", "-- ", "Carol", "--b1--")
+        Dim pop As New mailing.qqPop
+        pop.PopServer = "127.0.0.1"
+        pop.PopUser = "offers@mail.test"
+        pop.PopPass = "offers"
+        pop.Login()
+        pop.GetStat()
+        Dim text As String = Nothing
+        For i As Integer = 1 To pop.MaxMsgNr
+            Dim m As mailing.MailMessage = pop.PraseMsg(i)
+            If m.Subject = "parts " & tag Then text = m.TextBody
+            pop.Del(i)
+        Next
+        pop.logout()
+        Assert.Equal("plain text" & vbCrLf & "-- " & vbCrLf & "Carol" & vbCrLf, text)
+    End Sub
+
+    ' A UU attachment saved with no folder given goes to the current folder, its text before the begin
+    ' line skipped, in place of a longer file of the same name.
+    <Fact>
+    Public Sub UuAttachmentIsSavedInTheCurrentFolder()
+        Dim name As String = tag & ".txt"
+        File.WriteAllText(name, "an older, longer file")
+        Try
+            Dim att As New mailing.Attachment
+            att.IsUUencode = True
+            att.UUString = "the file:" & vbCrLf & "begin 644 " & name & vbCrLf & "#0V%T" & vbCrLf & "`" & vbCrLf & "end" & vbCrLf
+            att.SaveAs("")
+            Assert.Equal("Cat", File.ReadAllText(name))
+        Finally
+            File.Delete(name)
+        End Try
     End Sub
 
     ' 25: Mono's installer host finds 003's ProjectInstaller in renviDor.exe and installs and uninstalls
@@ -261,6 +314,11 @@ Public Class ServiceTests
         Next
         Return Nothing
     End Function
+
+    ''' <summary>Puts a mail, its lines joined with CRLF, straight into the mailbox (domain/user) that POP3 serves.</summary>
+    Private Shared Sub Drop(ByVal box As String, ByVal ParamArray lines() As String)
+        File.WriteAllText(Path.Combine(Boxes, box, "new", NewTag()), String.Join(vbCrLf, lines) & vbCrLf)
+    End Sub
 
     Private Shared Function WaitForMail(ByVal box As String, ByVal text As String) As String
         For i As Integer = 1 To 80
