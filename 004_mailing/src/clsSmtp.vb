@@ -32,7 +32,7 @@ Public Class qqPop
         m_PopPass = ""
         m_MaxMsgNr = 0
         ' The timeout is in seconds. GetResponse uses it both for the wait for the first data and
-        ' for the whole read.
+        ' for the whole read, or for each pause of a multi-line reply.
         m_TimeOut = 60
         ' IsOk starts True and is only ever set to False, so it records whether any command has
         ' failed since construction.
@@ -114,8 +114,10 @@ Public Class qqPop
     ''' Waits up to m_TimeOut seconds for data, then reads chunk by chunk with a 300 ms pause
     ''' between reads. Reading stops at the CRLF.CRLF terminator, when the total time passes the
     ''' timeout, or when no data has arrived after a pause, which ends a single-line reply.
+    ''' A multi-line reply (bMultiLine) is read on through pauses until its terminator or an
+    ''' error line; each pause may last up to m_TimeOut seconds.
     ''' </summary>
-    Public Function GetResponse() As String
+    Public Function GetResponse(Optional ByVal bMultiLine As Boolean = False) As String
         '获得数据
         Dim qqResponse As String
         qqResponse = ""
@@ -154,11 +156,18 @@ Public Class qqPop
             ' This is the end of a multi-line reply. Servers double a leading dot on message
             ' lines, so a line holding only a dot appears only at the end.
             mEnded = Regex.IsMatch(qqResponse, "\r\n\.\r\n", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
+            ' A multi-line command that fails is answered with a single -ERR line.
+            If bMultiLine And Left(qqResponse, 3) <> "+OK" And qqResponse.EndsWith(vbCrLf) Then mEnded = True
             If mEnded Or mElapsedTime > m_TimeOut Then
                 Exit Do
             End If
 
             Threading.Thread.Sleep(300)
+            If bMultiLine Then
+                mStartTime = Now.TimeOfDay.TotalSeconds
+                Do Until qqNetworkStream.DataAvailable Or Now.TimeOfDay.TotalSeconds - mStartTime > m_TimeOut
+                Loop
+            End If
         Loop
         Return (qqResponse)
     End Function
@@ -281,7 +290,7 @@ Public Class qqPop
         SendText(strCommand)
 
         PopReply = ""
-        PopReply = GetResponse()
+        PopReply = GetResponse(True)
 
         ReplyCode = Left(PopReply, 3)
         If ReplyCode <> "+OK" Then
@@ -314,8 +323,9 @@ Public Class qqPop
         Dim sTextBody As String
         Dim sHtmlBody As String
 
-        ' The header is the text after the +OK status line, up to the first blank line.
-        strPattern = "\+OK.*?\r\n(?<sReturn>.*?)\r\n\r\n"
+        ' The header is the text after the +OK status line, up to the first blank line. It keeps
+        ' the line break of its last line, so that line is read like the others.
+        strPattern = "\+OK.*?\r\n(?<sReturn>.*?\r\n)\r\n"
         sHeader = GetString(strPattern, tmpStr)
         Dim raw As String = tmpStr
         ' The body starts after the first CRLF CRLF, which is 4 characters. With no blank line,
@@ -324,13 +334,15 @@ Public Class qqPop
 
 
         ''开始解Header
-        sTo = GetLineString("To\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
-        sFrom = GetLineString("From\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
-        sCc = GetLineString("Cc\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
-        sSubject = GetLineString("Subject\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
+        ' Each name is anchored at a line start, so Delivered-To, Reply-To or a DKIM-Signature
+        ' field list (h=from:to:...) above the header is not taken for it.
+        sTo = GetLineString("(?m)^To\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
+        sFrom = GetLineString("(?m)^From\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
+        sCc = GetLineString("(?m)^Cc\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
+        sSubject = GetLineString("(?m)^Subject\s*\:\s*(?<sReturn>.*)\r\n", sHeader).Trim
         ' Content-Type is cut at the first ";" or line break, so parameters such as boundary are
         ' read separately. A missing header counts as text/plain.
-        sContentType = GetLineString("Content-Type\s*\:\s*(?<sReturn>.*?)[\;\r\n]", sHeader).Trim
+        sContentType = GetLineString("(?m)^Content-Type\s*\:\s*(?<sReturn>.*?)[\;\r\n]", sHeader).Trim
         If sContentType = "" Then sContentType = "text/plain"
 
         '如果是text/html的话，将直接将内容截取，去掉头信息就是正文
@@ -344,7 +356,7 @@ Public Class qqPop
 
         ElseIf sContentType.ToLower.IndexOf("multipart") <> -1 Then
             '---------------------------------------------
-            Dim sBoundaryPattern As String = "boundary\s*=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\s\;\r\n])"
+            Dim sBoundaryPattern As String = "boundary\s*=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\s\;]+))"
             ' A quoted boundary comes back without its quotes.
             sBoundary = GetLineString(sBoundaryPattern, sHeader)
 
@@ -374,6 +386,8 @@ Public Class qqPop
                 End If
                 nStartPos = sContent.IndexOf(strSearch, nLoop)
                 nEndPos = sContent.IndexOf(strSearch, nStartPos + 2)
+                ' A truncated message has no delimiter after its last one, so there is no part left.
+                If nEndPos = -1 Then Exit Do
                 nLoop = nEndPos
 
                 ' A part starts at the delimiter plus the boundary length, so it begins with the
@@ -401,7 +415,7 @@ Public Class qqPop
                     sTextBody = sTBody
                 ElseIf sTContentType.ToLower.IndexOf("multipart") <> -1 Then
                     '有可能还有子循环
-                    Dim psBoundaryPattern As String = "boundary\s*=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\s\;\r\n])"
+                    Dim psBoundaryPattern As String = "boundary\s*=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\s\;]+))"
                     Dim sPBoundary As String
                     sPBoundary = GetLineString(psBoundaryPattern, sTHeader)
 
@@ -430,6 +444,7 @@ Public Class qqPop
 
                         nSStartPos = sTBody.IndexOf(sSSearch, nSLoop)
                         nSEndPos = sTBody.IndexOf(sSSearch, nSStartPos + 2)
+                        If nSEndPos = -1 Then Exit Do
                         nSLoop = nSEndPos
 
                         sTSBoundary = sTBody.Substring(nSStartPos + sPBoundary.Length, nSEndPos - nSStartPos - sPBoundary.Length)
@@ -458,9 +473,9 @@ Public Class qqPop
                             Dim sTSFileName As String
                             ' "filename" is tried first, then "name". A quoted value is returned
                             ' without its quotes.
-                            sTSFileName = GetLineString("filename\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\;\r\n])", sTSHeader).Trim
+                            sTSFileName = GetLineString("filename\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\;\r\n]+))", sTSHeader).Trim
                             If sTSFileName = "" Then
-                                sTSFileName = GetLineString("name\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\;\r\n])", sTSHeader).Trim
+                                sTSFileName = GetLineString("name\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\;\r\n]+))", sTSHeader).Trim
                             End If
 
                             Dim sTsFileString As String
@@ -484,9 +499,9 @@ Public Class qqPop
                 ElseIf sTContentType.ToLower.IndexOf("image") <> -1 Or sTContentType.ToLower.IndexOf("audio") <> -1 Or sTContentType.ToLower.IndexOf("video") <> -1 Or sTContentType.ToLower.IndexOf("application") <> -1 Then
                     objMail.HasAttachment = True
                     Dim sTFileName As String
-                    sTFileName = GetLineString("filename\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\;\r\n])", sTHeader).Trim
+                    sTFileName = GetLineString("filename\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\;\r\n]+))", sTHeader).Trim
                     If sTFileName = "" Then
-                        sTFileName = GetLineString("name\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\;\r\n])", sTHeader).Trim
+                        sTFileName = GetLineString("name\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\;\r\n]+))", sTHeader).Trim
                     End If
                     Dim sTFileString As String
                     sTFileString = sTBody
@@ -503,10 +518,10 @@ Public Class qqPop
             ' attachment.
             objMail.HasAttachment = True
             Dim sFileName As String
-            sFileName = GetLineString("filename\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\;\r\n])", sHeader).Trim
+            sFileName = GetLineString("filename\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\;\r\n]+))", sHeader).Trim
 
             If sFileName = "" Then
-                sFileName = GetLineString("name\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<strReturn>.*?)[\;\r\n])", sHeader).Trim
+                sFileName = GetLineString("name\s*\=\s*(""(?<sReturn>\S.*?)""|'(?<sReturn>\S.*?)'|(?<sReturn>[^\;\r\n]+))", sHeader).Trim
             End If
             Dim sFileString As String
             sFileString = sContent
