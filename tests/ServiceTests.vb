@@ -73,7 +73,8 @@ Public Class ServiceTests
     End Sub
 
     ' 22: multi-threaded sending hands each address to qqSmtpMulti on the thread pool, which records
-    ' its status itself.
+    ' its status itself, before the run closes the batch; a message that cannot be built (a charset
+    ' the framework does not know) is recorded as a send error, not as sent.
     <Fact>
     Public Sub MultiThreadSendingDeliversAndRecordsStatus()
         Settings("127.0.0.1", "", "", False, True)
@@ -81,13 +82,43 @@ Public Class ServiceTests
 
         Send(sentId)
 
+        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId)))
         Assert.Contains("Hello Alice", WaitForMail("mail.test/alice", tag))
         Assert.Contains("Hello Bob", WaitForMail("mail.test/bob", tag))
-        For i As Integer = 1 To 40
-            If CInt(Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId)) = 2 Then Exit For
-            Threading.Thread.Sleep(250)
-        Next
-        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId)))
+
+        NewSend("alice@mail.test")
+        Exec("UPDATE tblCampaign SET HtmlBody = @p1 WHERE CamId = @p0", camId, "<html><head><meta charset=""x-unknown""></head><body>Hello</body></html>")
+        Send(sentId)
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId)))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblSentErr WHERE SentId = @p0", sentId)))
+    End Sub
+
+    ' 22: one qqSmtpMulti used for two messages, as its Init allows: the first with a list of Cc
+    ' addresses, a sender name and subject outside ASCII and a line that starts with a dot; the
+    ' second without a Reply-To of its own.
+    <Fact>
+    Public Sub QqSmtpMultiSendsTheMessageAsGiven()
+        Dim email As New renviDor.qqSmtpMulti
+        email.From = "alice@mail.test"
+        email.FromName = "Zo" & ChrW(235)
+        email.To = "alice@mail.test"
+        email.Cc = "bob@mail.test;alice@mail.test"
+        email.ReplyTo = "bob@mail.test"
+        email.Subject = "Gr" & ChrW(252) & "sse " & tag & " ?_"
+        email.TextBody = "Hello" & vbCrLf & ".dot " & tag
+        email.SendMail(New Threading.AutoResetEvent(False))
+        Dim mail As String = WaitForMail("mail.test/alice", ".dot " & tag)
+        Assert.Contains("From: =?utf-8?Q?Zo=C3=AB?= <alice@mail.test>", mail)
+        Assert.Contains("Subject: =?utf-8?Q?Gr=C3=BCsse_" & tag & "_=3F=5F?", mail)
+        Assert.Contains("Reply-To: bob@mail.test", mail)
+        Assert.Contains(vbLf & ".dot " & tag, WaitForMail("mail.test/bob", tag))
+
+        email.From = "alice@mail.test"
+        email.To = "alice@mail.test"
+        email.Subject = tag & " again"
+        email.TextBody = "Hello again"
+        email.SendMail(New Threading.AutoResetEvent(False))
+        Assert.Contains("Reply-To: <alice@mail.test>", WaitForMail("mail.test/alice", tag & " again"))
     End Sub
 
     ' 23: a relay login that the server refuses stops the run before any mail: the send goes back to
@@ -107,6 +138,13 @@ Public Class ServiceTests
         Assert.Equal(errors + 1, CInt(Scalar("SELECT COUNT(*) FROM tblErrLog WHERE ErrDes LIKE 'SMTP server validation failure%'")))
         Threading.Thread.Sleep(1000)
         Assert.Null(FindMail("mail.test/alice", tag))
+
+        ' A relay that cannot be reached at all puts the send back in the queue as well.
+        Settings("127.0.0.2", "", "", False, False)
+        NewSend("alice@mail.test")
+        Exec("UPDATE tblCamSent SET Status = 1 WHERE SentId = @p0", sentId)
+        Send(sentId)
+        Assert.Equal(0, CInt(Scalar("SELECT Status FROM tblCamSent WHERE SentId = @p0", sentId)))
     End Sub
 
     ' 26: one maintenance pass turns a due schedule into a send, records the bounce waiting in the

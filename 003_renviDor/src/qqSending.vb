@@ -734,7 +734,9 @@ Public Class qqSending
                     Exit Sub
                 End If
             Catch ex As Exception
-                ' An exception during the check ends the run without the rollback done above.
+                ' An exception during the check, such as an unreachable server, rolls the sending
+                ' back as above.
+                SmtpErrorRollBack(m_SentId)
                 qqLog.AddLog("SMTP server validation failure, check your SMTP setting and wait for resume.qqSending.vb check smtp 2<br>" & ex.Message)
                 Exit Sub
             End Try
@@ -862,6 +864,9 @@ Public Class qqSending
             strSql = "Proc_SendingGetEmail"
         End If
         ds = SqlHelper.ExecuteDataset(strConnect, CommandType.StoredProcedure, strSql, para)
+
+        ' The signals of the sends queued on the thread pool, waited for before the batch closes.
+        Dim Signals As New ArrayList
 
         For Each drRow In ds.Tables(0).Rows
 
@@ -1070,8 +1075,9 @@ Public Class qqSending
                     Email.isRetry = m_isRetry
 
                     Dim signal As New AutoResetEvent(False)
-                    ' Nothing here waits on signal, so the loop moves on at once and the
-                    ' batch-complete step below can run while queued sends are still in progress.
+                    ' The loop moves on at once; signal is waited for after the loop, so the
+                    ' batch-complete step below runs once every queued send has recorded its status.
+                    Signals.Add(signal)
                     ThreadPool.QueueUserWorkItem(New WaitCallback(AddressOf Email.SendMail), signal)
 
                 End If
@@ -1080,6 +1086,10 @@ Public Class qqSending
                 strTo = ""
 
             End If
+        Next
+
+        For Each Sent As AutoResetEvent In Signals
+            Sent.WaitOne()
         Next
 
         'Batch Complete

@@ -164,14 +164,14 @@ Public Class qqSmtpMulti
     End Property
 
     ''' <summary>
-    ''' Dot-stuffing is applied on set, so the stored body already has its leading dots doubled.
+    ''' The body is stored as given; HtmlContent and TextContent apply the dot-stuffing.
     ''' </summary>
     Property TextBody() As String
         Get
             Return m_TextBody
         End Get
         Set(ByVal Value As String)
-            m_TextBody = DoubDots(Value)
+            m_TextBody = Value
         End Set
     End Property
     Property HtmlBody() As String
@@ -179,7 +179,7 @@ Public Class qqSmtpMulti
             Return m_HtmlBody
         End Get
         Set(ByVal Value As String)
-            m_HtmlBody = DoubDots(Value)
+            m_HtmlBody = Value
         End Set
     End Property
 
@@ -273,6 +273,7 @@ Public Class qqSmtpMulti
         m_SmtpPass = ""
         m_To = ""
         m_Cc = ""
+        m_ReplyTo = ""
         m_TimeOut = 10
         m_isOk = True
         m_ErrDes = ""
@@ -285,6 +286,8 @@ Public Class qqSmtpMulti
         SmtpReply = ""
         SmtpReplyCode = ""
 
+        ' The connection of the previous message is closed before a new client replaces it.
+        If Not qqTcpClient Is Nothing Then qqTcpClient.Close()
         qqTcpClient = New TcpClient
         HasAttachment = False
         AttachmentList = New ArrayList
@@ -460,7 +463,8 @@ Public Class qqSmtpMulti
             m_To = "<" & m_To & ">"
         End If
         If m_Cc <> "" Then
-            If m_Cc.IndexOf(">") = -1 And m_Cc.Length > 5 Then
+            ' A list separated by semicolons is bracketed address by address when it is split.
+            If m_Cc.IndexOf(">") = -1 And m_Cc.IndexOf(";") = -1 And m_Cc.Length > 5 Then
                 m_Cc = "<" & m_Cc & ">"
             End If
         End If
@@ -501,6 +505,7 @@ Public Class qqSmtpMulti
             If m_Cc.IndexOf(";") <> -1 Then
                 strRcpt = m_Cc.Split(CChar(";"))
                 For Each Item As String In strRcpt
+                    If Item.IndexOf(">") = -1 Then Item = "<" & Item.Trim & ">"
                     strText = "RCPT TO:" & Item & vbCrLf
                     SendText(strText)
                     SmtpReply = GetResponse()
@@ -601,11 +606,11 @@ Public Class qqSmtpMulti
         'Added to encode the M_FromName portion to Quoted-Printable format
         strFrom = m_From
         If m_FromName <> "" Then
-            ' The quoted name is joined to the bracketed address. If anything in the result is
-            ' non-ASCII, the whole string, address included, becomes encoded words.
+            ' The quoted name is joined to the bracketed address. A non-ASCII name becomes
+            ' encoded words, without quotes, and the address follows them as it is.
             strFrom = """" & m_FromName & """" & m_From
-            If Not isAscii(strFrom) Then
-                strFrom = QPEncodeHeader(strFrom, m_CharSet)
+            If Not isAscii(m_FromName) Then
+                strFrom = QPEncodeHeader(m_FromName, m_CharSet) & " " & m_From
             End If
         End If
 
@@ -1075,7 +1080,9 @@ Public Class qqSmtpMulti
             asc = singlebyte
 
             Select Case asc
-                Case Is < &H21, &H3D, Is > &H7E
+                ' "?" (0x3F) and "_" (0x5F) are escaped too, since in an encoded word they end
+                ' the word and stand for a space.
+                Case Is < &H21, &H3D, &H3F, &H5F, Is > &H7E
                     If asc = &HA Or asc = &HD Then
                         resultString.Append(Chr(asc))
                         lineLength = 0
@@ -1196,7 +1203,8 @@ Public Class qqSmtpMulti
 
         Catch ex As Exception
             qqLog.AddLog("MultiThreads sending error, qqSmtpMulti.vb SendMail try catch error." & ex.Message)
-            InsertErrLog(m_EmailId, m_SendId)
+            ' The message was not handed over; it is recorded below as a send error.
+            m_isOk = False
         End Try
 
 EndSub:
