@@ -66,29 +66,34 @@ Private Sub InitializeComponent()
         Me.Timer1.Enabled = False
     End Sub
     Dim LastSendTime As Date
+    ' Held by the tick that is running; a tick that cannot take it leaves the run to that one.
+    Dim RunLock As New Object
     ''' <summary>
     ''' Timer1 fires every 100 seconds on a thread-pool thread, so a tick can arrive while an
-    ''' earlier run is still sending.
+    ''' earlier run is still sending; such a tick skips.
     ''' </summary>
     Private Sub Timer1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timer1.Elapsed
-        ' LastSendTime starts at the minimum date, so the first tick always runs. TotalMinutes is
-        ' rounded into an integer here.
-        Dim iMinutes As Integer = Now.Subtract(LastSendTime).TotalMinutes
-        If iMinutes > 10 Then
-            ' Setting it to now before the run makes overlapping ticks skip, but only for the
-            ' first 10 minutes of a run.
-            LastSendTime = Now
+        If Not Threading.Monitor.TryEnter(RunLock) Then Exit Sub
+        Try
+            ' LastSendTime starts at the minimum date, so the first tick always runs. TotalMinutes is
+            ' rounded into an integer here.
+            Dim iMinutes As Integer = Now.Subtract(LastSendTime).TotalMinutes
+            If iMinutes > 10 Then
+                LastSendTime = Now
 
-            ' Pending tasks go before retries. Each list has its own error handler, so a failure
-            ' in one still lets the other run.
-            CheckTask()
-            '-------------retry task------------------------
-            CheckRetryTask()
+                ' Pending tasks go before retries. Each list has its own error handler, so a failure
+                ' in one still lets the other run.
+                CheckTask()
+                '-------------retry task------------------------
+                CheckRetryTask()
 
-            ' Moving it back a day lets the next tick, at most 100 seconds later, start a new run
-            ' instead of waiting 10 minutes.
-            LastSendTime = Now.AddDays(-1)
-        End If
+                ' Moving it back a day lets the next tick, at most 100 seconds later, start a new run
+                ' instead of waiting 10 minutes.
+                LastSendTime = Now.AddDays(-1)
+            End If
+        Finally
+            Threading.Monitor.Exit(RunLock)
+        End Try
 
     End Sub
     ''' <summary>
