@@ -13,5 +13,8 @@ Public Class PartsTests
         Assert.Equal(0, mailing.Encryption.Decrypt(bad))
         Assert.Equal(0, mailing.Encryption.Decrypt(code.Substring(1)))
         Assert.Equal(0, mailing.Encryption.Decrypt("abcdefghijklmnop"))
+        ' 003's qqCrypt gives back exactly the text it encrypted.
+        Dim crypt As New renviDor.qqCrypt
+        Assert.Equal("1001", crypt.DecryptString(crypt.EncryptString("1001")))
     End Sub
 End Class

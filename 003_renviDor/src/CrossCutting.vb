@@ -160,7 +160,7 @@ Public Class qqCrypt
 
             Dim PlainStream As MemoryStream = DecryptStream(StringStream)
 
-            Return BytesToString(PlainStream.GetBuffer)
+            Return BytesToString(PlainStream.ToArray)
         Catch ex As Exception
             Return String.Empty
         End Try
