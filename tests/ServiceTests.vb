@@ -23,6 +23,9 @@ Public Class ServiceTests
     Public Sub CheckTaskSendsDueCampaignAndRecordsRefusedAddressAsReturn()
         Settings("127.0.0.1", "alice@mail.test", "alice", False, False)
         NewSend("alice@mail.test", "bob@mail.test", "nobody@mail.test")
+        ' (a root-relative link under the base, and a merged city outside ASCII for Bob)
+        Exec("UPDATE tblCampaign SET HtmlBody = @p1 WHERE CamId = @p0", camId, "<html><head><base href=""http://example.com/news/""></head><body><p>Hello ##FirstName## from ##City##</p><p><a href=""/more.html"">more news</a></p></body></html>")
+        Exec("UPDATE tblEmailAddress SET City = @p1 WHERE EmailId = @p0", ids(1), "Bobvill" & ChrW(233))
 
         Dim svc As New renviDor.qqMailSend
         Invoke(svc, "OnStop")
@@ -35,7 +38,8 @@ Public Class ServiceTests
         Assert.Matches("http://127\.0\.0\.1:8080/mr\.aspx\?l=\d+&e=" & ids(0), mail)
         Assert.Contains("http://127.0.0.1:8080/img.aspx?c=" & camId & "&e=" & ids(0), mail)
         Assert.Contains("Content-type: text/plain; charset=us-ascii", mail)
-        Assert.Contains("Hello Bob from Bobville", WaitForMail("mail.test/bob", tag))
+        Assert.Equal("http://example.com/more.html", CStr(Scalar("SELECT FullUrl FROM tblLink WHERE CamId = @p0", camId)))
+        Assert.Contains("Hello Bob from Bobvill=C3=A9", WaitForMail("mail.test/bob", tag))
         Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tblSent WHERE SentId = @p0 AND isSent = 1", sentId)))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tblReturn WHERE EmailId = @p0 AND CamId = @p1", ids(2), camId)))
         Assert.Equal(2, CInt(Scalar("SELECT Status FROM tblCamSent WHERE SentId = @p0", sentId)))

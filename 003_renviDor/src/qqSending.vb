@@ -190,13 +190,16 @@ Public Class qqSending
 
         If BaseUrl <> "" And OriUrl.ToLower.IndexOf("http://") = -1 And OriUrl.ToLower.IndexOf("https://") = -1 Then
             LinkUrl = OriUrl
+            Dim RootUrl As String = BaseUrl
             If LinkUrl.StartsWith("/") Or LinkUrl.StartsWith("\") Then
                 LinkUrl = LinkUrl.Substring(1)
+                ' A root-relative link starts at the host of the base, not at its folder.
+                RootUrl = Regex.Replace(BaseUrl, "^(\w+://[^/\\]*).*$", "$1")
             End If
             ' Relative URLs are joined to the base href. Example: a base ending in "/site/",
-            ' trimmed to ".../site", and href "/a.html" give ".../site/a.html". Without a base tag
-            ' a relative URL is stored unchanged.
-            FullUrl = BaseUrl + "/" + LinkUrl
+            ' trimmed to ".../site", and href "a.html" give ".../site/a.html", href "/a.html" gives
+            ' the host's "/a.html". Without a base tag a relative URL is stored unchanged.
+            FullUrl = RootUrl + "/" + LinkUrl
         Else
             FullUrl = OriUrl
         End If
@@ -825,7 +828,7 @@ Public Class qqSending
 
         ' Charset and transfer encoding are chosen once for the whole campaign, from subject and
         ' bodies after tracking links and the open image are added. Recipient field values are
-        ' substituted later and are not part of this test.
+        ' substituted later; a recipient whose merged mail is not ASCII gets utf-8 in the loop.
         strText = strSubject & rHtmlBody & rTextBody
 
         CharSet = getCharSet(strText)
@@ -952,14 +955,22 @@ Public Class qqSending
                     tSubject = Regex.Replace(tSubject, "\#\#\s*OTHERINFO2\s*\#\#", DeNullString(drRow.Item("OtherInfo2")), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
                 End If
 
+                ' A merged field or sender name outside ASCII in an otherwise ASCII mail is sent as utf-8.
+                Dim tCharSet As String = CharSet
+                Dim tEncoding As qqSmtp.EnumContentEncoding = ContentTransferEncoding
+                If CharSet.ToLower = "us-ascii" And Not isAscii(tSubject & FromName & tHtmlBody & tTextBody) Then
+                    tCharSet = "utf-8"
+                    tEncoding = qqSmtp.EnumContentEncoding.QuotedPrintable
+                End If
+
                 'Sending one by one
 
                 If MultiThread = False Then
 
                     Dim Email As New qqSmtp
 
-                    Email.CharSet = CharSet
-                    Email.ContentTransferEncoding = ContentTransferEncoding
+                    Email.CharSet = tCharSet
+                    Email.ContentTransferEncoding = tEncoding
                     Email.From = FromEmail
                     Email.FromName = FromName
                     Email.ReturnAddress = ReturnEmail
@@ -1032,8 +1043,8 @@ Public Class qqSending
 
                     ' In this branch the loop records no delivery status itself; the ids set below
                     ' are handed to the qqSmtpMulti instance along with the message.
-                    Email.CharSet = CharSet
-                    Email.ContentTransferEncoding = ContentTransferEncoding
+                    Email.CharSet = tCharSet
+                    Email.ContentTransferEncoding = tEncoding
                     Email.From = FromEmail
                     Email.FromName = FromName
                     Email.ReturnAddress = ReturnEmail
