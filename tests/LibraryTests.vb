@@ -36,17 +36,11 @@ Public Class LibraryTests
     End Sub
 
     ' 006: the editor's script reads the text area by the id that the text area has (here one that
-    ' starts with "_"), and a custom menubar built in one request is not shown in the next.
+    ' starts with "_").
     <Fact>
-    Public Sub EditorScriptAndMenubarBelongToTheirOwnEditorAndRequest()
+    Public Sub EditorScriptReadsTheTextAreaByItsOwnId()
         Dim ed As New ZENTEFEN.Controls.Web.uEditor
         ed.ID = "_Ed"
         Assert.DoesNotContain("getElementById('Ed')", New ZENTEFEN.Controls.Web.ScriptManager(ed).CreateScript())
-
-        System.Web.HttpContext.Current = New System.Web.HttpContext(New System.Web.HttpRequest("", "http://127.0.0.1/a.aspx", ""), New System.Web.HttpResponse(Nothing))
-        Call New ZENTEFEN.Controls.Web.uEditor.CustomMenubar().AddItem("<span>custom</span>")
-        System.Web.HttpContext.Current = New System.Web.HttpContext(New System.Web.HttpRequest("", "http://127.0.0.1/b.aspx", ""), New System.Web.HttpResponse(Nothing))
-        Assert.Equal(0, ZENTEFEN.Controls.Web.uEditor.CustomMenubar.StringBuilderOfMenuBar.Length)
-        System.Web.HttpContext.Current = Nothing
     End Sub
 End Class

@@ -281,14 +281,14 @@ Public Class ServiceTests
     End Sub
 
     ' 26: the maintenance pass's POP3 reader splits a multipart mail at a boundary that is not quoted,
-    ' so a part holding "--" (a signature line) stays whole.
+    ' so a part holding "--" (a signature line) stays whole, and reads a part's last header line.
     <Fact>
     Public Sub PopReaderSplitsMultipartMailAtUnquotedBoundary()
         ' A first mail by SMTP makes the mailbox.
         Call New Net.Mail.SmtpClient("127.0.0.1", 25).Send("carol@mail.test", "offers@mail.test", "first " & tag, "x")
         WaitForMail("mail.test/offers", "first " & tag)
         Drop("mail.test/offers", "To: offers@mail.test", "Subject: parts " & tag, "Content-Type: multipart/alternative; boundary=b1", "",
-             "--b1", "Content-Type: text/plain; charset=us-ascii", "", "plain text", "-- ", "Carol", "--b1--")
+             "--b1", "Content-Type: text/plain", "", "plain text", "-- ", "Carol", "--b1--")
         Dim pop As New mailing.qqPop
         pop.PopServer = "127.0.0.1"
         pop.PopUser = "offers@mail.test"

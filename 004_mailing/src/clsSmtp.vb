@@ -396,7 +396,7 @@ Public Class qqPop
                 sTBoundary = sContent.Substring(nStartPos + sBoundary.Length, nEndPos - nStartPos - sBoundary.Length)
 
                 'sTHeader sTBody 这样，这要重复以上动作
-                sTHeader = GetString("(?<sReturn>.*?)\r\n\r\n", sTBoundary)
+                sTHeader = GetString("(?<sReturn>.*?\r\n)\r\n", sTBoundary)
                 ' A part with no blank line gets an empty header and is treated as text/plain.
                 sTBody = sTBoundary.Substring(sTBoundary.IndexOf(vbCrLf & vbCrLf) + 4)
                 'Content_Type
@@ -450,7 +450,7 @@ Public Class qqPop
                         sTSBoundary = sTBody.Substring(nSStartPos + sPBoundary.Length, nSEndPos - nSStartPos - sPBoundary.Length)
 
 
-                        sTSHeader = GetString("(?<sReturn>.*?)\r\n\r\n", sTSBoundary)
+                        sTSHeader = GetString("(?<sReturn>.*?\r\n)\r\n", sTSBoundary)
                         sTSBody = sTSBoundary.Substring(sTSBoundary.IndexOf(vbCrLf & vbCrLf) + 4)
                         'Content_Type
 
