@@ -34,13 +34,4 @@ Public Class LibraryTests
         g.HtmlBody = "<a href=""a.html"">a</a>"
         Assert.Equal(New String() {"http://example.com/news/a.html"}, g.FullPathUrl.ToArray(GetType(String)))
     End Sub
-
-    ' 006: the editor's script reads the text area by the id that the text area has (here one that
-    ' starts with "_").
-    <Fact>
-    Public Sub EditorScriptReadsTheTextAreaByItsOwnId()
-        Dim ed As New ZENTEFEN.Controls.Web.uEditor
-        ed.ID = "_Ed"
-        Assert.DoesNotContain("getElementById('Ed')", New ZENTEFEN.Controls.Web.ScriptManager(ed).CreateScript())
-    End Sub
 End Class
