@@ -51,6 +51,32 @@ Public Class ServiceTests
         Assert.Contains("From: =?utf-8?Q?Zo=C3=AB?= <bob@mail.test>", WaitForMail("mail.test/bob", tag & "cc"))
     End Sub
 
+    ' 46: 004's copy of the sender keeps the template's us-ascii for Alice and sends Bob's mail, whose
+    ' merged city is not ASCII, as utf-8. (In an AppDomain of its own: its HttpUtility would put System.Web's
+    ' configuration in place of this process's App.config, see Site.vb.)
+    <Fact>
+    Public Sub MailingSenderSendsNonAsciiMergedFieldsAsUtf8()
+        Settings("127.0.0.1", "", "", False, False)
+        NewSend("alice@mail.test", "bob@mail.test")
+        Exec("UPDATE tblEmailAddress SET City = @p1 WHERE EmailId = @p0", ids(1), "Bobvill" & ChrW(233))
+        Dim domain As AppDomain = AppDomain.CreateDomain("mailing", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            domain.SetData("SentId", sentId)
+            domain.DoCallBack(AddressOf MailingSend)
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+        Assert.Contains("charset=us-ascii", WaitForMail("mail.test/alice", tag))
+        Dim mail As String = WaitForMail("mail.test/bob", tag)
+        Assert.Contains("charset=utf-8", mail)
+        Assert.Contains("Hello Bob from Bobvill=C3=A9", mail)
+    End Sub
+
+    Private Shared Sub MailingSend()
+        Dim s As New mailing.qqSending With {.SentId = CInt(AppDomain.CurrentDomain.GetData("SentId"))}
+        s.SendCampaign()
+    End Sub
+
     ' 20: an address whose sending failed is sent again by the retry pass and marked done.
     <Fact>
     Public Sub CheckRetryTaskResendsFailedAddress()
