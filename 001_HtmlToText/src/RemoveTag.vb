@@ -242,14 +242,14 @@ Public Class RemoveTag
 		Dim strMatchText As String = m.Groups("strText").Value
 		Dim newUrl As String
 		If m_BaseUrl <> "" And strMatchUrl.ToLower().IndexOf("http://") = - 1 And strMatchUrl.ToLower().IndexOf("https://") = - 1 And Not strMatchUrl.ToLower().StartsWith("mailto") Then
-			Dim strMethedUrl As String = strMatchUrl
+			Dim strUrlPath As String = strMatchUrl
 			Dim strRootUrl As String = m_BaseUrl
-			If strMethedUrl.StartsWith("/") Or strMethedUrl.StartsWith("\") Then
-				strMethedUrl = strMethedUrl.Substring(1)
+			If strUrlPath.StartsWith("/") Or strUrlPath.StartsWith("\") Then
+				strUrlPath = strUrlPath.Substring(1)
 				' A root-relative link starts at the host of the base, not at its folder.
 				strRootUrl = Regex.Replace(m_BaseUrl, "^(\w+://[^/\\]*).*$", "$1")
 			End If
-			newUrl = strRootUrl + "/" + strMethedUrl
+			newUrl = strRootUrl + "/" + strUrlPath
 		Else
 			newUrl = strMatchUrl
 		End If
