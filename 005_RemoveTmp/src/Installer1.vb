@@ -50,8 +50,8 @@ Imports System.IO
             ' The script folder is removed before either service starts. Each helper catches its
             ' own errors, so one failure never skips the later steps.
             RemoveTemp()
-            StartService1()
-            StartService2()
+            StartMailSendService()
+            StartMaintenanceService()
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try
@@ -72,7 +72,7 @@ Imports System.IO
         End Try
     End Sub
 
-    Public Sub StartService1()
+    Public Sub StartMailSendService()
         Dim sc As ServiceController
         sc = New ServiceController("qqMailSend")
         Try
@@ -85,7 +85,7 @@ Imports System.IO
     End Sub
 
 
-    Public Sub StartService2()
+    Public Sub StartMaintenanceService()
         Dim sc As ServiceController
         sc = New ServiceController("qqMaintenance")
         Try
