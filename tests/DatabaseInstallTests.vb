@@ -8,7 +8,7 @@ Public Class DatabaseInstallTests
 
     Const ServerCon As String = "Data Source=127.0.0.1; User ID=sa; Password=renviDor1"
 
-    ' 007: the scripts that ship with it, run by Form1's own steps in Button1_Click's order on a
+    ' 007: the scripts that ship with it, run by Form1's own steps in btInstall_Click's order on a
     ' database of their own, give every table, view, function and procedure, the seed rows and
     ' the administrator that Proc_Init makes.
     <Fact>
@@ -69,7 +69,7 @@ Public Class DatabaseInstallTests
         Using f As New InstallDatabase.Form1
             f.Controls("cbSqlServer").Text = "127.0.0.1"
             f.Controls("TxtPass").Text = "wrong"
-            Priv(f, "Button1_Click", f, EventArgs.Empty)
+            Priv(f, "btInstall_Click", f, EventArgs.Empty)
             Assert.Equal("login failed, please try again.", f.Controls("LbMsg").Text)
             Assert.False(f.Controls("PB1").Visible)
         End Using

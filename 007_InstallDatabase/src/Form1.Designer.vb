@@ -17,7 +17,7 @@ Partial Class Form1
     'NOTE: The following procedure is required by the Windows Form Designer
     'It can be modified using the Windows Form Designer.  
     'Do not modify it using the code editor.
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents btInstall As System.Windows.Forms.Button
     Friend WithEvents Label4 As System.Windows.Forms.Label
     Friend WithEvents PictureBox1 As System.Windows.Forms.PictureBox
     Friend WithEvents Label3 As System.Windows.Forms.Label
@@ -33,7 +33,7 @@ Partial Class Form1
     Friend WithEvents PB1 As System.Windows.Forms.ProgressBar
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
         Dim resources As System.Resources.ResourceManager = New System.Resources.ResourceManager(GetType(Form1))
-        Me.Button1 = New System.Windows.Forms.Button
+        Me.btInstall = New System.Windows.Forms.Button
         Me.Label4 = New System.Windows.Forms.Label
         Me.PictureBox1 = New System.Windows.Forms.PictureBox
         Me.Label3 = New System.Windows.Forms.Label
@@ -49,14 +49,14 @@ Partial Class Form1
         Me.PB1 = New System.Windows.Forms.ProgressBar
         Me.SuspendLayout()
         '
-        'Button1
+        'btInstall
         '
-        Me.Button1.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.Button1.Location = New System.Drawing.Point(232, 320)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(64, 24)
-        Me.Button1.TabIndex = 22
-        Me.Button1.Text = "install"
+        Me.btInstall.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.btInstall.Location = New System.Drawing.Point(232, 320)
+        Me.btInstall.Name = "btInstall"
+        Me.btInstall.Size = New System.Drawing.Size(64, 24)
+        Me.btInstall.TabIndex = 22
+        Me.btInstall.Text = "install"
         '
         'Label4
         '
@@ -185,7 +185,7 @@ Partial Class Form1
         Me.Controls.Add(Me.PB1)
         Me.Controls.Add(Me.btDone)
         Me.Controls.Add(Me.LbMsg)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.btInstall)
         Me.Controls.Add(Me.Label4)
         Me.Controls.Add(Me.PictureBox1)
         Me.Controls.Add(Me.Label3)

@@ -64,7 +64,7 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub btInstall_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btInstall.Click
         LbMsg.Text = "installing database..."
         LbMsg.Update()
         ' PB1.Maximum is 80, so the 80 set after Proc_Init shows a full bar.
@@ -122,7 +122,7 @@ Public Class Form1
                     bProblemOccured = True
                     Dim sProblem As String = ex.Message
                     LbMsg.Text = "dropping database failed, you can install database manually"
-                    Button1.Enabled = True
+                    btInstall.Enabled = True
                     btDone.Enabled = True
                     PB1.Value = 0
                     PB1.Visible = False
@@ -140,7 +140,7 @@ Public Class Form1
                     bProblemOccured = True
                     Dim sProblem As String = ex.Message
                     LbMsg.Text = "creating database failed, you can install database manually"
-                    Button1.Enabled = True
+                    btInstall.Enabled = True
                     btDone.Enabled = True
                     PB1.Value = 0
                     PB1.Visible = False
@@ -166,7 +166,7 @@ Public Class Form1
             LbMsg.Text = "creating database failed, you can install database manually" & vbCrLf
             Dim sProblem As String = ex.Message
             MsgBox(sProblem, MsgBoxStyle.Critical, "error")
-            Button1.Enabled = True
+            btInstall.Enabled = True
             btDone.Enabled = True
             PB1.Value = 0
             PB1.Visible = False
@@ -205,7 +205,7 @@ Public Class Form1
             LbMsg.Text = "installing failed, you can install database manually"
             Dim sProblem As String = ex.Message
             MsgBox(sProblem, MsgBoxStyle.Critical, "error")
-            Button1.Enabled = True
+            btInstall.Enabled = True
             btDone.Enabled = True
             PB1.Value = 0
             PB1.Visible = False
@@ -218,7 +218,7 @@ Public Class Form1
 
         LbMsg.Text = "database has been installed on your machine"
         PB1.Visible = False
-        Button1.Enabled = False
+        btInstall.Enabled = False
         btDone.Enabled = True
     End Sub
 
