@@ -23,7 +23,7 @@ timeout 300 xvfb-run -a -s "-screen 0 800x600x24" bash -c '
   sleep 1
   clear="End $(printf "BackSpace %.0s" $(seq 40))"
   # A click puts the focus into the server box; Tab then goes on in the tab order of the form:
-  # the checked radio button (rb2, SQL Server authentication), login name, password, "install".
+  # the checked radio button (rbSqlAuth, SQL Server authentication), login name, password, "install".
   xdotool mousemove --window $W 240 44 click 1
   xdotool key $clear; xdotool type 127.0.0.1
   xdotool key Tab Tab $clear; xdotool type sa

@@ -24,8 +24,8 @@ Partial Class Form1
     Friend WithEvents Label2 As System.Windows.Forms.Label
     Friend WithEvents TxtPass As System.Windows.Forms.TextBox
     Friend WithEvents txtUser As System.Windows.Forms.TextBox
-    Friend WithEvents rb2 As System.Windows.Forms.RadioButton
-    Friend WithEvents rb1 As System.Windows.Forms.RadioButton
+    Friend WithEvents rbSqlAuth As System.Windows.Forms.RadioButton
+    Friend WithEvents rbWinAuth As System.Windows.Forms.RadioButton
     Friend WithEvents cbSqlServer As System.Windows.Forms.ComboBox
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents LbMsg As System.Windows.Forms.Label
@@ -40,8 +40,8 @@ Partial Class Form1
         Me.Label2 = New System.Windows.Forms.Label
         Me.TxtPass = New System.Windows.Forms.TextBox
         Me.txtUser = New System.Windows.Forms.TextBox
-        Me.rb2 = New System.Windows.Forms.RadioButton
-        Me.rb1 = New System.Windows.Forms.RadioButton
+        Me.rbSqlAuth = New System.Windows.Forms.RadioButton
+        Me.rbWinAuth = New System.Windows.Forms.RadioButton
         Me.cbSqlServer = New System.Windows.Forms.ComboBox
         Me.Label1 = New System.Windows.Forms.Label
         Me.LbMsg = New System.Windows.Forms.Label
@@ -113,25 +113,25 @@ Partial Class Form1
         Me.txtUser.TabIndex = 16
         Me.txtUser.Text = "sa"
         '
-        'rb2
+        'rbSqlAuth
         '
-        Me.rb2.Checked = True
-        Me.rb2.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.rb2.Location = New System.Drawing.Point(72, 152)
-        Me.rb2.Name = "rb2"
-        Me.rb2.Size = New System.Drawing.Size(208, 24)
-        Me.rb2.TabIndex = 15
-        Me.rb2.TabStop = True
-        Me.rb2.Text = "Sql Server authentication"
+        Me.rbSqlAuth.Checked = True
+        Me.rbSqlAuth.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.rbSqlAuth.Location = New System.Drawing.Point(72, 152)
+        Me.rbSqlAuth.Name = "rbSqlAuth"
+        Me.rbSqlAuth.Size = New System.Drawing.Size(208, 24)
+        Me.rbSqlAuth.TabIndex = 15
+        Me.rbSqlAuth.TabStop = True
+        Me.rbSqlAuth.Text = "Sql Server authentication"
         '
-        'rb1
+        'rbWinAuth
         '
-        Me.rb1.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.rb1.Location = New System.Drawing.Point(72, 120)
-        Me.rb1.Name = "rb1"
-        Me.rb1.Size = New System.Drawing.Size(176, 24)
-        Me.rb1.TabIndex = 14
-        Me.rb1.Text = "Windows authentication"
+        Me.rbWinAuth.Font = New System.Drawing.Font("Microsoft Sans Serif", 10.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.rbWinAuth.Location = New System.Drawing.Point(72, 120)
+        Me.rbWinAuth.Name = "rbWinAuth"
+        Me.rbWinAuth.Size = New System.Drawing.Size(176, 24)
+        Me.rbWinAuth.TabIndex = 14
+        Me.rbWinAuth.Text = "Windows authentication"
         '
         'cbSqlServer
         '
@@ -192,8 +192,8 @@ Partial Class Form1
         Me.Controls.Add(Me.Label2)
         Me.Controls.Add(Me.TxtPass)
         Me.Controls.Add(Me.txtUser)
-        Me.Controls.Add(Me.rb2)
-        Me.Controls.Add(Me.rb1)
+        Me.Controls.Add(Me.rbSqlAuth)
+        Me.Controls.Add(Me.rbWinAuth)
         Me.Controls.Add(Me.cbSqlServer)
         Me.Controls.Add(Me.Label1)
         Me.Name = "Form1"

@@ -37,9 +37,9 @@ Public Class Form1
         PB1.Visible = False
     End Sub
 
-    Private Sub rb2_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rb2.CheckedChanged
+    Private Sub rbSqlAuth_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rbSqlAuth.CheckedChanged
         LbMsg.Text = ""
-        If rb2.Checked Then
+        If rbSqlAuth.Checked Then
             TxtPass.ReadOnly = False
             txtUser.ReadOnly = False
             txtUser.Enabled = True
@@ -54,12 +54,12 @@ Public Class Form1
                 "This installation will grant windows account ASPNET to the database. " & vbCrLf & _
                 "If your IIS is using a different account, you need to configurate this manually." & vbCrLf & _
                 "Are you sure you want to use Windows authentication?"
-            ' DefaultButton2 makes No the default. Setting rb2 back to checked raises this handler
-            ' again with rb2 checked, which re-enables the login fields.
+            ' DefaultButton2 makes No the default. Setting rbSqlAuth back to checked raises this handler
+            ' again with rbSqlAuth checked, which re-enables the login fields.
             Dim rsltUseWinAuth As MsgBoxResult = _
                 MsgBox(sMsg, MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, "Do you want to coninue?")
             If rsltUseWinAuth <> vbYes Then
-                rb2.Checked = True
+                rbSqlAuth.Checked = True
             End If
         End If
     End Sub
@@ -76,7 +76,7 @@ Public Class Form1
         sSource = cbSqlServer.Text.Trim
         sUser = txtUser.Text.Trim
         sPassword = TxtPass.Text.Trim
-        If rb1.Checked Then
+        If rbWinAuth.Checked Then
             bUseWinAuth = False
         Else
             bUseWinAuth = True
@@ -84,8 +84,8 @@ Public Class Form1
 
         'build final connection string
         Dim sFinalCon As String = "Data Source=" & sSource & "; "
-        ' bUseWinAuth is True when rb2 (Sql Server authentication) is checked, so that branch puts
-        ' the login name and password into the connection string; rb1 (Windows authentication)
+        ' bUseWinAuth is True when rbSqlAuth (Sql Server authentication) is checked, so that branch puts
+        ' the login name and password into the connection string; rbWinAuth (Windows authentication)
         ' gets Integrated Security.
         If bUseWinAuth Then
             sFinalCon += "User ID=" & sUser & "; Password=" & sPassword
@@ -190,7 +190,7 @@ Public Class Form1
             ExecuteOneByOne(GetSql("View"), sDbCon)
             PB1.Value = 60
             ExecuteOneByOne(GetSqlEncrypted("Sp"), sDbCon)
-            ' This runs only when rb1 (Windows authentication) is checked. The script runs on the
+            ' This runs only when rbWinAuth (Windows authentication) is checked. The script runs on the
             ' server-level connection, so it must name the database itself through the
             ' @DatabaseName@ placeholder.
             If Not bUseWinAuth Then
