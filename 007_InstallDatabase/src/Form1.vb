@@ -72,22 +72,22 @@ Public Class Form1
         PB1.Visible = True
 
         Dim sSource, sUser, sPassword As String
-        Dim bUseWinAuth As Boolean
+        Dim bUseSqlAuth As Boolean
         sSource = cbSqlServer.Text.Trim
         sUser = txtUser.Text.Trim
         sPassword = TxtPass.Text.Trim
         If rbWinAuth.Checked Then
-            bUseWinAuth = False
+            bUseSqlAuth = False
         Else
-            bUseWinAuth = True
+            bUseSqlAuth = True
         End If
 
         'build final connection string
         Dim sFinalCon As String = "Data Source=" & sSource & "; "
-        ' bUseWinAuth is True when rbSqlAuth (Sql Server authentication) is checked, so that branch puts
+        ' bUseSqlAuth is True when rbSqlAuth (Sql Server authentication) is checked, so that branch puts
         ' the login name and password into the connection string; rbWinAuth (Windows authentication)
         ' gets Integrated Security.
-        If bUseWinAuth Then
+        If bUseSqlAuth Then
             sFinalCon += "User ID=" & sUser & "; Password=" & sPassword
         Else
             sFinalCon += "Integrated Security=true"
@@ -193,7 +193,7 @@ Public Class Form1
             ' This runs only when rbWinAuth (Windows authentication) is checked. The script runs on the
             ' server-level connection, so it must name the database itself through the
             ' @DatabaseName@ placeholder.
-            If Not bUseWinAuth Then
+            If Not bUseSqlAuth Then
                 ExecuteSql(ReplaceUser(GetSql("User"), sDatabaseName), sFinalCon)
             End If
             PB1.Value = 70
