@@ -358,13 +358,13 @@ Public Class Form1
         End Try
     End Function
 
-    Private Sub GetNewDataBaseName(ByRef sstrCreateDb As String, ByRef sFinalCon As String, ByRef sDatabaseName As String, ByVal sstrCon As String)
+    Private Sub GetNewDataBaseName(ByRef sstrCreateDb As String, ByRef sDbCon As String, ByRef sDatabaseName As String, ByVal sstrCon As String)
         Dim i As Integer
         ' If every name from renviDor2 to renviDor99 exists, the loop ends with renviDor99
         ' still set, and the later CREATE DATABASE fails on it.
         For i = 2 To 99
             sstrCreateDb = "CREATE DATABASE renviDor" & i.ToString
-            sFinalCon = sstrCon & "; Database=" & "renviDor" & i.ToString
+            sDbCon = sstrCon & "; Database=" & "renviDor" & i.ToString
             sDatabaseName = "renviDor" & i.ToString
             If isDbExists(sDatabaseName, sstrCon) = False Then
                 Exit Sub
