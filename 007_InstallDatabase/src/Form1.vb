@@ -271,13 +271,13 @@ Public Class Form1
     End Function
 
     Public Function GetSql(ByVal strObject As String) As String
-        Dim strAppData As String
-        strAppData = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
-        Dim strRenviDorDir As String = Path.Combine(strAppData, "RenbemexMail\db\script")
+        Dim strProgramFiles As String
+        strProgramFiles = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
+        Dim strRenviDorDir As String = Path.Combine(strProgramFiles, "RenbemexMail\db\script")
         ' For example, GetSql("Udf") reads Program Files\RenbemexMail\db\script\CreateUdf.Sql.
         Dim strSqlPath As String = Path.Combine(strRenviDorDir, "Create" & strObject & ".Sql")
-        Dim strAllLines As StreamReader = File.OpenText(strSqlPath)
-        Dim sSql As String = strAllLines.ReadToEnd
+        Dim srSql As StreamReader = File.OpenText(strSqlPath)
+        Dim sSql As String = srSql.ReadToEnd
         Return sSql
     End Function
 
