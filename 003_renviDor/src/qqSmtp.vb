@@ -58,8 +58,8 @@ Public Class qqSmtp
 
 #End Region
 
-    Private m_budy As String
-    Private m_budy2 As String
+    Private m_AltBoundary As String
+    Private m_MixedBoundary As String
     Private SmtpReply As String
     Private SmtpReplyCode As String
     Private HasAttachment As Boolean
@@ -659,28 +659,28 @@ Public Class qqSmtp
             ElseIf m_MailFormat = EnumMailFormat.mime Then
 
                 '多様な形式のためのヘッダーを作る
-                m_budy = NewBudy("1")
-                m_budy2 = NewBudy("2")
+                m_AltBoundary = NewBoundary("1")
+                m_MixedBoundary = NewBoundary("2")
                 '標題
                 MailHeader &= "MIME-version: 1.0" & vbCrLf
-                MailHeader &= "Content-type: multipart/alternative; boundary=" & m_budy & vbCrLf
+                MailHeader &= "Content-type: multipart/alternative; boundary=" & m_AltBoundary & vbCrLf
                 MailHeader &= vbCrLf & "This is a multi-part message in MIME format." & vbCrLf & vbCrLf
-                MailHeader &= "--" & m_budy & vbCrLf
+                MailHeader &= "--" & m_AltBoundary & vbCrLf
 
                 MailHeader &= TextContent() & vbCrLf & vbCrLf
-                MailHeader &= "--" & m_budy & vbCrLf
+                MailHeader &= "--" & m_AltBoundary & vbCrLf
 
                 MailHeader &= HtmlContent() & vbCrLf & vbCrLf
-                MailHeader &= "--" & m_budy & "--"
+                MailHeader &= "--" & m_AltBoundary & "--"
             End If
         Else
-            m_budy = NewBudy("1")
-            m_budy2 = NewBudy("2")
+            m_AltBoundary = NewBoundary("1")
+            m_MixedBoundary = NewBoundary("2")
             '標題
             MailHeader &= "MIME-version: 1.0" & vbCrLf
-            MailHeader &= "Content-type: multipart/mixed; boundary=" & m_budy2 & vbCrLf
+            MailHeader &= "Content-type: multipart/mixed; boundary=" & m_MixedBoundary & vbCrLf
             MailHeader &= vbCrLf & "This is a multi-part message in MIME format." & vbCrLf & vbCrLf
-            MailHeader &= "--" & m_budy2 & vbCrLf
+            MailHeader &= "--" & m_MixedBoundary & vbCrLf
 
 
             If m_MailFormat = EnumMailFormat.text Then
@@ -693,18 +693,18 @@ Public Class qqSmtp
 
             ElseIf m_MailFormat = EnumMailFormat.mime Then
                 MailHeader &= "MIME-version: 1.0" & vbCrLf
-                MailHeader &= "Content-type: multipart/alternative; boundary=" & m_budy & vbCrLf
+                MailHeader &= "Content-type: multipart/alternative; boundary=" & m_AltBoundary & vbCrLf
                 MailHeader &= vbCrLf & "This is a multi-part message in MIME format." & vbCrLf & vbCrLf
-                MailHeader &= "--" & m_budy & vbCrLf
+                MailHeader &= "--" & m_AltBoundary & vbCrLf
 
                 MailHeader &= TextContent() & vbCrLf & vbCrLf
-                MailHeader &= "--" & m_budy & vbCrLf
+                MailHeader &= "--" & m_AltBoundary & vbCrLf
 
                 MailHeader &= HtmlContent() & vbCrLf & vbCrLf
-                MailHeader &= "--" & m_budy & "--" & vbCrLf & vbCrLf
+                MailHeader &= "--" & m_AltBoundary & "--" & vbCrLf & vbCrLf
             End If
-            MailHeader &= AttachmentString(m_budy2)
-            MailHeader &= "--" & m_budy2 & "--"
+            MailHeader &= AttachmentString(m_MixedBoundary)
+            MailHeader &= "--" & m_MixedBoundary & "--"
         End If
 
         MailHeader &= vbNewLine & "." & vbNewLine
@@ -1043,15 +1043,15 @@ GetStringEnd:
         Return strHeader
 
     End Function
-    Private Function NewBudy(ByVal sInit As String) As String
-        Dim Budy As String
-        Budy = System.Guid.NewGuid.ToString
-        Budy = Replace(Budy, "-", "")
+    Private Function NewBoundary(ByVal sInit As String) As String
+        Dim Boundary As String
+        Boundary = System.Guid.NewGuid.ToString
+        Boundary = Replace(Boundary, "-", "")
 
         Dim intSecond As Integer = Now.Second()
-        Budy = Budy & intSecond.ToString()
+        Boundary = Boundary & intSecond.ToString()
 
-        Return sInit & Budy
+        Return sInit & Boundary
     End Function
 
     Private Function GetDirectServer(ByVal fEmailAddress As String) As String

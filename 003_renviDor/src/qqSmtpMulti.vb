@@ -28,8 +28,8 @@ Public Class qqSmtpMulti
 
     Private qqTcpClient As TcpClient
     Private qqNetworkStream As NetworkStream
-    Private m_budy As String
-    Private m_budy2 As String
+    Private m_AltBoundary As String
+    Private m_MixedBoundary As String
     Private SmtpReply As String
     Private SmtpReplyCode As String
 
@@ -647,11 +647,11 @@ Public Class qqSmtpMulti
                     strMailData += TextContent()
                 ElseIf m_MailFormat = qqSmtpMulti.EnumMailFormat.mime Then
                     'both html and Plain Text alt
-                    m_budy = NewBudy("1")
-                    m_budy2 = NewBudy("2")
+                    m_AltBoundary = NewBoundary("1")
+                    m_MixedBoundary = NewBoundary("2")
 
                     strMailData += "MIME-version: 1.0" + vbCrLf
-                    strMailData += "Content-type: multipart/alternative; boundary=" + m_budy + vbCrLf
+                    strMailData += "Content-type: multipart/alternative; boundary=" + m_AltBoundary + vbCrLf
 
                     ' This preamble is shown only by readers without MIME support.
                     strMailData += vbCrLf + "This is a multi-part message in MIME format." + vbCrLf + vbCrLf
@@ -659,30 +659,30 @@ Public Class qqSmtpMulti
                     ' The text part comes first and the HTML part last, because under
                     ' multipart/alternative the last part a client can show is the preferred
                     ' one.
-                    strMailData += "--" + m_budy + vbCrLf
+                    strMailData += "--" + m_AltBoundary + vbCrLf
                     strMailData += TextContent() & vbCrLf & vbCrLf
 
-                    strMailData += "--" + m_budy + vbCrLf
+                    strMailData += "--" + m_AltBoundary + vbCrLf
                     strMailData += HtmlContent() & vbCrLf & vbCrLf
 
                     '--unique-boundary-1--
-                    strMailData += "--" + m_budy + "--"
+                    strMailData += "--" + m_AltBoundary + "--"
 
                 End If
             Case True
                 'There are attachment(s)
-                m_budy = NewBudy("1")
-                m_budy2 = NewBudy("2")
+                m_AltBoundary = NewBoundary("1")
+                m_MixedBoundary = NewBoundary("2")
 
                 strMailData += "MIME-version: 1.0" + vbCrLf
-                ' With attachments, the outer multipart/mixed uses m_budy2. A mime body nests
-                ' a multipart/alternative that uses m_budy inside the first part, so the two
+                ' With attachments, the outer multipart/mixed uses m_MixedBoundary. A mime body nests
+                ' a multipart/alternative that uses m_AltBoundary inside the first part, so the two
                 ' boundaries must differ.
-                strMailData += "Content-type: multipart/mixed; boundary=" + m_budy2 + vbCrLf
+                strMailData += "Content-type: multipart/mixed; boundary=" + m_MixedBoundary + vbCrLf
 
                 strMailData += vbCrLf + "This is a multi-part message in MIME format." + vbCrLf + vbCrLf
 
-                strMailData += "--" + m_budy2 + vbCrLf
+                strMailData += "--" + m_MixedBoundary + vbCrLf
 
                 If m_MailFormat = qqSmtpMulti.EnumMailFormat.text Then
 
@@ -695,25 +695,25 @@ Public Class qqSmtpMulti
                 ElseIf m_MailFormat = qqSmtpMulti.EnumMailFormat.mime Then
 
                     strMailData += "MIME-version: 1.0" + vbCrLf
-                    strMailData += "Content-type: multipart/alternative; boundary=" + m_budy + vbCrLf
+                    strMailData += "Content-type: multipart/alternative; boundary=" + m_AltBoundary + vbCrLf
 
                     strMailData += vbCrLf + "This is a multi-part message in MIME format." + vbCrLf + vbCrLf
 
-                    strMailData += "--" + m_budy + vbCrLf
+                    strMailData += "--" + m_AltBoundary + vbCrLf
                     strMailData += TextContent() & vbCrLf & vbCrLf
 
-                    strMailData += "--" + m_budy + vbCrLf
+                    strMailData += "--" + m_AltBoundary + vbCrLf
                     strMailData += HtmlContent() & vbCrLf & vbCrLf
 
                     '--unique-boundary-1--
-                    strMailData += "--" + m_budy + "--" & vbCrLf & vbCrLf
+                    strMailData += "--" + m_AltBoundary + "--" & vbCrLf & vbCrLf
 
                 End If
 
-                strMailData += AttachmentString(m_budy2)
+                strMailData += AttachmentString(m_MixedBoundary)
 
                 '--unique-boundary-2--
-                strMailData += "--" + m_budy2 + "--"
+                strMailData += "--" + m_MixedBoundary + "--"
 
         End Select
         ' CRLF "." CRLF ends the DATA section.
@@ -1117,7 +1117,7 @@ Public Class qqSmtpMulti
         Return fstr
     End Function
 
-    Private Function NewBudy(ByVal sInit As String) As String
+    Private Function NewBoundary(ByVal sInit As String) As String
 
         Dim tmp As String
         tmp = System.Guid.NewGuid.ToString()
@@ -1126,7 +1126,7 @@ Public Class qqSmtpMulti
         ' The "1" or "2" prefix keeps the two boundaries of one message apart. The GUID, 32
         ' hex digits once its hyphens are removed, keeps them from matching body text. The
         ' current second is appended after it.
-        NewBudy = sInit & tmp
+        NewBoundary = sInit & tmp
     End Function
     ''' <summary>
     ''' Called from TcpConnect before AddAddress, so it sees m_To as the caller set it. A failed
