@@ -355,7 +355,7 @@ Public Class qqSmtp
 
         Dim AddressDomain As String
         Dim IsBackUp As Boolean = False
-        Dim m_IsDomainSend As Boolean = True
+        Dim IsDomainSend As Boolean = True
 
         ' Determine the SMTP server.
 
@@ -364,7 +364,7 @@ Public Class qqSmtp
             AddressDomain = GetDirectServer(m_To)
             If (AddressDomain = "") Then
                 AddressDomain = m_SmtpServer
-                m_IsDomainSend = False
+                IsDomainSend = False
             End If
         Else
             AddressDomain = m_SmtpServer
@@ -382,7 +382,7 @@ Public Class qqSmtp
             SmtpReply = GetResponse()
             SmtpReplyCode = Microsoft.VisualBasic.Left(SmtpReply, 2)
         Catch ex As Exception
-            If (m_UseDirectSend And m_IsDomainSend) Then
+            If (m_UseDirectSend And IsDomainSend) Then
                 IsBackUp = True
             Else
                 m_isOk = False
@@ -563,12 +563,12 @@ Public Class qqSmtp
         Dim MailHeader, ReplyToAddress As String
         If m_CharSet = "" Then
             '文字セット検出
-            Dim strTIM As String = m_HtmlBody & m_TextBody & m_FromName & m_Subject
-            m_CharSet = getCharSet(strTIM)
+            Dim strAllText As String = m_HtmlBody & m_TextBody & m_FromName & m_Subject
+            m_CharSet = getCharSet(strAllText)
             If m_CharSet = "" Then
 
                 '文字セット検出||未検出
-                If isAscii(strTIM) Then
+                If isAscii(strAllText) Then
 
                     m_CharSet = "us-ascii"
                     If (m_ContentTransferEncoding = EnumContentEncoding.Initial) Then
@@ -586,8 +586,8 @@ Public Class qqSmtp
 
         '転送符号化を決定する
         If (m_ContentTransferEncoding = EnumContentEncoding.Initial) Then
-            Dim strTIM As String = m_HtmlBody & vbCrLf & vbCrLf & m_TextBody
-            If isAscii(strTIM) Then
+            Dim strAllText As String = m_HtmlBody & vbCrLf & vbCrLf & m_TextBody
+            If isAscii(strAllText) Then
                 m_ContentTransferEncoding = EnumContentEncoding.ASCII
             Else
                 m_ContentTransferEncoding = EnumContentEncoding.QuotedPrintable
@@ -954,12 +954,12 @@ GetStringEnd:
         PerLineLimit = 70
         Dim ts As System.Text.Encoding = System.Text.Encoding.GetEncoding(m_CharSet)
         Dim BodyByte() As Byte = ts.GetBytes(strInput)
-        Dim [CByte] As Byte
+        Dim CurByte As Byte
 
         For i = 0 To BodyByte.Length - 1
             ''For each char
-            [CByte] = BodyByte(i)
-            intChar = [CByte]
+            CurByte = BodyByte(i)
+            intChar = CurByte
             If (intChar < 33 Or intChar = 61 Or intChar > 126) Then
                 If intChar = 10 Or intChar = 13 Then
                     sb.Append(ChrW(intChar))
@@ -1003,7 +1003,7 @@ GetStringEnd:
         PerLineLimit = 58
         Dim ts As System.Text.Encoding = System.Text.Encoding.GetEncoding(fCharSet)
         Dim BodyByte() As Byte = ts.GetBytes(fstrInput)
-        Dim [CByte] As Byte
+        Dim CurByte As Byte
         For i = 0 To BodyByte.Length - 1
             If (PerLinelen > PerLineLimit) Then
                 sb.Append("?=   =?" & fCharSet & "?Q?")
@@ -1011,8 +1011,8 @@ GetStringEnd:
             End If
 
             ''For each char
-            [CByte] = BodyByte(i)
-            intChar = [CByte]
+            CurByte = BodyByte(i)
+            intChar = CurByte
             If (intChar < 33 Or intChar = 61 Or intChar = 63 Or intChar = 95 Or intChar > 126) Then
                 If intChar = 10 Or intChar = 13 Then
                     sb.Append(ChrW(intChar))

@@ -320,25 +320,25 @@ Public Class qqSmtpMulti
 
     Private Sub TcpConnect()
 
-        Dim strTo, strDomain As String
+        Dim strServer, strDomain As String
         Dim TryAgain As Boolean = False
-        Dim useDirectSend2 As Boolean = True
+        Dim IsDomainSend As Boolean = True
 
         ' Direct send looks up a mail server for the recipient's domain. When none is found,
-        ' the relay is used and useDirectSend2 is cleared, so a failed connect then ends the
+        ' the relay is used and IsDomainSend is cleared, so a failed connect then ends the
         ' attempt instead of trying the relay a second time.
         If m_UseDirectSend Then
 
-            strTo = GetDirectServer(m_To)
-            If strTo = "" Then
-                strTo = m_SmtpServer
-                useDirectSend2 = False
+            strServer = GetDirectServer(m_To)
+            If strServer = "" Then
+                strServer = m_SmtpServer
+                IsDomainSend = False
             End If
         Else
-            strTo = m_SmtpServer
+            strServer = m_SmtpServer
         End If
         Try
-            qqTcpClient.Connect(strTo, 25)
+            qqTcpClient.Connect(strServer, 25)
             qqNetworkStream = qqTcpClient.GetStream
 
             'Replaced with a more reliable Function GetResponse
@@ -351,7 +351,7 @@ Public Class qqSmtpMulti
         Catch ex As Exception
             'Does not throw an error, try to send again.
 
-            If m_UseDirectSend And useDirectSend2 Then
+            If m_UseDirectSend And IsDomainSend Then
                 TryAgain = True
             Else
                 m_isOk = False
@@ -881,14 +881,14 @@ Public Class qqSmtpMulti
 
         'Get the response code
         byteData = New [Byte](qqTcpClient.ReceiveBufferSize) {}
-        Dim _running As Double = Now.TimeOfDay.TotalSeconds
-        Dim _timeout As Double
+        Dim StartSecond As Double = Now.TimeOfDay.TotalSeconds
+        Dim ElapsedSecond As Double
         ' Polls until data arrives or m_TimeOut seconds pass, and returns "TIMEOUT!" on
         ' expiry. A single Read takes whatever has arrived, and only the first three
         ' characters, the reply code, are returned.
         Do Until qqNetworkStream.DataAvailable
-            _timeout = Now.TimeOfDay.TotalSeconds - _running
-            If _timeout > m_TimeOut Then
+            ElapsedSecond = Now.TimeOfDay.TotalSeconds - StartSecond
+            If ElapsedSecond > m_TimeOut Then
                 strReply = "TIMEOUT!"
                 Return strReply
             End If
@@ -914,13 +914,13 @@ Public Class qqSmtpMulti
         Dim byteData(1000) As Byte
         byteData = New [Byte](qqTcpClient.ReceiveBufferSize) {}
 
-        Dim _running As Double = Now.TimeOfDay.TotalSeconds
-        Dim _timeout As Double
+        Dim StartSecond As Double = Now.TimeOfDay.TotalSeconds
+        Dim ElapsedSecond As Double
         ' The same wait as in GetResponseCode, but the full reply text is returned so it can
         ' serve as the error message.
         Do Until qqNetworkStream.DataAvailable
-            _timeout = Now.TimeOfDay.TotalSeconds - _running
-            If _timeout > m_TimeOut Then
+            ElapsedSecond = Now.TimeOfDay.TotalSeconds - StartSecond
+            If ElapsedSecond > m_TimeOut Then
                 strReply = "TIMEOUT!"
                 Return strReply
             End If
@@ -1139,16 +1139,16 @@ Public Class qqSmtpMulti
             Return ""
         End If
 
-        Dim str1 As String
+        Dim DomainName As String
         Dim MxRecords() As String
         Dim MxServer As String
 
-        str1 = fEmailAddress.Substring(fEmailAddress.IndexOf("@") + 1)
+        DomainName = fEmailAddress.Substring(fEmailAddress.IndexOf("@") + 1)
 
         Try
-            MxRecords = DnsMx.GetMXRecords(str1)
+            MxRecords = DnsMx.GetMXRecords(DomainName)
         Catch ex As Exception
-            m_ErrDes = "dnsmx.getmxrecrods: " & str1 & " " & ex.Message
+            m_ErrDes = "dnsmx.getmxrecrods: " & DomainName & " " & ex.Message
             Return ""
         End Try
 
