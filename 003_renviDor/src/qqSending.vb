@@ -142,7 +142,7 @@ Public Class qqSending
 
         If mMatch.Success Then
             ' The three alternatives share the group name, so this holds whichever one matched.
-            CharSet = mMatch.Groups("CharSet").Value.ToString
+            CharSet = mMatch.Groups("CharSet").Value
         End If
 
         Return CharSet
@@ -689,7 +689,7 @@ Public Class qqSending
         ' Text shorter than the limit cannot hold a longer line.
         If fText.Length < fMaxLen Then Return True
 
-        Dim srcText As String = fText.ToString
+        Dim srcText As String = fText
         ' vbNewLine converts to its first character here, so the text is split on carriage return
         ' alone; a body with bare line feeds is measured as one line.
         strArr = srcText.Split(vbNewLine)

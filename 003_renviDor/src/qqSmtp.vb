@@ -925,7 +925,7 @@ GetStringEnd:
         Dim strPattern As String = "<meta.*?charset\s*=\s*(""(?<CharSet>\S.*?)""|'(?<CharSet>\S.*?)'|(?<CharSet>.*?)[\s\>""])"
         objMatch = Regex.Match(strHtml, strPattern, RegexOptions.IgnoreCase)
         If objMatch.Success Then
-            strCharset = objMatch.Groups("CharSet").Value.ToString
+            strCharset = objMatch.Groups("CharSet").Value
         End If
         Return strCharset
     End Function
@@ -1022,7 +1022,7 @@ GetStringEnd:
                     If strHex.Length = 1 Then
                         strHex = "0" & strHex
                     End If
-                    If strHex.ToString = "20" Then
+                    If strHex = "20" Then
                         sb.Append("_")
                         PerLinelen = PerLinelen + 1
                     Else

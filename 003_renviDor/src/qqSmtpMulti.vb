@@ -969,7 +969,7 @@ Public Class qqSmtpMulti
         Dim matchResults As Match = Regex.Match(strHtml, strPattern, RegexOptions.IgnoreCase)
 
         If matchResults.Success Then
-            charSet = matchResults.Groups("CharSet").Value.ToString()
+            charSet = matchResults.Groups("CharSet").Value
         End If
 
         Return charSet
@@ -1092,7 +1092,7 @@ Public Class qqSmtpMulti
                             strHex = "0" & strHex
                         End If
                         ' Q encoding writes a space as "_" rather than "=20".
-                        If strHex.ToString = "20" Then
+                        If strHex = "20" Then
                             resultString.Append("_")
                             lineLength += 1
                         Else
