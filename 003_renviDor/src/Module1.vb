@@ -17,12 +17,12 @@ Module Module1
         End If
     End Function
     Private Function GetDefaultEncoding() As String
-        Dim xm As String
-        xm = ConfigurationSettings.AppSettings("DefaultEncoding")
-        If xm = "" Then
+        Dim strEncoding As String
+        strEncoding = ConfigurationSettings.AppSettings("DefaultEncoding")
+        If strEncoding = "" Then
             Return "UTF-8"
         Else
-            Return xm
+            Return strEncoding
         End If
     End Function
     Private Function GetConValue() As String
@@ -38,8 +38,8 @@ Module Module1
         isAllowed = False
         If IsNumeric(fUserId) And IsNumeric(fActionId) Then
             Dim Strsql As String = "SELECT Count(UserId) FROM vwUserAction WHERE UserId=" & fUserId & " and ActionId = " & fActionId
-            Dim a As Integer = GetOneInt(Strsql)
-            If a = 0 Then
+            Dim iCount As Integer = GetOneInt(Strsql)
+            If iCount = 0 Then
                 isAllowed = False
             Else
                 isAllowed = True
@@ -73,14 +73,14 @@ Module Module1
         End If
     End Function
     Public Function GetGroupId(ByVal strGUID As String) As Integer
-        Dim sSql As Object
+        Dim sSql As String
         sSql = "SELECT GroupId FROM tblGroup WHERE GroupGUID=@GroupGUID"
-        GetGroupId = CInt(SqlHelper.ExecuteScalar(strConnect, CommandType.Text, CStr(sSql), New SqlClient.SqlParameter("@GroupGUID", IIf(strGUID Is Nothing, "", strGUID))))
+        GetGroupId = CInt(SqlHelper.ExecuteScalar(strConnect, CommandType.Text, sSql, New SqlClient.SqlParameter("@GroupGUID", IIf(strGUID Is Nothing, "", strGUID))))
     End Function
     Public Function GetCamId(ByVal strGUID As String) As Integer
-        Dim sSql As Object
+        Dim sSql As String
         sSql = "SELECT CamId FROM tblCampaign WHERE CamGUID=@CamGUID"
-        GetCamId = CInt(SqlHelper.ExecuteScalar(strConnect, CommandType.Text, CStr(sSql), New SqlClient.SqlParameter("@CamGUID", IIf(strGUID Is Nothing, "", strGUID))))
+        GetCamId = CInt(SqlHelper.ExecuteScalar(strConnect, CommandType.Text, sSql, New SqlClient.SqlParameter("@CamGUID", IIf(strGUID Is Nothing, "", strGUID))))
 
     End Function
 

@@ -752,7 +752,7 @@ Public Class qqSending
 
         rHtmlBody = ""
         rTextBody = ""
-        Dim strSql1 As Object
+        Dim strSql1 As String
 
         strSql1 = "SELECT Subject, HtmlBody, TextBody FROM tblCampaign WHERE CamId='" & CamId & "'"
         ds = SqlHelper.ExecuteDataset(strConnect, CommandType.Text, strSql1)
