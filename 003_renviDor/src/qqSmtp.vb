@@ -952,8 +952,8 @@ GetStringEnd:
 
         PerLinelen = 0
         PerLineLimit = 70
-        Dim ts As System.Text.Encoding = System.Text.Encoding.GetEncoding(m_CharSet)
-        Dim BodyByte() As Byte = ts.GetBytes(strInput)
+        Dim encEncode As System.Text.Encoding = System.Text.Encoding.GetEncoding(m_CharSet)
+        Dim BodyByte() As Byte = encEncode.GetBytes(strInput)
         Dim CurByte As Byte
 
         For i = 0 To BodyByte.Length - 1
@@ -1001,8 +1001,8 @@ GetStringEnd:
 
         PerLinelen = 0
         PerLineLimit = 58
-        Dim ts As System.Text.Encoding = System.Text.Encoding.GetEncoding(fCharSet)
-        Dim BodyByte() As Byte = ts.GetBytes(fstrInput)
+        Dim encEncode As System.Text.Encoding = System.Text.Encoding.GetEncoding(fCharSet)
+        Dim BodyByte() As Byte = encEncode.GetBytes(fstrInput)
         Dim CurByte As Byte
         For i = 0 To BodyByte.Length - 1
             If (PerLinelen > PerLineLimit) Then

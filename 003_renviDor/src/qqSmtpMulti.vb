@@ -1058,7 +1058,7 @@ Public Class qqSmtpMulti
         Dim resultString As New System.Text.StringBuilder
         lineLength = 0
         maxLength = 58
-        Dim fstr As String
+        Dim strHeader As String
 
         Dim encEncode As System.Text.Encoding = System.Text.Encoding.GetEncoding(fCharSet)
         Dim byteinput As Byte() = encEncode.GetBytes(fstrInput)
@@ -1110,11 +1110,11 @@ Public Class qqSmtpMulti
         resultString.Replace(vbTab & vbCrLf, vbTab & "=" & vbCrLf & vbCrLf)
         resultString.Replace(" " & vbCrLf, " " & "=" & vbCrLf & vbCrLf)
 
-        fstr = resultString.ToString
+        strHeader = resultString.ToString
 
-        fstr = "=?" & fCharSet & "?Q?" & fstr & "?="
+        strHeader = "=?" & fCharSet & "?Q?" & strHeader & "?="
 
-        Return fstr
+        Return strHeader
     End Function
 
     Private Function NewBoundary(ByVal sInit As String) As String
