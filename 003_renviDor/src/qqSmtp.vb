@@ -58,8 +58,8 @@ Public Class qqSmtp
 
 #End Region
 
-    Private m_budy As String
-    Private m_budy2 As String
+    Private m_AltBoundary As String
+    Private m_MixedBoundary As String
     Private SmtpReply As String
     Private SmtpReplyCode As String
     Private HasAttachment As Boolean
@@ -355,7 +355,7 @@ Public Class qqSmtp
 
         Dim AddressDomain As String
         Dim IsBackUp As Boolean = False
-        Dim m_IsDomainSend As Boolean = True
+        Dim IsDomainSend As Boolean = True
 
         ' Determine the SMTP server.
 
@@ -364,7 +364,7 @@ Public Class qqSmtp
             AddressDomain = GetDirectServer(m_To)
             If (AddressDomain = "") Then
                 AddressDomain = m_SmtpServer
-                m_IsDomainSend = False
+                IsDomainSend = False
             End If
         Else
             AddressDomain = m_SmtpServer
@@ -382,7 +382,7 @@ Public Class qqSmtp
             SmtpReply = GetResponse()
             SmtpReplyCode = Microsoft.VisualBasic.Left(SmtpReply, 2)
         Catch ex As Exception
-            If (m_UseDirectSend And m_IsDomainSend) Then
+            If (m_UseDirectSend And IsDomainSend) Then
                 IsBackUp = True
             Else
                 m_isOk = False
@@ -563,12 +563,12 @@ Public Class qqSmtp
         Dim MailHeader, ReplyToAddress As String
         If m_CharSet = "" Then
             '文字セット検出
-            Dim strTIM As String = m_HtmlBody & m_TextBody & m_FromName & m_Subject
-            m_CharSet = getCharSet(strTIM)
+            Dim strAllText As String = m_HtmlBody & m_TextBody & m_FromName & m_Subject
+            m_CharSet = getCharSet(strAllText)
             If m_CharSet = "" Then
 
                 '文字セット検出||未検出
-                If isAscii(strTIM) Then
+                If isAscii(strAllText) Then
 
                     m_CharSet = "us-ascii"
                     If (m_ContentTransferEncoding = EnumContentEncoding.Initial) Then
@@ -586,8 +586,8 @@ Public Class qqSmtp
 
         '転送符号化を決定する
         If (m_ContentTransferEncoding = EnumContentEncoding.Initial) Then
-            Dim strTIM As String = m_HtmlBody & vbCrLf & vbCrLf & m_TextBody
-            If isAscii(strTIM) Then
+            Dim strAllText As String = m_HtmlBody & vbCrLf & vbCrLf & m_TextBody
+            If isAscii(strAllText) Then
                 m_ContentTransferEncoding = EnumContentEncoding.ASCII
             Else
                 m_ContentTransferEncoding = EnumContentEncoding.QuotedPrintable
@@ -659,28 +659,28 @@ Public Class qqSmtp
             ElseIf m_MailFormat = EnumMailFormat.mime Then
 
                 '多様な形式のためのヘッダーを作る
-                m_budy = NewBudy("1")
-                m_budy2 = NewBudy("2")
+                m_AltBoundary = NewBoundary("1")
+                m_MixedBoundary = NewBoundary("2")
                 '標題
                 MailHeader &= "MIME-version: 1.0" & vbCrLf
-                MailHeader &= "Content-type: multipart/alternative; boundary=" & m_budy & vbCrLf
+                MailHeader &= "Content-type: multipart/alternative; boundary=" & m_AltBoundary & vbCrLf
                 MailHeader &= vbCrLf & "This is a multi-part message in MIME format." & vbCrLf & vbCrLf
-                MailHeader &= "--" & m_budy & vbCrLf
+                MailHeader &= "--" & m_AltBoundary & vbCrLf
 
                 MailHeader &= TextContent() & vbCrLf & vbCrLf
-                MailHeader &= "--" & m_budy & vbCrLf
+                MailHeader &= "--" & m_AltBoundary & vbCrLf
 
                 MailHeader &= HtmlContent() & vbCrLf & vbCrLf
-                MailHeader &= "--" & m_budy & "--"
+                MailHeader &= "--" & m_AltBoundary & "--"
             End If
         Else
-            m_budy = NewBudy("1")
-            m_budy2 = NewBudy("2")
+            m_AltBoundary = NewBoundary("1")
+            m_MixedBoundary = NewBoundary("2")
             '標題
             MailHeader &= "MIME-version: 1.0" & vbCrLf
-            MailHeader &= "Content-type: multipart/mixed; boundary=" & m_budy2 & vbCrLf
+            MailHeader &= "Content-type: multipart/mixed; boundary=" & m_MixedBoundary & vbCrLf
             MailHeader &= vbCrLf & "This is a multi-part message in MIME format." & vbCrLf & vbCrLf
-            MailHeader &= "--" & m_budy2 & vbCrLf
+            MailHeader &= "--" & m_MixedBoundary & vbCrLf
 
 
             If m_MailFormat = EnumMailFormat.text Then
@@ -693,18 +693,18 @@ Public Class qqSmtp
 
             ElseIf m_MailFormat = EnumMailFormat.mime Then
                 MailHeader &= "MIME-version: 1.0" & vbCrLf
-                MailHeader &= "Content-type: multipart/alternative; boundary=" & m_budy & vbCrLf
+                MailHeader &= "Content-type: multipart/alternative; boundary=" & m_AltBoundary & vbCrLf
                 MailHeader &= vbCrLf & "This is a multi-part message in MIME format." & vbCrLf & vbCrLf
-                MailHeader &= "--" & m_budy & vbCrLf
+                MailHeader &= "--" & m_AltBoundary & vbCrLf
 
                 MailHeader &= TextContent() & vbCrLf & vbCrLf
-                MailHeader &= "--" & m_budy & vbCrLf
+                MailHeader &= "--" & m_AltBoundary & vbCrLf
 
                 MailHeader &= HtmlContent() & vbCrLf & vbCrLf
-                MailHeader &= "--" & m_budy & "--" & vbCrLf & vbCrLf
+                MailHeader &= "--" & m_AltBoundary & "--" & vbCrLf & vbCrLf
             End If
-            MailHeader &= AttachmentString(m_budy2)
-            MailHeader &= "--" & m_budy2 & "--"
+            MailHeader &= AttachmentString(m_MixedBoundary)
+            MailHeader &= "--" & m_MixedBoundary & "--"
         End If
 
         MailHeader &= vbNewLine & "." & vbNewLine
@@ -925,7 +925,7 @@ GetStringEnd:
         Dim strPattern As String = "<meta.*?charset\s*=\s*(""(?<CharSet>\S.*?)""|'(?<CharSet>\S.*?)'|(?<CharSet>.*?)[\s\>""])"
         objMatch = Regex.Match(strHtml, strPattern, RegexOptions.IgnoreCase)
         If objMatch.Success Then
-            strCharset = objMatch.Groups("CharSet").Value.ToString
+            strCharset = objMatch.Groups("CharSet").Value
         End If
         Return strCharset
     End Function
@@ -952,14 +952,14 @@ GetStringEnd:
 
         PerLinelen = 0
         PerLineLimit = 70
-        Dim ts As System.Text.Encoding = System.Text.Encoding.GetEncoding(m_CharSet)
-        Dim BodyByte() As Byte = ts.GetBytes(strInput)
-        Dim [CByte] As Byte
+        Dim encEncode As System.Text.Encoding = System.Text.Encoding.GetEncoding(m_CharSet)
+        Dim BodyByte() As Byte = encEncode.GetBytes(strInput)
+        Dim CurByte As Byte
 
         For i = 0 To BodyByte.Length - 1
             ''For each char
-            [CByte] = BodyByte(i)
-            intChar = [CByte]
+            CurByte = BodyByte(i)
+            intChar = CurByte
             If (intChar < 33 Or intChar = 61 Or intChar > 126) Then
                 If intChar = 10 Or intChar = 13 Then
                     sb.Append(ChrW(intChar))
@@ -1001,9 +1001,9 @@ GetStringEnd:
 
         PerLinelen = 0
         PerLineLimit = 58
-        Dim ts As System.Text.Encoding = System.Text.Encoding.GetEncoding(fCharSet)
-        Dim BodyByte() As Byte = ts.GetBytes(fstrInput)
-        Dim [CByte] As Byte
+        Dim encEncode As System.Text.Encoding = System.Text.Encoding.GetEncoding(fCharSet)
+        Dim BodyByte() As Byte = encEncode.GetBytes(fstrInput)
+        Dim CurByte As Byte
         For i = 0 To BodyByte.Length - 1
             If (PerLinelen > PerLineLimit) Then
                 sb.Append("?=   =?" & fCharSet & "?Q?")
@@ -1011,8 +1011,8 @@ GetStringEnd:
             End If
 
             ''For each char
-            [CByte] = BodyByte(i)
-            intChar = [CByte]
+            CurByte = BodyByte(i)
+            intChar = CurByte
             If (intChar < 33 Or intChar = 61 Or intChar = 63 Or intChar = 95 Or intChar > 126) Then
                 If intChar = 10 Or intChar = 13 Then
                     sb.Append(ChrW(intChar))
@@ -1022,7 +1022,7 @@ GetStringEnd:
                     If strHex.Length = 1 Then
                         strHex = "0" & strHex
                     End If
-                    If strHex.ToString = "20" Then
+                    If strHex = "20" Then
                         sb.Append("_")
                         PerLinelen = PerLinelen + 1
                     Else
@@ -1043,15 +1043,15 @@ GetStringEnd:
         Return strHeader
 
     End Function
-    Private Function NewBudy(ByVal sInit As String) As String
-        Dim Budy As String
-        Budy = System.Guid.NewGuid.ToString
-        Budy = Replace(Budy, "-", "")
+    Private Function NewBoundary(ByVal sInit As String) As String
+        Dim Boundary As String
+        Boundary = System.Guid.NewGuid.ToString
+        Boundary = Replace(Boundary, "-", "")
 
         Dim intSecond As Integer = Now.Second()
-        Budy = Budy & intSecond.ToString()
+        Boundary = Boundary & intSecond.ToString()
 
-        Return sInit & Budy
+        Return sInit & Boundary
     End Function
 
     Private Function GetDirectServer(ByVal fEmailAddress As String) As String

@@ -28,8 +28,8 @@ Public Class qqSmtpMulti
 
     Private qqTcpClient As TcpClient
     Private qqNetworkStream As NetworkStream
-    Private m_budy As String
-    Private m_budy2 As String
+    Private m_AltBoundary As String
+    Private m_MixedBoundary As String
     Private SmtpReply As String
     Private SmtpReplyCode As String
 
@@ -320,25 +320,25 @@ Public Class qqSmtpMulti
 
     Private Sub TcpConnect()
 
-        Dim strTo, strDomain As String
+        Dim strServer, strDomain As String
         Dim TryAgain As Boolean = False
-        Dim useDirectSend2 As Boolean = True
+        Dim IsDomainSend As Boolean = True
 
         ' Direct send looks up a mail server for the recipient's domain. When none is found,
-        ' the relay is used and useDirectSend2 is cleared, so a failed connect then ends the
+        ' the relay is used and IsDomainSend is cleared, so a failed connect then ends the
         ' attempt instead of trying the relay a second time.
         If m_UseDirectSend Then
 
-            strTo = GetDirectServer(m_To)
-            If strTo = "" Then
-                strTo = m_SmtpServer
-                useDirectSend2 = False
+            strServer = GetDirectServer(m_To)
+            If strServer = "" Then
+                strServer = m_SmtpServer
+                IsDomainSend = False
             End If
         Else
-            strTo = m_SmtpServer
+            strServer = m_SmtpServer
         End If
         Try
-            qqTcpClient.Connect(strTo, 25)
+            qqTcpClient.Connect(strServer, 25)
             qqNetworkStream = qqTcpClient.GetStream
 
             'Replaced with a more reliable Function GetResponse
@@ -351,7 +351,7 @@ Public Class qqSmtpMulti
         Catch ex As Exception
             'Does not throw an error, try to send again.
 
-            If m_UseDirectSend And useDirectSend2 Then
+            If m_UseDirectSend And IsDomainSend Then
                 TryAgain = True
             Else
                 m_isOk = False
@@ -647,11 +647,11 @@ Public Class qqSmtpMulti
                     strMailData += TextContent()
                 ElseIf m_MailFormat = qqSmtpMulti.EnumMailFormat.mime Then
                     'both html and Plain Text alt
-                    m_budy = NewBudy("1")
-                    m_budy2 = NewBudy("2")
+                    m_AltBoundary = NewBoundary("1")
+                    m_MixedBoundary = NewBoundary("2")
 
                     strMailData += "MIME-version: 1.0" + vbCrLf
-                    strMailData += "Content-type: multipart/alternative; boundary=" + m_budy + vbCrLf
+                    strMailData += "Content-type: multipart/alternative; boundary=" + m_AltBoundary + vbCrLf
 
                     ' This preamble is shown only by readers without MIME support.
                     strMailData += vbCrLf + "This is a multi-part message in MIME format." + vbCrLf + vbCrLf
@@ -659,30 +659,30 @@ Public Class qqSmtpMulti
                     ' The text part comes first and the HTML part last, because under
                     ' multipart/alternative the last part a client can show is the preferred
                     ' one.
-                    strMailData += "--" + m_budy + vbCrLf
+                    strMailData += "--" + m_AltBoundary + vbCrLf
                     strMailData += TextContent() & vbCrLf & vbCrLf
 
-                    strMailData += "--" + m_budy + vbCrLf
+                    strMailData += "--" + m_AltBoundary + vbCrLf
                     strMailData += HtmlContent() & vbCrLf & vbCrLf
 
                     '--unique-boundary-1--
-                    strMailData += "--" + m_budy + "--"
+                    strMailData += "--" + m_AltBoundary + "--"
 
                 End If
             Case True
                 'There are attachment(s)
-                m_budy = NewBudy("1")
-                m_budy2 = NewBudy("2")
+                m_AltBoundary = NewBoundary("1")
+                m_MixedBoundary = NewBoundary("2")
 
                 strMailData += "MIME-version: 1.0" + vbCrLf
-                ' With attachments, the outer multipart/mixed uses m_budy2. A mime body nests
-                ' a multipart/alternative that uses m_budy inside the first part, so the two
+                ' With attachments, the outer multipart/mixed uses m_MixedBoundary. A mime body nests
+                ' a multipart/alternative that uses m_AltBoundary inside the first part, so the two
                 ' boundaries must differ.
-                strMailData += "Content-type: multipart/mixed; boundary=" + m_budy2 + vbCrLf
+                strMailData += "Content-type: multipart/mixed; boundary=" + m_MixedBoundary + vbCrLf
 
                 strMailData += vbCrLf + "This is a multi-part message in MIME format." + vbCrLf + vbCrLf
 
-                strMailData += "--" + m_budy2 + vbCrLf
+                strMailData += "--" + m_MixedBoundary + vbCrLf
 
                 If m_MailFormat = qqSmtpMulti.EnumMailFormat.text Then
 
@@ -695,25 +695,25 @@ Public Class qqSmtpMulti
                 ElseIf m_MailFormat = qqSmtpMulti.EnumMailFormat.mime Then
 
                     strMailData += "MIME-version: 1.0" + vbCrLf
-                    strMailData += "Content-type: multipart/alternative; boundary=" + m_budy + vbCrLf
+                    strMailData += "Content-type: multipart/alternative; boundary=" + m_AltBoundary + vbCrLf
 
                     strMailData += vbCrLf + "This is a multi-part message in MIME format." + vbCrLf + vbCrLf
 
-                    strMailData += "--" + m_budy + vbCrLf
+                    strMailData += "--" + m_AltBoundary + vbCrLf
                     strMailData += TextContent() & vbCrLf & vbCrLf
 
-                    strMailData += "--" + m_budy + vbCrLf
+                    strMailData += "--" + m_AltBoundary + vbCrLf
                     strMailData += HtmlContent() & vbCrLf & vbCrLf
 
                     '--unique-boundary-1--
-                    strMailData += "--" + m_budy + "--" & vbCrLf & vbCrLf
+                    strMailData += "--" + m_AltBoundary + "--" & vbCrLf & vbCrLf
 
                 End If
 
-                strMailData += AttachmentString(m_budy2)
+                strMailData += AttachmentString(m_MixedBoundary)
 
                 '--unique-boundary-2--
-                strMailData += "--" + m_budy2 + "--"
+                strMailData += "--" + m_MixedBoundary + "--"
 
         End Select
         ' CRLF "." CRLF ends the DATA section.
@@ -881,14 +881,14 @@ Public Class qqSmtpMulti
 
         'Get the response code
         byteData = New [Byte](qqTcpClient.ReceiveBufferSize) {}
-        Dim _running As Double = Now.TimeOfDay.TotalSeconds
-        Dim _timeout As Double
+        Dim StartSecond As Double = Now.TimeOfDay.TotalSeconds
+        Dim ElapsedSecond As Double
         ' Polls until data arrives or m_TimeOut seconds pass, and returns "TIMEOUT!" on
         ' expiry. A single Read takes whatever has arrived, and only the first three
         ' characters, the reply code, are returned.
         Do Until qqNetworkStream.DataAvailable
-            _timeout = Now.TimeOfDay.TotalSeconds - _running
-            If _timeout > m_TimeOut Then
+            ElapsedSecond = Now.TimeOfDay.TotalSeconds - StartSecond
+            If ElapsedSecond > m_TimeOut Then
                 strReply = "TIMEOUT!"
                 Return strReply
             End If
@@ -914,13 +914,13 @@ Public Class qqSmtpMulti
         Dim byteData(1000) As Byte
         byteData = New [Byte](qqTcpClient.ReceiveBufferSize) {}
 
-        Dim _running As Double = Now.TimeOfDay.TotalSeconds
-        Dim _timeout As Double
+        Dim StartSecond As Double = Now.TimeOfDay.TotalSeconds
+        Dim ElapsedSecond As Double
         ' The same wait as in GetResponseCode, but the full reply text is returned so it can
         ' serve as the error message.
         Do Until qqNetworkStream.DataAvailable
-            _timeout = Now.TimeOfDay.TotalSeconds - _running
-            If _timeout > m_TimeOut Then
+            ElapsedSecond = Now.TimeOfDay.TotalSeconds - StartSecond
+            If ElapsedSecond > m_TimeOut Then
                 strReply = "TIMEOUT!"
                 Return strReply
             End If
@@ -969,7 +969,7 @@ Public Class qqSmtpMulti
         Dim matchResults As Match = Regex.Match(strHtml, strPattern, RegexOptions.IgnoreCase)
 
         If matchResults.Success Then
-            charSet = matchResults.Groups("CharSet").Value.ToString()
+            charSet = matchResults.Groups("CharSet").Value
         End If
 
         Return charSet
@@ -1058,7 +1058,7 @@ Public Class qqSmtpMulti
         Dim resultString As New System.Text.StringBuilder
         lineLength = 0
         maxLength = 58
-        Dim fstr As String
+        Dim strHeader As String
 
         Dim encEncode As System.Text.Encoding = System.Text.Encoding.GetEncoding(fCharSet)
         Dim byteinput As Byte() = encEncode.GetBytes(fstrInput)
@@ -1092,7 +1092,7 @@ Public Class qqSmtpMulti
                             strHex = "0" & strHex
                         End If
                         ' Q encoding writes a space as "_" rather than "=20".
-                        If strHex.ToString = "20" Then
+                        If strHex = "20" Then
                             resultString.Append("_")
                             lineLength += 1
                         Else
@@ -1110,14 +1110,14 @@ Public Class qqSmtpMulti
         resultString.Replace(vbTab & vbCrLf, vbTab & "=" & vbCrLf & vbCrLf)
         resultString.Replace(" " & vbCrLf, " " & "=" & vbCrLf & vbCrLf)
 
-        fstr = resultString.ToString
+        strHeader = resultString.ToString
 
-        fstr = "=?" & fCharSet & "?Q?" & fstr & "?="
+        strHeader = "=?" & fCharSet & "?Q?" & strHeader & "?="
 
-        Return fstr
+        Return strHeader
     End Function
 
-    Private Function NewBudy(ByVal sInit As String) As String
+    Private Function NewBoundary(ByVal sInit As String) As String
 
         Dim tmp As String
         tmp = System.Guid.NewGuid.ToString()
@@ -1126,7 +1126,7 @@ Public Class qqSmtpMulti
         ' The "1" or "2" prefix keeps the two boundaries of one message apart. The GUID, 32
         ' hex digits once its hyphens are removed, keeps them from matching body text. The
         ' current second is appended after it.
-        NewBudy = sInit & tmp
+        NewBoundary = sInit & tmp
     End Function
     ''' <summary>
     ''' Called from TcpConnect before AddAddress, so it sees m_To as the caller set it. A failed
@@ -1139,16 +1139,16 @@ Public Class qqSmtpMulti
             Return ""
         End If
 
-        Dim str1 As String
+        Dim DomainName As String
         Dim MxRecords() As String
         Dim MxServer As String
 
-        str1 = fEmailAddress.Substring(fEmailAddress.IndexOf("@") + 1)
+        DomainName = fEmailAddress.Substring(fEmailAddress.IndexOf("@") + 1)
 
         Try
-            MxRecords = DnsMx.GetMXRecords(str1)
+            MxRecords = DnsMx.GetMXRecords(DomainName)
         Catch ex As Exception
-            m_ErrDes = "dnsmx.getmxrecrods: " & str1 & " " & ex.Message
+            m_ErrDes = "dnsmx.getmxrecrods: " & DomainName & " " & ex.Message
             Return ""
         End Try
 
