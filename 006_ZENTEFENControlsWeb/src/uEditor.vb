@@ -319,10 +319,10 @@ Public Class uEditor
             Dim mrMy As New MenubarRelations(Me)
             Dim miMy As New MenubarItems(Me)
 
-            Dim strBrowser, strBrowserVersion As String
+            Dim strBrowser, strPlatform As String
             Dim intVersion As Integer
             strBrowser = Current.Request.Browser.Browser
-            strBrowserVersion = Current.Request.Browser.Platform
+            strPlatform = Current.Request.Browser.Platform
             intVersion = CType(Left(Current.Request.Browser.Version, 1), Integer)
 
 
@@ -334,7 +334,7 @@ Public Class uEditor
                 output.Write(strText)
                 Attributes.Add("style", "display:none;")
             Else
-                If (InStr(LCase(strBrowser), "ie") And InStr(LCase(strBrowserVersion), "win") And Not blDisableuEditor) Then
+                If (InStr(LCase(strBrowser), "ie") And InStr(LCase(strPlatform), "win") And Not blDisableuEditor) Then
                     Attributes.Add("style", "display:none;")
                     output.Write(ssmMy.CreateStyleSheet())
                     If MenuBarMode = uEditor.MenuBarModes.FullMenu Then
