@@ -18,7 +18,7 @@ Public Class ScriptManager
     Private strBlankSRC As String
     Private blEmptyMenu As Boolean
     Private colMenubarColor, colMenubarItemOverColor, colMenubarItemOverBorder As System.Drawing.Color
-    Private unitWith As System.Web.UI.WebControls.Unit
+    Private unitWidth As System.Web.UI.WebControls.Unit
 
     ''' <summary>
     ''' Every setting is copied here once. Changing a property on the editor after construction
@@ -46,7 +46,7 @@ Public Class ScriptManager
         colMenubarColor = objEditor.MenubarColor
         colMenubarItemOverColor = objEditor.MenubarItemOver
         colMenubarItemOverBorder = objEditor.MenubarItemOverBorder
-        unitWith = objEditor.Width
+        unitWidth = objEditor.Width
     End Sub
 
     ''' <summary>
@@ -70,7 +70,7 @@ Public Class ScriptManager
     ''' unit, while height is written as a bare number.
     ''' </summary>
     Public Function CreateIFrame() As String
-        Return vbCrLf & "<iframe id=""" & strID & "_uEditor"" src=""" & strBlankSRC & """ tabindex=""" + strTabIndex + """ onBlur=""" & strID & "_output();"" onFocus=""" & strID & "_FillValue();"" style=""font-family:courier new"" width=""" & unitWith.ToString & """ height=""" & unitHeight.Value.ToString & """></iframe>" & vbCrLf
+        Return vbCrLf & "<iframe id=""" & strID & "_uEditor"" src=""" & strBlankSRC & """ tabindex=""" + strTabIndex + """ onBlur=""" & strID & "_output();"" onFocus=""" & strID & "_FillValue();"" style=""font-family:courier new"" width=""" & unitWidth.ToString & """ height=""" & unitHeight.Value.ToString & """></iframe>" & vbCrLf
     End Function
 
     ''' <summary>
@@ -80,8 +80,8 @@ Public Class ScriptManager
     Public Function CreateModeButtons() As String
         Dim strTemp As New StringBuilder
 
-        strTemp.Append("<div style=""width:" & unitWith.ToString & "; background-color:" & System.Drawing.ColorTranslator.ToHtml(colMenubarColor) & "; padding-top:4px; padding-bottom:0px;"">" & vbCrLf)
-        strTemp.Append("<table width=""" & unitWith.ToString & """ cellpadding=""0"" cellspacing=""0""><tr><td>&nbsp;" & vbCrLf)
+        strTemp.Append("<div style=""width:" & unitWidth.ToString & "; background-color:" & System.Drawing.ColorTranslator.ToHtml(colMenubarColor) & "; padding-top:4px; padding-bottom:0px;"">" & vbCrLf)
+        strTemp.Append("<table width=""" & unitWidth.ToString & """ cellpadding=""0"" cellspacing=""0""><tr><td>&nbsp;" & vbCrLf)
         strTemp.Append("<img name=""" & strID & "_tab1"" unselectable=""on"" src=" & Chr(34) & CombineUrl(strIconPath, "/mode_design_on.gif") & Chr(34) & " style=""cursor:hand;"" width=""65"" height=""19"" border=""0"" onClick=""" & strID & "_EnterDesignMode()"">" & vbCrLf)
         strTemp.Append("<img name=""" & strID & "_tab2"" unselectable=""on"" src=" & Chr(34) & CombineUrl(strIconPath, "/mode_html_off.gif") & Chr(34) & " style=""cursor:hand;"" border=""0"" width=""65"" height=""19"" onClick=""" & strID & "_EnterHtmlMode()"">" & vbCrLf)
         strTemp.Append("</td></tr></table>" & vbCrLf)
@@ -144,7 +144,7 @@ Public Class ScriptManager
     ''' markup, or the children loop finds nothing. Only children whose class is strID &amp;
     ''' "_MenuBtn" get the handlers.
     ''' </summary>
-    Public Function CreateButtonMouseOver(ByVal bolMnuObj As String) As String
+    Public Function CreateButtonMouseOver(ByVal strMnuObj As String) As String
         Dim strTemp As New StringBuilder
 
         strTemp.Append("<script language=""JavaScript1.2"" TYPE=""text/javascript"">" & vbCrLf)
