@@ -193,7 +193,7 @@ Public Class ScriptManager
         strTemp.Append("<style type=""text/css"">" & vbCrLf & vbCrLf)
         strTemp.Append("." & strID & "_MenuBtn {background-color:" & System.Drawing.ColorTranslator.ToHtml(colMenubarColor) & "; border:1px " & System.Drawing.ColorTranslator.ToHtml(colMenubarColor) & " solid; width: 24; font-family:MS Sans Serif; font-size: 8pt;}" & vbCrLf & vbCrLf)
         strTemp.Append(".emot {background-color:" & System.Drawing.ColorTranslator.ToHtml(colMenubarColor) & "; border:1px " & System.Drawing.ColorTranslator.ToHtml(colMenubarColor) & " solid; width: 24; font-family:MS Sans Serif; font-size: 8pt;}" & vbCrLf & vbCrLf)
-        strTemp.Append("." & strID & "_MenuItemSeperator {border: 0px " & System.Drawing.ColorTranslator.ToHtml(colMenubarColor).ToString & " solid;}" & vbCrLf & vbCrLf)
+        strTemp.Append("." & strID & "_MenuItemSeperator {border: 0px " & System.Drawing.ColorTranslator.ToHtml(colMenubarColor) & " solid;}" & vbCrLf & vbCrLf)
         strTemp.Append("." & strID & "_MenuBarSeperator {width: 100%; height:2px; margin-top:2px; margin-bottom:2px;}" & vbCrLf & vbCrLf)
         strTemp.Append("</style>" & vbCrLf & vbCrLf & vbCrLf & vbCrLf)
 
