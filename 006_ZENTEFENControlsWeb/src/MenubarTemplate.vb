@@ -139,7 +139,7 @@ Public Class MenubarRelations
     Private uEditor As uEditor
     Private strID As String
     Private strIconPath As String = ""
-    Private strMenubarColor As System.Drawing.Color
+    Private colMenubarColor As System.Drawing.Color
     Private unitWidth As System.Web.UI.WebControls.Unit
 
     Sub New(ByVal objEditor As uEditor)
@@ -149,7 +149,7 @@ Public Class MenubarRelations
         ' builds it the same way, so both classes give matching names.
         strID = Me.uEditor.TrimControlName((CType(Me.uEditor, System.Web.UI.Control).ClientID))
         strIconPath = objEditor.IconPath
-        strMenubarColor = objEditor.MenubarColor
+        colMenubarColor = objEditor.MenubarColor
         unitWidth = objEditor.Width
     End Sub
 
@@ -161,7 +161,7 @@ Public Class MenubarRelations
         ' ColorTranslator.ToHtml gives a name for named colours and #RRGGBB for others, e.g.
         ' Color.FromArgb(236,233,216) gives "#ECE9D8". The width comes from Unit.ToString, e.g.
         ' "500px" or "100%".
-        Return vbCrLf & vbCrLf & "<div id=""" & strID & "_Menubar"" style=""width:" & unitWidth.ToString() & "; background-color: " & System.Drawing.ColorTranslator.ToHtml(strMenubarColor) & "; padding-top:1px; padding-bottom:2px; padding-left:2px; padding-right:0px;"">" & vbCrLf & vbCrLf
+        Return vbCrLf & vbCrLf & "<div id=""" & strID & "_Menubar"" style=""width:" & unitWidth.ToString() & "; background-color: " & System.Drawing.ColorTranslator.ToHtml(colMenubarColor) & "; padding-top:1px; padding-bottom:2px; padding-left:2px; padding-right:0px;"">" & vbCrLf & vbCrLf
     End Function
 
     Public Function EndOfMenuBar() As String
@@ -225,7 +225,7 @@ Public Class MenubarItems
     Private uEditor As uEditor
     Private strID As String
     Private strIconPath As String = ""
-    Private strMenubarColor As System.Drawing.Color
+    Private colMenubarColor As System.Drawing.Color
 
     ''' <summary>
     ''' The icon path and colour are read once here. Later changes to the editor do not reach this
@@ -236,7 +236,7 @@ Public Class MenubarItems
         Me.uEditor = objEditor
         strID = Me.uEditor.TrimControlName(CType(Me.uEditor, System.Web.UI.Control).ClientID)
         strIconPath = objEditor.IconPath
-        strMenubarColor = objEditor.MenubarColor
+        colMenubarColor = objEditor.MenubarColor
     End Sub
 
     Public Function FontDropDownList() As String
@@ -301,7 +301,7 @@ Public Class MenubarItems
     End Function
 
     Public Function Cut() As String
-        Return "<BUTTON CLASS=""" & strID & "_MenuBtn"" unselectable=""on"" backgroundColor=""" & System.Drawing.ColorTranslator.ToHtml(strMenubarColor) & """ onClick=""" + strID + "_cmdExec('Cut')"" title=""Cut"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_cut.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
+        Return "<BUTTON CLASS=""" & strID & "_MenuBtn"" unselectable=""on"" backgroundColor=""" & System.Drawing.ColorTranslator.ToHtml(colMenubarColor) & """ onClick=""" + strID + "_cmdExec('Cut')"" title=""Cut"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_cut.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
     End Function
 
     Public Function Copy() As String
@@ -338,7 +338,7 @@ Public Class MenubarItems
     End Function
 
     Public Function Rule() As String
-        Return "<BUTTON CLASS=""" & strID & "_MenuBtn"" backgroundcolor: " & System.Drawing.ColorTranslator.ToHtml(strMenubarColor) & "; unselectable=""on"" onClick=""" + strID + "_cmdExec('Cut')"" title=""Cut"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_cut.gif") & """" & "></BUTTON>" + vbCrLf + vbCrLf
+        Return "<BUTTON CLASS=""" & strID & "_MenuBtn"" backgroundcolor: " & System.Drawing.ColorTranslator.ToHtml(colMenubarColor) & "; unselectable=""on"" onClick=""" + strID + "_cmdExec('Cut')"" title=""Cut"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_cut.gif") & """" & "></BUTTON>" + vbCrLf + vbCrLf
     End Function
 
     Public Function Image() As String
