@@ -354,12 +354,12 @@ Public Class MenubarItems
     ''' </summary>
     Public Function Table() As String
         Dim objTableMgr As New TableManager(Me.uEditor)
-        Dim strHtmlBuilder As String = objTableMgr.CreateTableMenu()
+        Dim strHtml As String = objTableMgr.CreateTableMenu()
         ' The table menu markup goes in front of the button. The button's id and the argument
         ' passed to displayTbMenu must stay the same string.
-        strHtmlBuilder = strHtmlBuilder & "<BUTTON unselectable=""on"" CLASS=""" & strID & "_MenuBtn"" onclick=""" & strID & "_TbMenu_displayTbMenu('" & strID & "_tablebutton');"" id=""" & strID & "_tablebutton"" title=""Insert Table"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_table.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
+        strHtml = strHtml & "<BUTTON unselectable=""on"" CLASS=""" & strID & "_MenuBtn"" onclick=""" & strID & "_TbMenu_displayTbMenu('" & strID & "_tablebutton');"" id=""" & strID & "_tablebutton"" title=""Insert Table"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_table.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
 
-        Return strHtmlBuilder
+        Return strHtml
     End Function
 
     Public Function Bold() As String
@@ -396,22 +396,22 @@ Public Class MenubarItems
 
     Public Function FontColor() As String
         Dim objColorMgr As New ColorManager(Me.uEditor)
-        Dim strHtmlBuilder As String = objColorMgr.CreateColorPicker("FontColor")
+        Dim strHtml As String = objColorMgr.CreateColorPicker("FontColor")
         ' The handler name is strID & "_FontColor_pickColor", so the name given to
         ' CreateColorPicker and the button ID suffix must stay in step with it.
-        strHtmlBuilder = strHtmlBuilder & "<BUTTON unselectable=""on"" CLASS=""" & strID & "_MenuBtn"" ID=""" & strID & "_FontColor"" onClick=""" & strID & "_FontColor" & "_pickColor('" & strID & "_FontColor')"" title=""Font Color"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_fontcolor.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
+        strHtml = strHtml & "<BUTTON unselectable=""on"" CLASS=""" & strID & "_MenuBtn"" ID=""" & strID & "_FontColor"" onClick=""" & strID & "_FontColor" & "_pickColor('" & strID & "_FontColor')"" title=""Font Color"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_fontcolor.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
 
-        Return strHtmlBuilder
+        Return strHtml
     End Function
 
     Public Function HighlightColor() As String
         Dim objColorMgr As New ColorManager(Me.uEditor)
-        Dim strHtmlBuilder As String = objColorMgr.CreateColorPicker("Highlight")
+        Dim strHtml As String = objColorMgr.CreateColorPicker("Highlight")
         ' Same pattern as FontColor, keyed on "Highlight" in the picker name, the button ID and
         ' the handler name.
-        strHtmlBuilder = strHtmlBuilder & "<BUTTON unselectable=""on"" CLASS=""" & strID & "_MenuBtn"" ID=""" & strID & "_Highlight"" onClick=""" & strID & "_Highlight" & "_pickColor('" & strID & "_Highlight')"" title=""Highlight"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_highlight.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
+        strHtml = strHtml & "<BUTTON unselectable=""on"" CLASS=""" & strID & "_MenuBtn"" ID=""" & strID & "_Highlight"" onClick=""" & strID & "_Highlight" & "_pickColor('" & strID & "_Highlight')"" title=""Highlight"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_highlight.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
 
-        Return strHtmlBuilder
+        Return strHtml
     End Function
 
     Public Function SuperScript() As String
