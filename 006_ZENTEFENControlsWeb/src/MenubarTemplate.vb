@@ -139,7 +139,7 @@ Public Class MenubarRelations
     Private uEditor As uEditor
     Private strID As String
     Private strIconPath As String = ""
-    Private strMenubarColor As System.Drawing.Color
+    Private colMenubarColor As System.Drawing.Color
     Private unitWidth As System.Web.UI.WebControls.Unit
 
     Sub New(ByVal objEditor As uEditor)
@@ -149,7 +149,7 @@ Public Class MenubarRelations
         ' builds it the same way, so both classes give matching names.
         strID = Me.uEditor.TrimControlName((CType(Me.uEditor, System.Web.UI.Control).ClientID))
         strIconPath = objEditor.IconPath
-        strMenubarColor = objEditor.MenubarColor
+        colMenubarColor = objEditor.MenubarColor
         unitWidth = objEditor.Width
     End Sub
 
@@ -161,7 +161,7 @@ Public Class MenubarRelations
         ' ColorTranslator.ToHtml gives a name for named colours and #RRGGBB for others, e.g.
         ' Color.FromArgb(236,233,216) gives "#ECE9D8". The width comes from Unit.ToString, e.g.
         ' "500px" or "100%".
-        Return vbCrLf & vbCrLf & "<div id=""" & strID & "_Menubar"" style=""width:" & unitWidth.ToString() & "; background-color: " & System.Drawing.ColorTranslator.ToHtml(strMenubarColor) & "; padding-top:1px; padding-bottom:2px; padding-left:2px; padding-right:0px;"">" & vbCrLf & vbCrLf
+        Return vbCrLf & vbCrLf & "<div id=""" & strID & "_Menubar"" style=""width:" & unitWidth.ToString() & "; background-color: " & System.Drawing.ColorTranslator.ToHtml(colMenubarColor) & "; padding-top:1px; padding-bottom:2px; padding-left:2px; padding-right:0px;"">" & vbCrLf & vbCrLf
     End Function
 
     Public Function EndOfMenuBar() As String
@@ -225,7 +225,7 @@ Public Class MenubarItems
     Private uEditor As uEditor
     Private strID As String
     Private strIconPath As String = ""
-    Private strMenubarColor As System.Drawing.Color
+    Private colMenubarColor As System.Drawing.Color
 
     ''' <summary>
     ''' The icon path and colour are read once here. Later changes to the editor do not reach this
@@ -236,7 +236,7 @@ Public Class MenubarItems
         Me.uEditor = objEditor
         strID = Me.uEditor.TrimControlName(CType(Me.uEditor, System.Web.UI.Control).ClientID)
         strIconPath = objEditor.IconPath
-        strMenubarColor = objEditor.MenubarColor
+        colMenubarColor = objEditor.MenubarColor
     End Sub
 
     Public Function FontDropDownList() As String
@@ -301,7 +301,7 @@ Public Class MenubarItems
     End Function
 
     Public Function Cut() As String
-        Return "<BUTTON CLASS=""" & strID & "_MenuBtn"" unselectable=""on"" backgroundColor=""" & System.Drawing.ColorTranslator.ToHtml(strMenubarColor) & """ onClick=""" + strID + "_cmdExec('Cut')"" title=""Cut"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_cut.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
+        Return "<BUTTON CLASS=""" & strID & "_MenuBtn"" unselectable=""on"" backgroundColor=""" & System.Drawing.ColorTranslator.ToHtml(colMenubarColor) & """ onClick=""" + strID + "_cmdExec('Cut')"" title=""Cut"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_cut.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
     End Function
 
     Public Function Copy() As String
@@ -338,7 +338,7 @@ Public Class MenubarItems
     End Function
 
     Public Function Rule() As String
-        Return "<BUTTON CLASS=""" & strID & "_MenuBtn"" backgroundcolor: " & System.Drawing.ColorTranslator.ToHtml(strMenubarColor) & "; unselectable=""on"" onClick=""" + strID + "_cmdExec('Cut')"" title=""Cut"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_cut.gif") & """" & "></BUTTON>" + vbCrLf + vbCrLf
+        Return "<BUTTON CLASS=""" & strID & "_MenuBtn"" backgroundcolor: " & System.Drawing.ColorTranslator.ToHtml(colMenubarColor) & "; unselectable=""on"" onClick=""" + strID + "_cmdExec('Cut')"" title=""Cut"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_cut.gif") & """" & "></BUTTON>" + vbCrLf + vbCrLf
     End Function
 
     Public Function Image() As String
@@ -354,12 +354,12 @@ Public Class MenubarItems
     ''' </summary>
     Public Function Table() As String
         Dim objTableMgr As New TableManager(Me.uEditor)
-        Dim strHtmlBuilder As String = objTableMgr.CreateTableMenu()
+        Dim strHtml As String = objTableMgr.CreateTableMenu()
         ' The table menu markup goes in front of the button. The button's id and the argument
         ' passed to displayTbMenu must stay the same string.
-        strHtmlBuilder = strHtmlBuilder & "<BUTTON unselectable=""on"" CLASS=""" & strID & "_MenuBtn"" onclick=""" & strID & "_TbMenu_displayTbMenu('" & strID & "_tablebutton');"" id=""" & strID & "_tablebutton"" title=""Insert Table"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_table.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
+        strHtml = strHtml & "<BUTTON unselectable=""on"" CLASS=""" & strID & "_MenuBtn"" onclick=""" & strID & "_TbMenu_displayTbMenu('" & strID & "_tablebutton');"" id=""" & strID & "_tablebutton"" title=""Insert Table"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_table.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
 
-        Return strHtmlBuilder
+        Return strHtml
     End Function
 
     Public Function Bold() As String
@@ -396,22 +396,22 @@ Public Class MenubarItems
 
     Public Function FontColor() As String
         Dim objColorMgr As New ColorManager(Me.uEditor)
-        Dim strHtmlBuilder As String = objColorMgr.CreateColorPicker("FontColor")
+        Dim strHtml As String = objColorMgr.CreateColorPicker("FontColor")
         ' The handler name is strID & "_FontColor_pickColor", so the name given to
         ' CreateColorPicker and the button ID suffix must stay in step with it.
-        strHtmlBuilder = strHtmlBuilder & "<BUTTON unselectable=""on"" CLASS=""" & strID & "_MenuBtn"" ID=""" & strID & "_FontColor"" onClick=""" & strID & "_FontColor" & "_pickColor('" & strID & "_FontColor')"" title=""Font Color"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_fontcolor.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
+        strHtml = strHtml & "<BUTTON unselectable=""on"" CLASS=""" & strID & "_MenuBtn"" ID=""" & strID & "_FontColor"" onClick=""" & strID & "_FontColor" & "_pickColor('" & strID & "_FontColor')"" title=""Font Color"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_fontcolor.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
 
-        Return strHtmlBuilder
+        Return strHtml
     End Function
 
     Public Function HighlightColor() As String
         Dim objColorMgr As New ColorManager(Me.uEditor)
-        Dim strHtmlBuilder As String = objColorMgr.CreateColorPicker("Highlight")
+        Dim strHtml As String = objColorMgr.CreateColorPicker("Highlight")
         ' Same pattern as FontColor, keyed on "Highlight" in the picker name, the button ID and
         ' the handler name.
-        strHtmlBuilder = strHtmlBuilder & "<BUTTON unselectable=""on"" CLASS=""" & strID & "_MenuBtn"" ID=""" & strID & "_Highlight"" onClick=""" & strID & "_Highlight" & "_pickColor('" & strID & "_Highlight')"" title=""Highlight"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_highlight.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
+        strHtml = strHtml & "<BUTTON unselectable=""on"" CLASS=""" & strID & "_MenuBtn"" ID=""" & strID & "_Highlight"" onClick=""" & strID & "_Highlight" & "_pickColor('" & strID & "_Highlight')"" title=""Highlight"" style=""cursor:hand;""><img src=" & """" & CombineUrl(strIconPath, "/menu_highlight.gif") & """" & " width=""16"" height=""16""></BUTTON>" + vbCrLf + vbCrLf
 
-        Return strHtmlBuilder
+        Return strHtml
     End Function
 
     Public Function SuperScript() As String
