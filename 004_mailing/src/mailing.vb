@@ -24,10 +24,10 @@ Public Class group
     Public Function IsGroupNameExist(ByVal fOwnerId As Integer) As Boolean
         Dim IsExist As Boolean = False
         Dim strSql As String = "SELECT COUNT(GroupId) FROM tblGroup WHERE isDel=0 and OwnerId='" & fOwnerId & "' and GroupName ='" & Replace(Me.m_GroupName, "'", "''") & "'"
-        Dim temp_Int As Integer = Module1.GetOneInt(strSql)
-        If temp_Int = 0 Then
+        Dim nCount As Integer = Module1.GetOneInt(strSql)
+        If nCount = 0 Then
             IsExist = False
-        ElseIf temp_Int = 1 Then
+        ElseIf nCount = 1 Then
             IsExist = True
         End If
 
@@ -37,10 +37,10 @@ Public Class group
     Public Function IsGroupNameExist(ByVal fOwnerId As Integer, ByVal fGroupId As Integer) As Boolean
         Dim IsExist As Boolean = False
         Dim strSql As String = "SELECT COUNT(GroupId) FROM tblGroup WHERE isDel=0 and GroupId<>'" & fGroupId & "' and OwnerId='" & fOwnerId & "' and GroupName ='" & Replace(Me.m_GroupName, "'", "''") & "'"
-        Dim temp_Int As Integer = Module1.GetOneInt(strSql)
-        If temp_Int = 0 Then
+        Dim nCount As Integer = Module1.GetOneInt(strSql)
+        If nCount = 0 Then
             IsExist = False
-        ElseIf temp_Int = 1 Then
+        ElseIf nCount = 1 Then
             IsExist = True
         End If
 
@@ -159,7 +159,7 @@ Public Class group
     '分组ID
     Public Property GroupId() As Integer
         Get
-            Return CType(m_GroupId, Integer)
+            Return m_GroupId
         End Get
         Set(ByVal Value As Integer)
             m_GroupId = Value
@@ -168,7 +168,7 @@ Public Class group
     '组名
     Public Property GroupName() As String
         Get
-            Return CType(m_GroupName, String)
+            Return m_GroupName
         End Get
         Set(ByVal Value As String)
             m_GroupName = Value
@@ -177,7 +177,7 @@ Public Class group
     '组介绍
     Public Property GroupDescription() As String
         Get
-            Return CType(m_GroupDescription, String)
+            Return m_GroupDescription
         End Get
         Set(ByVal Value As String)
             m_GroupDescription = Value
@@ -186,7 +186,7 @@ Public Class group
     '组的所有者ID
     Public Property OwnerId() As Integer
         Get
-            Return CType(m_OwnerId, Integer)
+            Return m_OwnerId
         End Get
         Set(ByVal Value As Integer)
             m_OwnerId = Value
@@ -194,7 +194,7 @@ Public Class group
     End Property
     Public Property ReplyToEmail() As String
         Get
-            Return CType(m_ReplyToEmail, String)
+            Return m_ReplyToEmail
         End Get
         Set(ByVal Value As String)
             m_ReplyToEmail = Value
@@ -202,7 +202,7 @@ Public Class group
     End Property
     Public Property UseConfirmText() As Boolean
         Get
-            Return CType(m_UseConfirmText, Boolean)
+            Return m_UseConfirmText
         End Get
         Set(ByVal Value As Boolean)
             m_UseConfirmText = Value
@@ -210,7 +210,7 @@ Public Class group
     End Property
     Public Property DoubleOptin() As Boolean
         Get
-            Return CType(m_DoubleOptin, Boolean)
+            Return m_DoubleOptin
         End Get
         Set(ByVal Value As Boolean)
             m_DoubleOptin = Value
@@ -218,7 +218,7 @@ Public Class group
     End Property
     Public Property ConfirmText() As String
         Get
-            Return CType(m_ConfirmText, String)
+            Return m_ConfirmText
         End Get
         Set(ByVal Value As String)
             m_ConfirmText = Value
@@ -226,7 +226,7 @@ Public Class group
     End Property
     Public Property OptoutRedirectUrl() As String
         Get
-            Return CType(m_OptoutRedirectUrl, String)
+            Return m_OptoutRedirectUrl
         End Get
         Set(ByVal Value As String)
             m_OptoutRedirectUrl = Value
@@ -234,7 +234,7 @@ Public Class group
     End Property
     Public Property OptinRedirectUrl() As String
         Get
-            Return CType(m_OptinRedirectUrl, String)
+            Return m_OptinRedirectUrl
         End Get
         Set(ByVal Value As String)
             m_OptinRedirectUrl = Value
@@ -250,7 +250,7 @@ Public Class group
     End Property
     Public Property PopServer() As String
         Get
-            Return CType(m_PopServer, String)
+            Return m_PopServer
         End Get
         Set(ByVal Value As String)
             m_PopServer = Value
@@ -258,7 +258,7 @@ Public Class group
     End Property
     Public Property PopUser() As String
         Get
-            Return CType(m_PopUser, String)
+            Return m_PopUser
         End Get
         Set(ByVal Value As String)
             m_PopUser = Value
@@ -266,7 +266,7 @@ Public Class group
     End Property
     Public Property PopPass() As String
         Get
-            Return CType(m_PopPass, String)
+            Return m_PopPass
         End Get
         Set(ByVal Value As String)
             m_PopPass = Value
@@ -274,7 +274,7 @@ Public Class group
     End Property
     Public Property EmailResponder() As String
         Get
-            Return CType(m_EmailResponder, String)
+            Return m_EmailResponder
         End Get
         Set(ByVal Value As String)
             m_EmailResponder = Value
@@ -282,7 +282,7 @@ Public Class group
     End Property
     Public Property AutoBounced() As Boolean
         Get
-            Return CType(m_AutoBounced, Boolean)
+            Return m_AutoBounced
         End Get
         Set(ByVal Value As Boolean)
             m_AutoBounced = Value
@@ -290,7 +290,7 @@ Public Class group
     End Property
     Public Property ConfirmTextSubject() As String
         Get
-            Return CType(m_ConfirmTextSubject, String)
+            Return m_ConfirmTextSubject
         End Get
         Set(ByVal Value As String)
             m_ConfirmTextSubject = Value
@@ -298,7 +298,7 @@ Public Class group
     End Property
     Public Property EmailFormat() As Integer
         Get
-            Return CType(m_EmailFormat, Integer)
+            Return m_EmailFormat
         End Get
         Set(ByVal Value As Integer)
             m_EmailFormat = Value
