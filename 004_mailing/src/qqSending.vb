@@ -230,7 +230,7 @@ Public Class qqSending
         Dim sCharSet As String
         Dim sCTE As qqSmtp.ContentEncoding
         Dim strBase As String
-        Dim stringmacdefinedassub
+        Dim sHtml
         strHtmlBody = ""
         strTextBody = ""
         Dim sSqlCmd
@@ -362,7 +362,7 @@ Public Class qqSending
                     End If
             End Select
             'By InitUnsubscribeUrl//
-            stringmacdefinedassub = strHtmlBody
+            sHtml = strHtmlBody
             ' The opt-out link carries the encrypted email id rather than the raw id.
             sUnsubscribeUrl = Me.ApplicationUrl & "/Optout.aspx?g=" & Me.GroupId & "&c=" & Me.CamId & "&e=" & Encrypt(reader2("EmailId"))
             'Initial Text//
@@ -371,20 +371,20 @@ Public Class qqSending
             'Initial Text//
 
             'By InitBodyText//
-            stringmacdefinedassub = System.Text.RegularExpressions.Regex.Replace(stringmacdefinedassub, "\#\#\s*EmailId\s*\#\#", CType(reader2("EmailId"), String), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
+            sHtml = System.Text.RegularExpressions.Regex.Replace(sHtml, "\#\#\s*EmailId\s*\#\#", CType(reader2("EmailId"), String), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
             ' Tokens match in any case and allow whitespace inside the ## marks, such as "##
             ' FirstName ##".
-            stringmacdefinedassub = System.Text.RegularExpressions.Regex.Replace(stringmacdefinedassub, "\#\#\s*EMAILADDRESS\s*\#\#", DeNullString(reader2("EmailAddress")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
-            stringmacdefinedassub = System.Text.RegularExpressions.Regex.Replace(stringmacdefinedassub, "\#\#\s*FIRSTNAME\s*\#\#", DeNullString(reader2("FirstName")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
-            stringmacdefinedassub = System.Text.RegularExpressions.Regex.Replace(stringmacdefinedassub, "\#\#\s*LASTNAME\s*\#\#", DeNullString(reader2("LastName")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
-            stringmacdefinedassub = System.Text.RegularExpressions.Regex.Replace(stringmacdefinedassub, "\#\#\s*COMPANY\s*\#\#", DeNullString(reader2("Company")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
-            stringmacdefinedassub = System.Text.RegularExpressions.Regex.Replace(stringmacdefinedassub, "\#\#\s*ADDRESS\s*\#\#", DeNullString(reader2("Address")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
-            stringmacdefinedassub = System.Text.RegularExpressions.Regex.Replace(stringmacdefinedassub, "\#\#\s*POSTCODE\s*\#\#", DeNullString(reader2("PostCode")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
-            stringmacdefinedassub = System.Text.RegularExpressions.Regex.Replace(stringmacdefinedassub, "\#\#\s*CITY\s*\#\#", DeNullString(reader2("City")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
-            stringmacdefinedassub = System.Text.RegularExpressions.Regex.Replace(stringmacdefinedassub, "\#\#\s*COUNTRY\s*\#\#", DeNullString(reader2("Country")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
-            stringmacdefinedassub = System.Text.RegularExpressions.Regex.Replace(stringmacdefinedassub, "\#\#\s*OTHERINFO1\s*\#\#", DeNullString(reader2("OtherInfo1")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
-            stringmacdefinedassub = System.Text.RegularExpressions.Regex.Replace(stringmacdefinedassub, "\#\#\s*OTHERINFO2\s*\#\#", DeNullString(reader2("OtherInfo2")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
-            stringmacdefinedassub = System.Text.RegularExpressions.Regex.Replace(stringmacdefinedassub, "\#\#\s*UNSUBSCRIBE\s*\#\#", sUnsubscribeUrl, System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
+            sHtml = System.Text.RegularExpressions.Regex.Replace(sHtml, "\#\#\s*EMAILADDRESS\s*\#\#", DeNullString(reader2("EmailAddress")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
+            sHtml = System.Text.RegularExpressions.Regex.Replace(sHtml, "\#\#\s*FIRSTNAME\s*\#\#", DeNullString(reader2("FirstName")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
+            sHtml = System.Text.RegularExpressions.Regex.Replace(sHtml, "\#\#\s*LASTNAME\s*\#\#", DeNullString(reader2("LastName")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
+            sHtml = System.Text.RegularExpressions.Regex.Replace(sHtml, "\#\#\s*COMPANY\s*\#\#", DeNullString(reader2("Company")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
+            sHtml = System.Text.RegularExpressions.Regex.Replace(sHtml, "\#\#\s*ADDRESS\s*\#\#", DeNullString(reader2("Address")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
+            sHtml = System.Text.RegularExpressions.Regex.Replace(sHtml, "\#\#\s*POSTCODE\s*\#\#", DeNullString(reader2("PostCode")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
+            sHtml = System.Text.RegularExpressions.Regex.Replace(sHtml, "\#\#\s*CITY\s*\#\#", DeNullString(reader2("City")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
+            sHtml = System.Text.RegularExpressions.Regex.Replace(sHtml, "\#\#\s*COUNTRY\s*\#\#", DeNullString(reader2("Country")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
+            sHtml = System.Text.RegularExpressions.Regex.Replace(sHtml, "\#\#\s*OTHERINFO1\s*\#\#", DeNullString(reader2("OtherInfo1")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
+            sHtml = System.Text.RegularExpressions.Regex.Replace(sHtml, "\#\#\s*OTHERINFO2\s*\#\#", DeNullString(reader2("OtherInfo2")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
+            sHtml = System.Text.RegularExpressions.Regex.Replace(sHtml, "\#\#\s*UNSUBSCRIBE\s*\#\#", sUnsubscribeUrl, System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
 
             ' The text body gets the same token set as the HTML body.
             sText = strTextBody
@@ -400,9 +400,9 @@ Public Class qqSending
             sText = System.Text.RegularExpressions.Regex.Replace(sText, "\#\#\s*OTHERINFO1\s*\#\#", DeNullString(reader2("OtherInfo1")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
             sText = System.Text.RegularExpressions.Regex.Replace(sText, "\#\#\s*OTHERINFO2\s*\#\#", DeNullString(reader2("OtherInfo2")), System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
             sText = System.Text.RegularExpressions.Regex.Replace(sText, "\#\#\s*UNSUBSCRIBE\s*\#\#", sUnsubscribeUrl, System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
-            oSmtp.HtmlBody = stringmacdefinedassub
+            oSmtp.HtmlBody = sHtml
             oSmtp.TextBody = sText
-            If Not isAscii(sSubject & Me.FromName & stringmacdefinedassub & sText) Then oSmtp.CharSet = "utf-8"
+            If Not isAscii(sSubject & Me.FromName & sHtml & sText) Then oSmtp.CharSet = "utf-8"
             oSmtp.Server = Me.SmtpServer
             ' Credentials are passed only when both user and password are non-empty.
             If Not (Me.SmtpUser = "") And Not (Me.SmtpPass = "") Then
@@ -414,10 +414,7 @@ Public Class qqSending
                 If oSmtp.isOk Then
                     StatusUpdate(iEmailId, Me.m_SentId, Me.m_isRetry)
                 Else
-                    Dim loger As qqLog
-                    loger = New qqLog
                     qqLog.AddLog(oSmtp.ErrDes)
-                    loger = Nothing
                     ' An SMTP-level problem rolls back the whole send and leaves the loop, so the
                     ' batch is not marked complete. Any other failure is logged for this
                     ' recipient, and the loop goes on.
@@ -430,10 +427,7 @@ Public Class qqSending
                     End If
                 End If
             Catch ex As Exception
-                Dim logger As qqLog
-                logger = New qqLog
                 qqLog.AddLog(ex.Message)
-                logger = Nothing
                 InsertErrLog(iEmailId, Me.m_SentId)
             Finally
                 oSmtp = Nothing
