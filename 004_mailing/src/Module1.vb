@@ -137,13 +137,13 @@ Module Module1
     End Function
 
     Public Function GetGroupId(ByVal strGUID As String) As Integer
-        Dim strSQL As Object
+        Dim strSQL As String
         strSQL = "SELECT GroupId FROM tblGroup WHERE GroupGUID=" & "'" & Replace(strGUID, "'", "''") & "'"
         Return GetOneInt(strSQL)
     End Function
 
     Public Function GetCamId(ByVal strGUID As String) As Integer
-        Dim strSQL As Object
+        Dim strSQL As String
         strSQL = "SELECT CamId FROM tblCampaign WHERE CamGUID=" & "'" & Replace(strGUID, "'", "''") & "'"
         Return GetOneInt(strSQL)
     End Function
@@ -272,8 +272,8 @@ Module Module1
         'Return false if just one body tag exists
         Dim strPattern As String = "\<\/body\>"
         Dim RegMc As MatchCollection = Regex.Matches(strHtmlInput, strPattern, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        Dim int As Integer = RegMc.Count()
-        If int > 1 Then Return True
+        Dim nCount As Integer = RegMc.Count()
+        If nCount > 1 Then Return True
         Return False
 
     End Function
@@ -282,16 +282,14 @@ Module Module1
         'Return false if just one html tag exists
         Dim strPattern As String = "\<\/html\>"
         Dim RegMc As MatchCollection = Regex.Matches(strHtmlInput, strPattern, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        Dim int As Integer = RegMc.Count()
-        If int > 1 Then Return True
+        Dim nCount As Integer = RegMc.Count()
+        If nCount > 1 Then Return True
         Return False
     End Function
 
     Public Function GetListIndex(ByVal fUserId As Integer, ByVal fGroupId As Integer) As Integer
         'for example, if groupid is 70, and the index is 5, that's mean the 70 is the 6th list in options.
 
-        If fGroupId = Nothing Then fGroupId = Nothing
-        If fUserId = Nothing Then fUserId = Nothing
         Dim bolAll As Boolean = False
         Dim drGroup As SqlDataReader
         Dim iReturn As Integer
@@ -301,7 +299,7 @@ Module Module1
         iReturn = 0
 
         sStrSql = "SELECT GroupId, GroupName FROM tblGroup WHERE isDel=0 "
-        If Not isAllowed(fUserId, 17) Then
+        If Not isAllowed(fUserId, Action.ViewUserGroup) Then
             sStrSql = sStrSql & " AND OwnerId = '" & fUserId & "' "
         End If
         sStrSql = sStrSql & " Order By GroupName"
@@ -324,7 +322,6 @@ Module Module1
     Public Function GetCampaignIndex(ByVal fUserId As Integer, ByVal fCamGuid As String) As Integer
         'for example, if groupid is 70, and the index is 5, that's mean the 70 is the 6th list in options.
 
-        If fUserId = Nothing Then fUserId = Nothing
         Dim bolAll As Boolean = False
         Dim drCampaign As SqlDataReader
         Dim iReturn As Integer
@@ -334,7 +331,7 @@ Module Module1
         iReturn = 0
 
         sStrSql = "SELECT CamName, CamGuid FROM tblCampaign "
-        If Not isAllowed(fUserId, 17) Then
+        If Not isAllowed(fUserId, Action.ViewUserGroup) Then
             sStrSql = sStrSql & " WHERE OwnerId = '" & fUserId & "' "
         End If
         sStrSql = sStrSql & " Order By DateAdd desc"
