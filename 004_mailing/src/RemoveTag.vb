@@ -53,7 +53,6 @@ Public Class RemoveTag
     End Property
     Private Function RemoveHtmlTag(ByVal fHtml As String) As String
         Dim ri%
-        Dim rs1$, rs3$
         ' Nothing compares equal to "" in Visual Basic, so a null body also returns "".
         If fHtml = "" Then
             RemoveHtmlTag = ""
@@ -205,11 +204,9 @@ Public Class RemoveTag
         For ri = 0 To Tags.Count - 1
             stag = Tags(ri)
             regstr = "\<" + stag + ".*?\>"
-            rs1 = System.Text.RegularExpressions.Regex.Replace(RemoveHtmlTag, regstr, "", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
-            RemoveHtmlTag = rs1
+            RemoveHtmlTag = System.Text.RegularExpressions.Regex.Replace(RemoveHtmlTag, regstr, "", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
             regstr2 = "</" + stag + ">"
-            rs3 = System.Text.RegularExpressions.Regex.Replace(RemoveHtmlTag, regstr2, " ", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-            RemoveHtmlTag = rs3
+            RemoveHtmlTag = System.Text.RegularExpressions.Regex.Replace(RemoveHtmlTag, regstr2, " ", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         Next
 
         RemoveHtmlTag = RemoveHtmlTag.Trim()
