@@ -177,9 +177,9 @@ Public Class qqPop
         ' empty string. Without Singleline, "." stops at a line break.
         Dim rtString As String
         rtString = ""
-        Dim mathcx As Match = Regex.Match(sstrMother, sstrPattern, RegexOptions.IgnoreCase)
-        If mathcx.Success Then
-            rtString = mathcx.Groups("sReturn").Value.ToString
+        Dim objMatch As Match = Regex.Match(sstrMother, sstrPattern, RegexOptions.IgnoreCase)
+        If objMatch.Success Then
+            rtString = objMatch.Groups("sReturn").Value.ToString
         End If
         Return (rtString)
     End Function
@@ -188,9 +188,9 @@ Public Class qqPop
         ' Singleline lets "." cross line breaks, so the result can span a whole header block.
         Dim rtString As String
         rtString = ""
-        Dim mathcx As Match = Regex.Match(sstrMother, sstrPattern, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        If mathcx.Success Then
-            rtString = mathcx.Groups("sReturn").Value.ToString
+        Dim objMatch As Match = Regex.Match(sstrMother, sstrPattern, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        If objMatch.Success Then
+            rtString = objMatch.Groups("sReturn").Value.ToString
         End If
         Return (rtString)
 

@@ -77,7 +77,7 @@ Public Class ProcessImport
 
 	Private Sub ImportExcel()
 		Dim strConn As String
-		Dim strSq1 As String
+		Dim strSql As String
 		Dim objCmd As OleDbCommand
 		Dim objConn As OleDbConnection
 		Dim objDr As OleDbDataReader
@@ -99,9 +99,9 @@ Public Class ProcessImport
 		strConn = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & m_FullFileName & ";Extended Properties=Excel 8.0;"
 
 		Try
-			strSq1 = "Select * from [Sheet1$]"
+			strSql = "Select * from [Sheet1$]"
 			objConn = New OleDbConnection(strConn)
-			objCmd = New OleDbCommand(strSq1, objConn)
+			objCmd = New OleDbCommand(strSql, objConn)
 			objConn.Open()
 
 			objDr = objCmd.ExecuteReader()

@@ -94,9 +94,9 @@ Public Class qqMaintenance
                     If strMailTo.ToLower.StartsWith("news") Then
                         '新闻
                         Dim strPattern As String = "news.*?e\-(?<strEmailId>\d*)\@"
-                        Dim mathcx As Match = Regex.Match(strMailTo, strPattern, RegexOptions.IgnoreCase)
-                        If mathcx.Success Then
-                            Dim strEmailId As String = mathcx.Groups("strEmailId").Value.ToString
+                        Dim objMatch As Match = Regex.Match(strMailTo, strPattern, RegexOptions.IgnoreCase)
+                        If objMatch.Success Then
+                            Dim strEmailId As String = objMatch.Groups("strEmailId").Value.ToString
                             ' An empty digit run, as in newse-@host, or one too large for Integer
                             ' names no address, so the mail is skipped like any other non-bounce.
                             If Integer.TryParse(strEmailId, nEmailId) Then ProcessReturn(nEmailId)
@@ -238,9 +238,9 @@ Public Class qqMaintenance
 
                 If strFrom.IndexOf("<") <> -1 And strFrom.IndexOf(">") <> -1 Then
                     Dim strPattern As String = "\<(?<strEmail>.*?\@.*?)\>"
-                    Dim mathcx As Match = Regex.Match(strFrom, strPattern, RegexOptions.IgnoreCase)
-                    If mathcx.Success Then
-                        strUnSubEmailAddress = mathcx.Groups("strEmail").Value.ToString
+                    Dim objMatch As Match = Regex.Match(strFrom, strPattern, RegexOptions.IgnoreCase)
+                    If objMatch.Success Then
+                        strUnSubEmailAddress = objMatch.Groups("strEmail").Value.ToString
                     End If
                 Else
                     strUnSubEmailAddress = strFrom
@@ -253,9 +253,9 @@ Public Class qqMaintenance
                 ' the reply.
                 If strTo.IndexOf("<") <> -1 And strTo.IndexOf(">") <> -1 Then
                     Dim strPattern As String = "\<(?<strEmail>.*?\@.*?)\>"
-                    Dim mathcx As Match = Regex.Match(strTo, strPattern, RegexOptions.IgnoreCase)
-                    If mathcx.Success Then
-                        strUnSubTo = mathcx.Groups("strEmail").Value.ToString
+                    Dim objMatch As Match = Regex.Match(strTo, strPattern, RegexOptions.IgnoreCase)
+                    If objMatch.Success Then
+                        strUnSubTo = objMatch.Groups("strEmail").Value.ToString
                     End If
                 Else
                     strUnSubTo = strTo
