@@ -50,8 +50,8 @@ Public Class qqSmtp
 
 
 #Region "定义其他成员变量"
-    Private m_budy As String
-    Private m_budy2 As String
+    Private m_AltBoundary As String
+    Private m_MixedBoundary As String
     Private SmtpReply As String
     Private SmtpReplyCode As String
     Private HasAttachment As Boolean
@@ -84,8 +84,8 @@ Public Class qqSmtp
         m_CharSet = ""
         SmtpReply = ""
         SmtpReplyCode = ""
-        m_budy = "boyjn3rzck1l4dnggyjskp45" & Now.Second.ToString
-        m_budy2 = "fzg2pz45tbctuk45rthvdvyw" & Now.Second.ToString
+        m_AltBoundary = "boyjn3rzck1l4dnggyjskp45" & Now.Second.ToString
+        m_MixedBoundary = "fzg2pz45tbctuk45rthvdvyw" & Now.Second.ToString
         qqTcpClient = New System.Net.Sockets.TcpClient()
         HasAttachment = False
         AttachmentList = New ArrayList()
@@ -367,24 +367,24 @@ Public Class qqSmtp
             ElseIf m_EmailFormat = MailFormat.mime Then 'hybrid text and html
 
                 strMsg = strMsg + "MIME-version: 1.0" + vbCrLf
-                strMsg = strMsg + "Content-type: multipart/alternative; boundary=" + m_budy + vbCrLf
+                strMsg = strMsg + "Content-type: multipart/alternative; boundary=" + m_AltBoundary + vbCrLf
 
 
                 strMsg = strMsg + vbCrLf + "This is a multi-part message in MIME format." + vbCrLf + vbCrLf
 
-                strMsg = strMsg + "--" + m_budy + vbCrLf 'start the TEXT portion
+                strMsg = strMsg + "--" + m_AltBoundary + vbCrLf 'start the TEXT portion
                 strMsg = strMsg + TextContent() + vbCrLf + vbCrLf
-                strMsg = strMsg + "--" + m_budy + vbCrLf 'start the HTML portion
+                strMsg = strMsg + "--" + m_AltBoundary + vbCrLf 'start the HTML portion
                 strMsg = strMsg + HtmlContent() + vbCrLf + vbCrLf
-                strMsg = strMsg + "--" + m_budy + "--" 'close the MIME message
+                strMsg = strMsg + "--" + m_AltBoundary + "--" 'close the MIME message
 
             End If
         Else
             strMsg = strMsg + "MIME-version: 1.0" + vbCrLf
-            strMsg = strMsg + "Content-type: multipart/mixed; boundary=" + m_budy2 + vbCrLf
+            strMsg = strMsg + "Content-type: multipart/mixed; boundary=" + m_MixedBoundary + vbCrLf
             strMsg = strMsg + vbCrLf + "This is a multi-part message in MIME format." + vbCrLf + vbCrLf
 
-            strMsg = strMsg + "--" + m_budy2 + vbCrLf 'start the text
+            strMsg = strMsg + "--" + m_MixedBoundary + vbCrLf 'start the text
             If m_EmailFormat = MailFormat.text Then
                 strMsg = strMsg + TextContent() + vbCrLf + vbCrLf
             ElseIf m_EmailFormat = MailFormat.html Then
@@ -392,20 +392,20 @@ Public Class qqSmtp
             ElseIf m_EmailFormat = MailFormat.mime Then
 
                 strMsg = strMsg + "MIME-version: 1.0" + vbCrLf
-                strMsg = strMsg + "Content-type: multipart/alternative; boundary=" + m_budy + vbCrLf
+                strMsg = strMsg + "Content-type: multipart/alternative; boundary=" + m_AltBoundary + vbCrLf
 
 
                 strMsg = strMsg + vbCrLf + "This is a multi-part message in MIME format." + vbCrLf + vbCrLf
 
-                strMsg = strMsg + "--" + m_budy + vbCrLf 'start the TEXT portion
+                strMsg = strMsg + "--" + m_AltBoundary + vbCrLf 'start the TEXT portion
                 strMsg = strMsg + TextContent() + vbCrLf + vbCrLf
-                strMsg = strMsg + "--" + m_budy + vbCrLf 'start the HTML portion
+                strMsg = strMsg + "--" + m_AltBoundary + vbCrLf 'start the HTML portion
                 strMsg = strMsg + HtmlContent() + vbCrLf + vbCrLf
-                strMsg = strMsg + "--" + m_budy + "--" + vbCrLf + vbCrLf 'close the MIME message
+                strMsg = strMsg + "--" + m_AltBoundary + "--" + vbCrLf + vbCrLf 'close the MIME message
 
             End If
-            strMsg = strMsg + AttachmentString(m_budy2)
-            strMsg = strMsg + "--" + m_budy2 + "--"
+            strMsg = strMsg + AttachmentString(m_MixedBoundary)
+            strMsg = strMsg + "--" + m_MixedBoundary + "--"
         End If
 
         strMsg = strMsg + vbCrLf + "." + vbCrLf
