@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" Codebehind="MemberEditDone.2.aspx.vb" Inherits="mailing.MemberAddDone" %>
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="MemberAddDone.aspx.vb" Inherits="mailing.MemberAddDone" %>
 <%@ Register TagPrefix="uc1" TagName="header" Src="header.ascx" %>
 <html>
 <head><title>subscriber added</title><link rel="stylesheet" href="style.css"></head>
