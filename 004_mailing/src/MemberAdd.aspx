@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" Codebehind="MemberAdd3.aspx.vb" Inherits="mailing.MemberAdd3" %>
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="MemberAdd.aspx.vb" Inherits="mailing.MemberAdd" %>
 <%@ Register TagPrefix="uc1" TagName="header" Src="header.ascx" %>
 <html>
 <head><title>add a subscriber</title><link rel="stylesheet" href="style.css"></head>

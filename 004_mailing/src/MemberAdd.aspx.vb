@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports Microsoft.ApplicationBlocks.Data
 
-Public Class MemberAdd3
+Public Class MemberAdd
     Inherits System.Web.UI.Page
 
 #Region " Web Form Designer Generated Code "

@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 
 
-Partial Public Class MemberAdd3
+Partial Public Class MemberAdd
 
     '''<summary>
     '''ErrDes control.
