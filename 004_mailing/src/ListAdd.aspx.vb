@@ -327,13 +327,13 @@ Public Class ListAdd
 
 			If Me.DoubleOptin.Checked Then
 				Dim strRegExp As String
-				Dim objRegExp As Match
+				Dim objMatch As Match
 				' Matching ignores case and allows spaces inside the markers, so "##
 				' confirmlink ##" passes. The text checked is the trimmed confirm text, and
 				' the check runs only when double opt-in is on.
 				strRegExp = "\#\#\s*ConfirmLink\s*\#\#"
-				objRegExp = Regex.Match(strConfirmText, strRegExp, (RegexOptions.IgnoreCase))
-				If Not objRegExp.Success Then
+				objMatch = Regex.Match(strConfirmText, strRegExp, (RegexOptions.IgnoreCase))
+				If Not objMatch.Success Then
 					blnOk = False
 					TxtConfirmText.CssClass = "DesErr"
 					strErrDes = strErrDes & "When using double optin, ##ConfirmLink## needs to be placed within confirm text<br>"

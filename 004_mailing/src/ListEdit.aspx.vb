@@ -326,8 +326,8 @@ Public Class ListEdit
 
             If DoubleOptin.Checked = True Then
                 Dim strPattern As String = "\#\#\s*ConfirmLink\s*\#\#"
-                Dim strMatch As Match = Regex.Match(strConfirmText, strPattern, RegexOptions.IgnoreCase)
-                If Not strMatch.Success Then
+                Dim objMatch As Match = Regex.Match(strConfirmText, strPattern, RegexOptions.IgnoreCase)
+                If Not objMatch.Success Then
                     FormValidation = False
                     TxtConfirmText.CssClass = "DesErr"
                     strErr = strErr & "When using double optin, ##ConfirmLink## needs to be placed within confirm text<br>"
@@ -423,19 +423,19 @@ Public Class ListEdit
     End Function
 
     Private Sub GroupUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles GroupUpdate.Click
-        Dim bExists As Boolean
+        Dim bValid As Boolean
         '=====================verify form input and save to database============================
-        bExists = FormValidation()
-        If bExists = True Then
+        bValid = FormValidation()
+        If bValid = True Then
             SaveData()
             Response.Redirect("ListView.aspx")
         End If
     End Sub
 
     Private Sub GroupUpudate2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles GroupUpudate2.Click
-        Dim bExists As Boolean
-        bExists = FormValidation()
-        If bExists = True Then
+        Dim bValid As Boolean
+        bValid = FormValidation()
+        If bValid = True Then
             SaveData()
             Response.Redirect("ListView.aspx")
         End If

@@ -37,12 +37,12 @@ Public Class ListExport
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
         Dim nAction As Integer = mailing.Action.ExportList
-        Dim key As Integer
+        Dim userId As Integer
         If Session("UserId") = Nothing Then
             Response.Redirect("Login.aspx")
         Else
-            key = Session("UserId")
-            If Not isAllowed(key, nAction) Then
+            userId = Session("UserId")
+            If Not isAllowed(userId, nAction) Then
                 Response.Redirect("AuthError.aspx")
             End If
 
@@ -91,25 +91,25 @@ Public Class ListExport
                & "WHERE GroupId = '" & listId & "'"
 
         If normalSelected Then
-            Dim criTar As ArrayList = New ArrayList
-            Dim validationFlag As Boolean = False
+            Dim criteria As ArrayList = New ArrayList
+            Dim hasCriteria As Boolean = False
             Dim condition As String
             If Not unSubSelected Then
-                validationFlag = True
-                criTar.Add("Unsubscribed=0")
+                hasCriteria = True
+                criteria.Add("Unsubscribed=0")
             End If
             If Not bouncedSelected Then
-                validationFlag = True
-                criTar.Add("ReturnEmail =0")
+                hasCriteria = True
+                criteria.Add("ReturnEmail =0")
             End If
             If Not badEmailSelected Then
-                validationFlag = True
-                criTar.Add("BadEmail =0")
+                hasCriteria = True
+                criteria.Add("BadEmail =0")
             End If
-            If validationFlag Then
-                For it As Integer = 0 To criTar.Count - 1
-                    condition = condition + criTar(it)
-                    If it < criTar.Count - 1 Then
+            If hasCriteria Then
+                For it As Integer = 0 To criteria.Count - 1
+                    condition = condition + criteria(it)
+                    If it < criteria.Count - 1 Then
                         condition = condition + " AND "
                     End If
                 Next
@@ -117,26 +117,26 @@ Public Class ListExport
             End If
         Else
 
-            Dim criTar As ArrayList = New ArrayList
-            Dim validationFlag As Boolean = False
+            Dim criteria As ArrayList = New ArrayList
+            Dim hasCriteria As Boolean = False
             Dim condition As String
             If unSubSelected Then
-                validationFlag = True
-                criTar.Add("Unsubscribed=1")
+                hasCriteria = True
+                criteria.Add("Unsubscribed=1")
             End If
 
             If bouncedSelected Then
-                validationFlag = True
-                criTar.Add("ReturnEmail =1")
+                hasCriteria = True
+                criteria.Add("ReturnEmail =1")
             End If
             If badEmailSelected Then
-                validationFlag = True
-                criTar.Add("BadEmail =1")
+                hasCriteria = True
+                criteria.Add("BadEmail =1")
             End If
-            If validationFlag Then
-                For it As Integer = 0 To criTar.Count - 1
-                    condition = condition + criTar(it)
-                    If it < criTar.Count - 1 Then
+            If hasCriteria Then
+                For it As Integer = 0 To criteria.Count - 1
+                    condition = condition + criteria(it)
+                    If it < criteria.Count - 1 Then
                         condition = condition + " OR "
                     End If
                 Next
@@ -144,18 +144,18 @@ Public Class ListExport
             End If
         End If
 
-        Dim key As Integer = Session("UserId")
+        Dim userId As Integer = Session("UserId")
 
-        Dim relativeFolder As String = "qqexport\" & key
+        Dim relativeFolder As String = "qqexport\" & userId
         Dim serverFolder As String = Server.MapPath(relativeFolder)
         Dim folder As DirectoryInfo = New DirectoryInfo(serverFolder)
         If Not folder.Exists Then
             folder.Create()
         End If
-        Dim bNow As DateTime = Now
-        Dim bNowTime As TimeSpan = bNow.TimeOfDay
-        Dim bNowSeconds As Double = bNowTime.TotalSeconds
-        Dim outputName As String = bNowSeconds.ToString + "output.xls"
+        Dim dtNow As DateTime = Now
+        Dim tsNow As TimeSpan = dtNow.TimeOfDay
+        Dim dblSeconds As Double = tsNow.TotalSeconds
+        Dim outputName As String = dblSeconds.ToString + "output.xls"
         Dim outputFileName As String = Path.Combine(serverFolder, outputName)
         Dim writer As StreamWriter = New StreamWriter(outputFileName)
         writer.WriteLine("<html><body>")

@@ -31,12 +31,12 @@ Public Class ListImport
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
         Dim nAction As Integer = mailing.Action.ImportList
-        Dim key As Integer
+        Dim userId As Integer
         If Session("UserId") = Nothing Then
             Response.Redirect("Login.aspx")
         Else
-            key = Session("UserId")
-            If Not isAllowed(key, nAction) Then
+            userId = Session("UserId")
+            If Not isAllowed(userId, nAction) Then
                 Response.Redirect("AuthError.aspx")
             End If
 

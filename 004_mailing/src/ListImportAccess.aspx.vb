@@ -30,12 +30,12 @@ Public Class ListImportAccess
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
         Dim nAction As Integer = mailing.Action.ImportList
-        Dim key As Integer
+        Dim userId As Integer
         If Session("UserId") = Nothing Then
             Response.Redirect("Login.aspx")
         Else
-            key = Session("UserId")
-            If Not isAllowed(key, nAction) Then
+            userId = Session("UserId")
+            If Not isAllowed(userId, nAction) Then
                 Response.Redirect("AuthError.aspx")
             End If
 
@@ -43,7 +43,7 @@ Public Class ListImportAccess
     End Sub
 
     Private Sub upload_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles upload.ServerClick
-        Dim key As Integer = Session("UserId")
+        Dim userId As Integer = Session("UserId")
 
 
         Dim filepath As String = TxtPath.Text.Trim
@@ -72,7 +72,7 @@ Public Class ListImportAccess
             newGuid = Guid.NewGuid()
             subDir = Left(newGuid.ToString, 16)
 
-            Dim relativeFolder As String = "qqimport\" & key & "\" & subDir
+            Dim relativeFolder As String = "qqimport\" & userId & "\" & subDir
             Dim serverFolder As String = Server.MapPath(relativeFolder)
             Dim folder As DirectoryInfo = New DirectoryInfo(serverFolder)
             If Not folder.Exists Then
@@ -92,11 +92,11 @@ Public Class ListImportAccess
         csb("User Id") = "admin"
         csb("Password") = ""
         strOrgCon = csb.ConnectionString
-        Dim cf As TestConnection = New TestConnection
-        cf.ConnectionString = strOrgCon
-        cf.TestOle()
-        If Not cf.IsOk Then
-            LbMsg.Text = "sorry, there is an error of the file you uploaded or entered." + cf.ErrMsg
+        Dim testCon As TestConnection = New TestConnection
+        testCon.ConnectionString = strOrgCon
+        testCon.TestOle()
+        If Not testCon.IsOk Then
+            LbMsg.Text = "sorry, there is an error of the file you uploaded or entered." + testCon.ErrMsg
             Exit Sub
         End If
 

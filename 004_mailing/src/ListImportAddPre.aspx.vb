@@ -75,8 +75,8 @@ Public Class ListImportAddPre
 
     Private Sub ButNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButNext.Click
         Session("Category") = Nothing
-        Dim GroupName As String = DdList.SelectedValue
-        Dim GroupId As Integer = GetGroupId(GroupName)
+        Dim GroupGuid As String = DdList.SelectedValue
+        Dim GroupId As Integer = GetGroupId(GroupGuid)
 
         If GroupId = 0 Then
             LbMsg.Text = "there is an error with the list your select, please try again"

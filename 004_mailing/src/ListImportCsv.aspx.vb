@@ -48,8 +48,8 @@ Public Class ListImportCsv
         If Not isAllowed(CInt(Session("UserId")), 17) AndAlso CInt(Microsoft.ApplicationBlocks.Data.SqlHelper.ExecuteScalar(strConnect, CommandType.Text, "SELECT COUNT(*) FROM tblGroup WHERE GroupId = @GroupId AND OwnerId = @OwnerId", New SqlClient.SqlParameter("@GroupId", GroupId), New SqlClient.SqlParameter("@OwnerId", CInt(Session("UserId"))))) = 0 Then
             Response.Redirect("AuthError.aspx")
         End If
-        Dim Sql1 = "SELECT GroupName FROM tblGroup WHERE GroupGuid='" + GroupGuid.Replace("'", "''") + "'"
-        LbGroupName.Text = mailing.Module1.GetOneString(Sql1)
+        Dim strSql = "SELECT GroupName FROM tblGroup WHERE GroupGuid='" + GroupGuid.Replace("'", "''") + "'"
+        LbGroupName.Text = mailing.Module1.GetOneString(strSql)
         If Page.IsPostBack = False Then
             TrReplace.Visible = False
             TrCategory.Visible = False
@@ -97,13 +97,13 @@ Public Class ListImportCsv
         End If
         FileSave = FileDirectory + "\" + PostFileName
         File1.PostedFile.SaveAs(FileSave)
-        Dim o As New ProcessImport
-        o.GroupId = GroupId
-        o.CategoryId = CategoryId
-        o.ReplaceExisting = Replace
-        o.FullFileName = FileSave
-        o.Format = CStr(2)
-        Dim t As Thread = New Thread(AddressOf o.ImportData)
+        Dim objImport As New ProcessImport
+        objImport.GroupId = GroupId
+        objImport.CategoryId = CategoryId
+        objImport.ReplaceExisting = Replace
+        objImport.FullFileName = FileSave
+        objImport.Format = CStr(ProcessImport.FileFormat.csv)
+        Dim t As Thread = New Thread(AddressOf objImport.ImportData)
         t.Priority = System.Threading.ThreadPriority.Normal
         t.Start()
         Response.Redirect("ListImportDone.aspx")

@@ -45,8 +45,8 @@ Public Class ListImportExcel
         If Not isAllowed(CInt(Session("UserId")), 17) AndAlso CInt(SqlHelper.ExecuteScalar(strConnect, CommandType.Text, "SELECT COUNT(*) FROM tblGroup WHERE GroupId = @GroupId AND OwnerId = @OwnerId", New SqlClient.SqlParameter("@GroupId", GroupId), New SqlClient.SqlParameter("@OwnerId", CInt(Session("UserId"))))) = 0 Then
             Response.Redirect("AuthError.aspx")
         End If
-        Dim Sql1 = "SELECT GroupName FROM tblGroup WHERE GroupGuid='" + GroupGuid.Replace("'", "''") + "'"
-        LbGroupName.Text = mailing.Module1.GetOneString(Sql1)
+        Dim strSql = "SELECT GroupName FROM tblGroup WHERE GroupGuid='" + GroupGuid.Replace("'", "''") + "'"
+        LbGroupName.Text = mailing.Module1.GetOneString(strSql)
         If Page.IsPostBack = False Then
             TrCategory.Visible = False
         End If
@@ -93,13 +93,13 @@ Public Class ListImportExcel
         End If
         FileSave = FileDirectory + "\" + PostFileName
         File1.PostedFile.SaveAs(FileSave)
-        Dim o As ProcessImport = New Mailing.ProcessImport()
-        o.GroupId = GroupId
-        o.FullFileName = FileSave
-        o.Format = CStr(1)
-        o.CategoryId = CategoryId
-        o.ReplaceExisting = Replace
-        Dim t As Thread = New Thread(AddressOf o.ImportData)
+        Dim objImport As ProcessImport = New Mailing.ProcessImport()
+        objImport.GroupId = GroupId
+        objImport.FullFileName = FileSave
+        objImport.Format = CStr(ProcessImport.FileFormat.excel)
+        objImport.CategoryId = CategoryId
+        objImport.ReplaceExisting = Replace
+        Dim t As Thread = New Thread(AddressOf objImport.ImportData)
         t.Priority = System.Threading.ThreadPriority.Normal
         t.Start()
         Response.Redirect("ListImportDone.aspx")

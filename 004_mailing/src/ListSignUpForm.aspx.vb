@@ -104,8 +104,8 @@ Public Class ListSignUpForm
                 Me.LbMsg.Text = "category id must be a number"
                 dataValid = False
             Else
-                Dim objCategory As Integer = CInt(category)
-                If objCategory < 1 Then
+                Dim intCategory As Integer = CInt(category)
+                If intCategory < 1 Then
                     Me.LbMsg.Text = "category id must >= 1"
                     dataValid = False
                 End If
@@ -170,13 +170,13 @@ Public Class ListSignUpForm
 
         Code &= "<tr><td colspan=""2"" align=""center"">" & ControlChars.CrLf
         Code &= "<input type=""hidden"" name=""GroupGuid"" value=""" & GroupGuid & """" & ">" & ControlChars.CrLf
-        Dim bReplace As String
+        Dim strReplace As String
         If Me.CkReplace.Checked Then
-            bReplace = "1"
+            strReplace = "1"
         Else
-            bReplace = "0"
+            strReplace = "0"
         End If
-        Code &= "<input type=""hidden"" name=""ReplaceExist"" value=""" & bReplace & """" & " > " & ControlChars.CrLf
+        Code &= "<input type=""hidden"" name=""ReplaceExist"" value=""" & strReplace & """" & " > " & ControlChars.CrLf
 
         If Me.CkSubCategory.Checked Then
             Code &= "<input type=""hidden"" name=""Category"" value=""" & Me.TxtCategory.Text.Trim & """" & ">" & ControlChars.CrLf

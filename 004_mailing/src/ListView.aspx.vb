@@ -81,7 +81,7 @@ Public Class ListView
     End Sub
 
     Sub SortOrder(ByVal sender As Object, ByVal e As DataGridSortCommandEventArgs)
-        Me.ViewState("SortingKeyword") = CType(e.SortExpression.ToString(), String)
+        Me.ViewState("SortingKeyword") = e.SortExpression.ToString()
         Me.BindList(Me.ViewState("SortingKeyword"))
     End Sub
 
