@@ -64,7 +64,7 @@ Public Class MemberEdit
             End If
         End If
 
-        Dim cryptvalue As String = CType(Request.QueryString("id"), String).Trim()
+        Dim cryptvalue As String = Request.QueryString("id").Trim()
         Dim EmailId As Integer = Decrypt(cryptvalue)
         EncryptEmailId = Encrypt(EmailId)
 
@@ -77,12 +77,12 @@ Public Class MemberEdit
     Public Sub BindData()
         ' Input: EmailId
         ' Comment: Request the member information from server and display it on UI
-        Dim thisMemberEmail As String
-        thisMemberEmail = CType(Request.QueryString("id"), String).Trim()
+        Dim cryptvalue As String
+        cryptvalue = Request.QueryString("id").Trim()
 
         Dim thisSub As Subscriber = New Subscriber
 
-        thisSub.EmailId = Decrypt(thisMemberEmail)
+        thisSub.EmailId = Decrypt(cryptvalue)
 
         thisSub.LoadData()
         TxtFirstName.Text = thisSub.FirstName
@@ -110,14 +110,14 @@ Public Class MemberEdit
 
     Public Sub BindGroup()
         Dim thisOwnerId As Integer = CType(Session("UserId"), Int32)
-        Dim cryptvalue As String = CType(Request.QueryString("id"), String).Trim()
+        Dim cryptvalue As String = Request.QueryString("id").Trim()
         Dim EmailId As Integer = Decrypt(cryptvalue)
 
-        Dim strV As String
-        strV = "SELECT GroupGuid, GroupName, isHtml, CategoryId FROM vwEmailIdGroup WHERE EmailId='" & EmailId & "'"
+        Dim strSql As String
+        strSql = "SELECT GroupGuid, GroupName, isHtml, CategoryId FROM vwEmailIdGroup WHERE EmailId='" & EmailId & "'"
 
         Dim dsExists As DataSet
-        dsExists = SqlHelper.ExecuteDataset(strConnect, CommandType.Text, strV)
+        dsExists = SqlHelper.ExecuteDataset(strConnect, CommandType.Text, strSql)
         DgExists.DataSource = dsExists
         DgExists.DataBind()
 
@@ -147,17 +147,17 @@ Public Class MemberEdit
         Dim thisGuid As String = DdAvailable.SelectedValue
         If thisGuid <> "" Then
             Dim thisGroupId As Integer = GetGroupId(thisGuid)
-            Dim cryptvalue As String = CType(Request.QueryString("id"), String).Trim()
+            Dim cryptvalue As String = Request.QueryString("id").Trim()
             Dim EmailId As Integer = Decrypt(cryptvalue)
 
             Dim bisHtml As Boolean = BolisHtml.Checked
 
             Dim iCategoryId As Integer
-            Dim ICategoryId_str As String
-            ICategoryId_str = TxtCategory.Text.Trim
-            If ICategoryId_str <> "" Then
-                If IsRightCategory(ICategoryId_str) Then
-                    iCategoryId = CType(ICategoryId_str, Int32)
+            Dim strCategoryId As String
+            strCategoryId = TxtCategory.Text.Trim
+            If strCategoryId <> "" Then
+                If IsRightCategory(strCategoryId) Then
+                    iCategoryId = CType(strCategoryId, Int32)
                 Else
                     LbErr.Text = "Category id must be a number >=1, you may let it blank, default is -1"
                     Exit Sub
@@ -192,7 +192,7 @@ Public Class MemberEdit
         ' Comment: Save the information to server, then Response.Redirect to confirmation windows
         Dim Address, City, Company, Country, EmailAddress, FirstName, LastName, OtherInfo1, OtherInfo2, PostCode As String
         Dim SexSelected As Integer
-        Dim cryptvalue As String = CType(Request.QueryString("id"), String).Trim()
+        Dim cryptvalue As String = Request.QueryString("id").Trim()
         Dim EmailId As Integer = Decrypt(cryptvalue)
 
         FirstName = TxtFirstName.Text

@@ -25,9 +25,9 @@ Public Class newssignup
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
-        Dim sAddress, sApplicationUrl As String
+        Dim sRedirectUrl, sApplicationUrl As String
         Dim bisReplace As Boolean = False
-        Dim sFirstName, sFromName, sCompany, sAddress1, sPostCode, sCity, sCountry, sSex As String
+        Dim sFirstName, sFromName, sCompany, sAddress, sPostCode, sCity, sCountry, sSex As String
         Dim fmEmailId As Integer
         Dim sFromEmail, sOptinRedirectUrl As String
         Dim iCategoryId As Integer = 0
@@ -74,7 +74,7 @@ Public Class newssignup
             sCompany = Request.Form("Company").Trim
         End If
         If Not Request.Form("Address") Is Nothing Then
-            sAddress1 = Request.Form("Address").Trim
+            sAddress = Request.Form("Address").Trim
         End If
         If Not Request.Form("PostCode") Is Nothing Then
             sPostCode = Request.Form("PostCode").Trim
@@ -130,7 +130,7 @@ Public Class newssignup
             aEmail.FirstName = sFirstName
             aEmail.LastName = sLastName
             aEmail.Company = sCompany
-            aEmail.Address = sAddress1
+            aEmail.Address = sAddress
             aEmail.PostCode = sPostCode
             aEmail.City = sCity
             aEmail.Country = sCountry
@@ -162,7 +162,7 @@ Public Class newssignup
                 sOptinRedirectUrl = DeNullString(.Item("DefaultUrl"))
             End With
         End If
-        sAddress = sOptinRedirectUrl
+        sRedirectUrl = sOptinRedirectUrl
         Dim strSqlSetting As String = "SELECT " & _
             "SmtpServer, Smtpuser, SmtpPass, ApplicationUrl FROM enumSetting"
         Dim dsSetting As DataSet = ExecuteDataset(strConnect, CommandType.Text, strSqlSetting)
@@ -179,14 +179,14 @@ Public Class newssignup
             sApplicationUrl = sApplicationUrl.Substring(0, sApplicationUrl.Length - 1)
         End If
         If aGroup.OptinRedirectUrl <> "" Then
-            sAddress = aGroup.OptinRedirectUrl
+            sRedirectUrl = aGroup.OptinRedirectUrl
         End If
         If aGroup.UseConfirmText Then
             'Send opt-in confirm email.
             Dim sBody As String = aGroup.ConfirmText
             Dim sSubjectConfirm As String = aGroup.ConfirmTextSubject
             If aGroup.DoubleOptin Then
-                If aGroup.DblOptinUrl <> "" Then sAddress = aGroup.DblOptinUrl
+                If aGroup.DblOptinUrl <> "" Then sRedirectUrl = aGroup.DblOptinUrl
                 sBody = ReplaceLink(sBody, fmEmailId, nGroupId, sApplicationUrl)
             End If
             Dim aEmail As qqSmtp
@@ -209,14 +209,14 @@ Public Class newssignup
             End If
             aEmail = Nothing
         End If
-        Response.Redirect(sAddress)
+        Response.Redirect(sRedirectUrl)
     End Sub
 
     Function ReplaceLink(ByVal strContent As String, ByVal fEmailId As Integer, ByVal fGroupId As Integer, ByVal fApplicationUrl As String) As String
         Dim sLinkByDefault As String
         Dim strSearch As String
         Dim strContentReplace As String = strContent
-        sLinkByDefault = fApplicationUrl + "/" + "NewsSignUpConfirm.aspx?g=" & CInt(fGroupId) & "&e=" & Encrypt(fEmailId)
+        sLinkByDefault = fApplicationUrl + "/" + "NewsSignUpConfirm.aspx?g=" & fGroupId & "&e=" & Encrypt(fEmailId)
         strSearch = "\#\#\s*ConfirmLink\s*\#\#"
         strContentReplace = Regex.Replace(strContentReplace, strSearch, sLinkByDefault, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         Return strContentReplace
