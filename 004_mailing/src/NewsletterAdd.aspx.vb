@@ -137,14 +137,14 @@ Public Class NewsletterAdd
         ' message.
         Dim links As PraseUrl.GetUrlList = New PraseUrl.GetUrlList()
         links.HtmlBody = HtmlBody
-        Dim l As ArrayList = New ArrayList
-        l = links.FullPathUrl
+        Dim urls As ArrayList = New ArrayList
+        urls = links.FullPathUrl
         Dim i As Integer
-        For i = 0 To l.Count - 1
-            Dim li As String = l(i)
-            If IsRightUrlFormat(li) = False Then
+        For i = 0 To urls.Count - 1
+            Dim url As String = urls(i)
+            If IsRightUrlFormat(url) = False Then
                 Result = False
-                ErrMessage = ErrMessage & "invalid url: " & li & "missing http:// or base href tag<br>"
+                ErrMessage = ErrMessage & "invalid url: " & url & "missing http:// or base href tag<br>"
             End If
         Next
 
@@ -159,25 +159,25 @@ Public Class NewsletterAdd
     ''' is the session user.
     ''' </summary>
     Private Sub SaveData()
-        Dim nm As String = TxtName.Text.Trim
+        Dim Name As String = TxtName.Text.Trim
         Dim gId As Integer = GetGroupId(DdList.SelectedValue)
         Dim ownerId As String = CInt(Session("UserId"))
-        Dim sub1 As String = TxtSubject.Text.Trim
-        Dim hb As String
+        Dim Subject As String = TxtSubject.Text.Trim
+        Dim HtmlBody As String
         If CkUseEditor.Checked Then
-            hb = UEditor1.Text
+            HtmlBody = UEditor1.Text
         Else
-            hb = TxtHtmlBody.Text
+            HtmlBody = TxtHtmlBody.Text
         End If
 
-        Dim tb As String = TxtTextBody.Text.Trim
+        Dim TextBody As String = TxtTextBody.Text.Trim
         Dim C As Campaign = New Campaign
-        C.CamName = nm
-        C.Subject = sub1
+        C.CamName = Name
+        C.Subject = Subject
         C.GroupId = gId
         C.OwnerId = CType(ownerId, Integer)
-        C.HtmlBody = hb
-        C.TextBody = tb
+        C.HtmlBody = HtmlBody
+        C.TextBody = TextBody
         ' Always stored as False, whether or not the editor was used.
         C.UseHtmlEditor = False
         C.Add()
@@ -223,15 +223,15 @@ Public Class NewsletterAdd
     ''' body box.
     ''' </summary>
     Private Sub butGetText_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butGetText.Click
-        Dim h As String
+        Dim HtmlBody As String
         If CkUseEditor.Checked Then
-            h = UEditor1.Text
+            HtmlBody = UEditor1.Text
         Else
-            h = TxtHtmlBody.Text
+            HtmlBody = TxtHtmlBody.Text
         End If
 
         Dim rt As RemoveTag = New RemoveTag()
-        rt.HtmlBody = h
+        rt.HtmlBody = HtmlBody
         TxtTextBody.Text = rt.ReturnText
         SetFocus(TxtTextBody)
     End Sub

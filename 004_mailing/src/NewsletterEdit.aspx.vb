@@ -100,44 +100,44 @@ Public Class NewsletterEdit
     End Sub
 
     Function Validation() As Boolean
-        Dim tMessage, TxtBody As String
+        Dim tMessage, strBody As String
         Dim IsPassed As Boolean = True
-        Dim TxtName, TxtSubject As String
+        Dim strName, strSubject As String
         Dim charset As String
 
-        TxtName = Me.TxtName.Text
-        TxtSubject = Me.TxtSubject.Text
+        strName = Me.TxtName.Text
+        strSubject = Me.TxtSubject.Text
 
         If CkUseEditor.Checked Then
-            TxtBody = Me.UEditor1.Text
+            strBody = Me.UEditor1.Text
         Else
-            TxtBody = Me.TxtHtmlBody.Text
+            strBody = Me.TxtHtmlBody.Text
         End If
-        If hasDoubleBodyTag(TxtBody) Then
+        If hasDoubleBodyTag(strBody) Then
             IsPassed = False
             tMessage = tMessage & "you have two &lt;/body&gt; in your html body <br>"
         End If
-        If hasDoubleHtmlTag(TxtBody) Then
+        If hasDoubleHtmlTag(strBody) Then
             IsPassed = False
             tMessage = tMessage & "you have two &lt;/html&gt; in your html body <br>"
         End If
-        charset = getCharSet(TxtBody)
+        charset = getCharSet(strBody)
         If IsValidCharSet(charset) = False Then
             IsPassed = False
             tMessage = tMessage & "invalid charset: " & charset & " <br>"
         End If
-        If TxtName = "" Then
+        If strName = "" Then
             IsPassed = False
             tMessage = tMessage & "newsletter name can not be blank. <br>"
         End If
-        If TxtSubject = "" Then
+        If strSubject = "" Then
             IsPassed = False
             tMessage = tMessage & "email subject can not be blank. <br>"
         End If
         Dim UrlList As New PraseUrl.GetUrlList
         Dim tUrl As String
         Dim i As Integer
-        UrlList.HtmlBody = TxtBody
+        UrlList.HtmlBody = strBody
         Dim UrlFullPath As New ArrayList
         UrlFullPath = UrlList.FullPathUrl
         For i = 0 To UrlFullPath.Count - 1
@@ -214,10 +214,10 @@ Public Class NewsletterEdit
         Else
             HtmlBody = TxtHtmlBody.Text
         End If
-        Dim RTFig As New RemoveTag
+        Dim objRemoveTag As New RemoveTag
 
-        RTFig.HtmlBody = HtmlBody
-        TxtTextBody.Text = RTFig.ReturnText
+        objRemoveTag.HtmlBody = HtmlBody
+        TxtTextBody.Text = objRemoveTag.ReturnText
         SetFocus(Me.TxtTextBody)
     End Sub
 

@@ -50,9 +50,9 @@ Public Class NewsletterPreview
 
         strCamGuid = Request.QueryString("id").Trim
 
-        Dim strSqlph As String
-        strSqlph = "SELECT HtmlBody, TextBody FROM tblCampaign WHERE CamGuid = @CamGuid"
-        myReader = SqlHelper.ExecuteReader(strConnect, CommandType.Text, strSqlph, New SqlParameter("@CamGuid", strCamGuid))
+        Dim strSqlBody As String
+        strSqlBody = "SELECT HtmlBody, TextBody FROM tblCampaign WHERE CamGuid = @CamGuid"
+        myReader = SqlHelper.ExecuteReader(strConnect, CommandType.Text, strSqlBody, New SqlParameter("@CamGuid", strCamGuid))
         ' If several rows match, the last one read wins. With no row, both bodies stay empty and
         ' the text path is taken.
         While myReader.Read

@@ -100,11 +100,11 @@ Public Class NewsletterSend
         ' the button is disabled and no list is bound.
         If strCurrentGuid = "" Then
 
-            Dim strGroupGuid As String = DdCampaign.SelectedValue
-            If strGroupGuid = "" Then
+            Dim strCamGuid As String = DdCampaign.SelectedValue
+            If strCamGuid = "" Then
                 enter.Enabled = False
             Else
-                Dim GroupId As Integer = GetOneInt("SELECT GroupId FROM tblCampaign WHERE CamGuid='" + strGroupGuid + "'")
+                Dim GroupId As Integer = GetOneInt("SELECT GroupId FROM tblCampaign WHERE CamGuid='" + strCamGuid + "'")
                 BindList(GroupId)
             End If
         Else

@@ -131,18 +131,18 @@ Public Class NewsletterSend3
         strid = Request.QueryString("id").Trim.Replace("'", "''")
 
         Dim strHtmlBody As String = ""
-        Dim mySqlHelper As SqlClient.SqlDataReader
+        Dim myReader As SqlClient.SqlDataReader
         Dim MyReturnstr As String
         Dim strTextBody As String = ""
         Dim sSql As Object
 
         sSql = "SELECT Subject, HtmlBody, TextBody FROM tblCampaign WHERE CamGuid='" & strid & "'"
-        mySqlHelper = SqlHelper.ExecuteReader(strConnect, CommandType.Text, sSql)
-        While mySqlHelper.Read
-            strHtmlBody = DeNullString(mySqlHelper("HtmlBody"))
-            strTextBody = DeNullString(mySqlHelper("TextBody"))
+        myReader = SqlHelper.ExecuteReader(strConnect, CommandType.Text, sSql)
+        While myReader.Read
+            strHtmlBody = DeNullString(myReader("HtmlBody"))
+            strTextBody = DeNullString(myReader("TextBody"))
         End While
-        mySqlHelper.Close()
+        myReader.Close()
 
         Dim sqlGetEmailMimeType As String
         Dim EmailMimeType As Integer
@@ -219,14 +219,12 @@ Public Class NewsletterSend3
             End If
             Dim strH As String = Request.QueryString("h").Trim
 
-            Dim strScheduleTime As Date
-            Dim tempDate As Date
-            tempDate = New Date(CDate(strD).Year, CDate(strD).Month, CDate(strD).Day, CInt(strH), 0, 0)
-            strScheduleTime = tempDate
+            Dim dtScheduleTime As Date
+            dtScheduleTime = New Date(CDate(strD).Year, CDate(strD).Month, CDate(strD).Day, CInt(strH), 0, 0)
 
             Dim para(4) As SqlParameter
             para(0) = New SqlParameter("@CamId", CamId)
-            para(1) = New SqlParameter("@SendDate", strScheduleTime)
+            para(1) = New SqlParameter("@SendDate", dtScheduleTime)
             para(2) = New SqlParameter("@GroupId", GroupId)
             para(3) = New SqlParameter("@IsSubCategory", IsSubCategory)
             para(4) = New SqlParameter("@CategoryWhere", Session("CategoryWhere").ToString)
