@@ -114,19 +114,19 @@ Public Class ReportActivity
             HLClick.NavigateUrl = "ReportClick.aspx?id=" & sCamGuid
         End If
         '2. unique click
-        Dim sCSql As String = "SELECT Count(DISTINCT(EmailId)) FROM tblClick WHERE LinkId in (SELECT LinkId FROM tblLink WHERE CamId='" & iCampId & "')"
-        iUniqueClick = GetOneInt(sCSql)
+        Dim sUniqueClickSql As String = "SELECT Count(DISTINCT(EmailId)) FROM tblClick WHERE LinkId in (SELECT LinkId FROM tblLink WHERE CamId='" & iCampId & "')"
+        iUniqueClick = GetOneInt(sUniqueClickSql)
         HLClickUnique.Text = iUniqueClick.ToString
 
-        Dim sOSql As String = "SELECT Count(Openid) FROM tblOpen WHERE CamId='" & iCampId & "'"
-        iOpen = GetOneInt(sOSql)
+        Dim sOpenSql As String = "SELECT Count(Openid) FROM tblOpen WHERE CamId='" & iCampId & "'"
+        iOpen = GetOneInt(sOpenSql)
         HLOpen.Text = iOpen.ToString
         If iOpen <> 0 Then
             HLOpen.NavigateUrl = "ReportOpen.aspx?id=" & sCamGuid
         End If
 
-        Dim sSSql As String = "SELECT Count(DISTINCT(EmailId)) FROM tblOpen WHERE CamId='" & iCampId & "'"
-        iUniqueOpen = GetOneInt(sSSql)
+        Dim sUniqueOpenSql As String = "SELECT Count(DISTINCT(EmailId)) FROM tblOpen WHERE CamId='" & iCampId & "'"
+        iUniqueOpen = GetOneInt(sUniqueOpenSql)
         HLOpenUnique.Text = iUniqueOpen.ToString
 
         Dim sSentSql As String

@@ -36,11 +36,11 @@ Public Class ReportClick
             End If
         End If
         Dim CamGuid As String = Request.QueryString("id").Trim()
-        Dim What As String
-        What = "SELECT Count(ClickId) AS ClickTimes, LinkId, FullUrl FROM tblClick WHERE LinkId in (SELECT LinkId FROM tblLink WHERE CamId =(SELECT CamId FROM tblCampaign WHERE CamGuid ='" & CamGuid.Replace("'", "''") & "'))"
-        What = "SELECT COUNT(ClickId) AS ClickTime, LinkId, LinkGuid, FullUrl FROM vwCamClick WHERE CamGuid='" & CamGuid.Replace("'", "''") & "' Group by LinkId, FullUrl, LinkGuid"
+        Dim SqlClickStr As String
+        SqlClickStr = "SELECT Count(ClickId) AS ClickTimes, LinkId, FullUrl FROM tblClick WHERE LinkId in (SELECT LinkId FROM tblLink WHERE CamId =(SELECT CamId FROM tblCampaign WHERE CamGuid ='" & CamGuid.Replace("'", "''") & "'))"
+        SqlClickStr = "SELECT COUNT(ClickId) AS ClickTime, LinkId, LinkGuid, FullUrl FROM vwCamClick WHERE CamGuid='" & CamGuid.Replace("'", "''") & "' Group by LinkId, FullUrl, LinkGuid"
         Dim ds As DataSet
-        ds = Microsoft.ApplicationBlocks.Data.SqlHelper.ExecuteDataset(strConnect, CommandType.Text, What)
+        ds = Microsoft.ApplicationBlocks.Data.SqlHelper.ExecuteDataset(strConnect, CommandType.Text, SqlClickStr)
         dgSentLog.DataSource = ds
         dgSentLog.DataBind()
         Dim SqlStr As String = "SELECT CamName FROM tblCampaign WHERE CamGuid='" & CamGuid.Replace("'", "''") & "'"

@@ -34,9 +34,9 @@ Public Class ReportClickDetail
 
         Dim LinkGuid As String = Request.QueryString("id").Trim()
         Dim LinkId As Integer = GetOneInt("SELECT LinkId FROM tblLink WHERE LinkGuid='" & LinkGuid.Replace("'", "''") & "'")
-        Dim What As String = "SELECT EmailAddress, ClickTime FROM vwClickView WHERE LinkId='" & LinkId & "'"
+        Dim SqlStr As String = "SELECT EmailAddress, ClickTime FROM vwClickView WHERE LinkId='" & LinkId & "'"
         Dim ds As DataSet
-        ds = Microsoft.ApplicationBlocks.Data.SqlHelper.ExecuteDataset(strConnect, CommandType.Text, What)
+        ds = Microsoft.ApplicationBlocks.Data.SqlHelper.ExecuteDataset(strConnect, CommandType.Text, SqlStr)
         dgClick.DataSource = ds
         dgClick.DataBind()
     End Sub

@@ -37,7 +37,7 @@ Public Class ReportOpen
         Dim PageNr As Integer
         Dim PageCount As Integer
         Dim PageSize As Integer
-        Dim midVal As Integer
+        Dim intDayCount As Integer
         Dim DS As DataSet
         Dim strCamName As String
         Dim strNav As String ' navigation
@@ -77,9 +77,9 @@ Public Class ReportOpen
         PageSize = 50
 
         strSqlCount = "SELECT Count(DISTINCT(dbo.DateOnly(OpenTime))) FROM tblOpen WHERE CamId='" & intCamId & "'"
-        midVal = GetOneInt(strSqlCount)
+        intDayCount = GetOneInt(strSqlCount)
 
-        PageCount = Int(midVal / PageSize) + 1
+        PageCount = Int(intDayCount / PageSize) + 1
         If PageNr > PageCount Then PageNr = PageCount
 
         paraMeters(0) = New SqlClient.SqlParameter("@PageNr", PageNr)

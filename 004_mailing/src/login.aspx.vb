@@ -63,19 +63,17 @@ Public Class login
 
     end sub
 
-    Private Function CanOpen(sstrCon As String) As Boolean
+    Private Function CanOpen(strCon As String) As Boolean
       Dim con As SqlConnection
-      Dim strCon As String      
       Dim bRet As Boolean
                         
       bRet = True
-      strCon = sstrCon
       con = new SqlConnection(strCon)
       Try
           con.Open
           con.dispose()
-      Catch SqlException As Exception
-          m_Msg = SqlException.Message 
+      Catch ex As Exception
+          m_Msg = ex.Message 
           bRet = false
       Finally
       End Try
@@ -94,20 +92,20 @@ Public Class login
     End Function
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-        Dim s,p As String
+        Dim strUser,strPass As String
         Dim found As Boolean
         Dim reader As SqlDataReader
         Dim strSql As String
         Dim userid As Integer
-        s = txtUser.Text
-        p = txtPass.Text
+        strUser = txtUser.Text
+        strPass = txtPass.Text
 
         found = False
 
         strSql = "SELECT UserId, UserName, Password FROM tblUser"
         reader = SqlHelper.ExecuteReader(strConnect, CommandType.Text, strSql)
         while reader.read
-            if reader("UserName") = s AND reader("Password") = p then
+            if reader("UserName") = strUser AND reader("Password") = strPass then
                 found = True
                 UserId = cint(reader("UserId"))
             End if
